@@ -1,0 +1,57 @@
+Partial Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ToolStripContainer1 As System.Windows.Forms.ToolStripContainer
+    Friend WithEvents BackToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ForwardToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator12 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
+    Friend WithEvents TotalToolStrip As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents SelectedToolStrip As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents StatusBarToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents DownloadContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents RenameContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PropertyContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DeleteContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ContextMenuSeparatorDownload As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents GoToParentContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents RefreshContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator16 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents NewFolderContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CopyURIContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CopyResourceNameContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ContextMenuSeparatorCopy As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents LogToFileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents UploadFolderToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator15 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents UploadFolderToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TileToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ViewToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents LargeIconToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SmallIconToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ListToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TileToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DetailToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator20 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents AutoColumnWidthToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortNameToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortSizeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortLastModifiedDateToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortCreationDateToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator19 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator21 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents SortToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortNameToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortLastModifiedDateToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortCreationDateToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AutoColumnWidthToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator22 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents SortStatusToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortURIToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortStatusToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortURIToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator23 As System.Windows.Forms.ToolStripSeparator
+End Class

@@ -1,0 +1,17 @@
+Public NotInheritable Class ImapServerResponse
+    Public Shared ReadOnly Ok As String = "OK"
+    Public Shared ReadOnly No As String = "NO"
+    Public Shared ReadOnly Bad As String = "BAD"
+    Public Shared ReadOnly Preauth As String = "PREAUTH"
+    Public Shared ReadOnly Bye As String = "BYE"
+    Public Shared ReadOnly Capability As String = "CAPABILITY"
+    Public Shared ReadOnly List As String = "LIST"
+    Public Shared ReadOnly Lsub As String = "LSUB"
+    Public Shared ReadOnly Status As String = "STATUS"
+    Public Shared ReadOnly Search As String = "SEARCH"
+    Public Shared ReadOnly Flags As String = "FLAGS"
+    Public Shared ReadOnly Exists As String = "EXISTS"
+    Public Shared ReadOnly Recent As String = "RECENT"
+    Public Shared ReadOnly Expunge As String = "EXPUNGE"
+    Public Shared ReadOnly Fetch As String = "FETCH"
+End Class

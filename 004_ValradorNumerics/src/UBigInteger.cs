@@ -288,6 +288,8 @@ namespace Valrador.Numerics
                 for (int i = 0; i < parsedNumber.Digits.Length; i += 8)
                     arr.Add(uint.Parse(parsedNumber.Digits.Substring(i, 8), System.Globalization.NumberStyles.AllowHexSpecifier));
 
+                // The groups were read most significant first; the words are stored least significant first.
+                arr.Reverse();
                 result = new UBigInteger(arr.ToArray());
             }
             else

@@ -66,8 +66,9 @@ Public Class ShellClipboardFormats
    Public Shared ReadOnly DragContext As String = "DragContext"
    Public Shared ReadOnly MountedVolume As String = "MountedVolume"
    Public Shared ReadOnly PersistedDataObject As String = "PersistedDataObject"
-   Public Shared ReadOnly TarCLSID As String = "TarCLSID"
+   Public Shared ReadOnly TargetCLSID As String = "TargetCLSID"
    Public Shared ReadOnly LogicalPerformedDropEffect As String = "Logical Performed DropEffect"
    Public Shared ReadOnly AutoplayEnumeratedIDListArray As String = "Autoplay Enumerated IDList Array"
    Public Shared ReadOnly DropDescription As String = "DropDescription"
+   Public Shared ReadOnly UntrustedDragDrop As String = "UntrustedDragDrop"
 End Class

@@ -6,7 +6,7 @@ Public Class ChunkOpenEventArgs
     ''' Stays Nothing unless a handler assigns NextStream. It is the only member a handler can
     ''' change.
     ''' </summary>
-    Private pStream As IO.Stream = Nothing
+    Private pStream As System.IO.Stream = Nothing
     Private pPosition As Long
     Private pChunkSize As Long
     Private pTotalLength As Long
@@ -22,11 +22,11 @@ Public Class ChunkOpenEventArgs
         Me.pTotalLength = totallength
     End Sub
 
-    Public Property NextStream() As IO.Stream
+    Public Property NextStream() As System.IO.Stream
         Get
             Return pStream
         End Get
-        Set(ByVal value As IO.Stream)
+        Set(ByVal value As System.IO.Stream)
             pStream = value
         End Set
     End Property

@@ -98,7 +98,7 @@ Namespace Valrador.Fs
         End Property
         ''' <summary>ユーザー名 シリアル化用</summary>
         <XmlElement("UserName")> _
-        <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)> _
+        <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _
         Public Property UserName_ForSerialization() As String
             Get
                 If DontSave Then Return String.Empty
@@ -133,18 +133,18 @@ Namespace Valrador.Fs
         End Property
         ''' <summary>パスワード シリアル化用</summary>
         <XmlElement("Password")> _
-        <ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Never)> _
+        <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _
         Public Property Password_ForSerialization() As String
             Get
                 If DontSave Then Return String.Empty
                 SyncLock Me.SyncObject
-                    Return Convert.ToBase64String(Text.Encoding.Unicode.GetBytes(pPersistPassword))
+                    Return Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(pPersistPassword))
                 End SyncLock
             End Get
             Set(ByVal value As String)
                 SyncLock Me.SyncObject
                     Try
-                        Me.pPersistPassword = Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
+                        Me.pPersistPassword = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
                     Catch ex As Exception
                         Me.pPersistPassword = String.Empty
                     End Try
@@ -179,7 +179,7 @@ Namespace Valrador.Fs
             End Set
         End Property
         <XmlElement("ProxyUri")> _
-        <ComponentModel.Browsable(False)> _
+        <System.ComponentModel.Browsable(False)> _
         Public Property ProxyUri_ForSerialization() As String
             Get
                 If pProxyUri Is Nothing Then Return String.Empty
@@ -206,7 +206,7 @@ Namespace Valrador.Fs
             End Set
         End Property
         <XmlElement("ProxyByPassList")> _
-        <ComponentModel.Browsable(False)> _
+        <System.ComponentModel.Browsable(False)> _
         Public Property ProxyByPassList_ForSerialization() As String
             Get
                 Return String.Join(",", pProxyByPassList)
@@ -249,15 +249,15 @@ Namespace Valrador.Fs
             End Set
         End Property
         <XmlElement("ProxyPassword")> _
-        <ComponentModel.Browsable(False)> _
+        <System.ComponentModel.Browsable(False)> _
         Public Property ProxyPassword_ForSerialization() As String
             Get
                 If DontSave Then Return String.Empty
-                Return Convert.ToBase64String(Text.Encoding.Unicode.GetBytes(pProxyPassword))
+                Return Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(pProxyPassword))
             End Get
             Set(ByVal value As String)
                 Try
-                    pProxyPassword = Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
+                    pProxyPassword = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
                 Catch ex As Exception
                     pProxyPassword = String.Empty
                 End Try
@@ -289,11 +289,11 @@ Namespace Valrador.Fs
         <XmlElement("EncryptionKey")> _
         Public Property EncryptionKey_ForSerialization() As String
             Get
-                Return Convert.ToBase64String(Text.Encoding.Unicode.GetBytes(pEncryptionKey))
+                Return Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(pEncryptionKey))
             End Get
             Set(ByVal value As String)
                 Try
-                    pEncryptionKey = Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
+                    pEncryptionKey = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(value))
                 Catch ex As Exception
                     pEncryptionKey = String.Empty
                 End Try

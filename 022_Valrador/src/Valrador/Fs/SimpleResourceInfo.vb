@@ -21,8 +21,8 @@ Public Class SimpleResourceInfo
     ''' invalid or inaccessible paths.
     ''' </summary>
     Public Shared Function CreateLocal(ByVal path As String) As SimpleResourceInfo
-        If IO.File.Exists(path) Then
-            Dim fi As New IO.FileInfo(path)
+        If System.IO.File.Exists(path) Then
+            Dim fi As New System.IO.FileInfo(path)
             Dim sri As New SimpleResourceInfo
             With sri
                 ' Name keeps the whole path as passed, not only the final name.
@@ -32,8 +32,8 @@ Public Class SimpleResourceInfo
                 .IsCollection = False
             End With
             Return sri
-        ElseIf IO.Directory.Exists(path) Then
-            Dim di As New IO.DirectoryInfo(path)
+        ElseIf System.IO.Directory.Exists(path) Then
+            Dim di As New System.IO.DirectoryInfo(path)
             Dim sri As New SimpleResourceInfo
             With sri
                 .Name = path

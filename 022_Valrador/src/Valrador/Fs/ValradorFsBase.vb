@@ -19,19 +19,19 @@ Namespace Valrador.Fs
         Public LastModifiedTime As Date
         Public CreationTime As Date
         Public LastAccessTime As Date
-        Public Attributes As IO.FileAttributes
+        Public Attributes As System.IO.FileAttributes
 
         Public Sub New()
             ' -1 in Attributes and MinValue in the dates mean "not set". NeedUpdate reads these
             ' values.
-            Me.New(Date.MinValue, Date.MinValue, Date.MinValue, CType(-1, IO.FileAttributes))
+            Me.New(Date.MinValue, Date.MinValue, Date.MinValue, CType(-1, System.IO.FileAttributes))
         End Sub
 
-        Public Sub New(ByVal attr As IO.FileAttributes)
+        Public Sub New(ByVal attr As System.IO.FileAttributes)
             Me.New(Date.MinValue, Date.MinValue, Date.MinValue, attr)
         End Sub
 
-        Public Sub New(ByVal lmt As Date, ByVal crt As Date, ByVal lat As Date, ByVal attr As IO.FileAttributes)
+        Public Sub New(ByVal lmt As Date, ByVal crt As Date, ByVal lat As Date, ByVal attr As System.IO.FileAttributes)
             LastModifiedTime = lmt
             CreationTime = crt
             LastAccessTime = lat

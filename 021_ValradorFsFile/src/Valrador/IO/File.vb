@@ -371,7 +371,7 @@ Public NotInheritable Class FileSystem
         Dim w As New WIN32_FIND_DATA
         w = Nothing
         path = CombinePath(path, "\?*")
-        Using handle As SafeFileHandle = FindFirstFile(NormalizePath(path), w)
+        Using handle As Global.Valrador.Fs.IO.SafeFindHandle = FindFirstFile(NormalizePath(path), w)
             If handle.IsInvalid Then
                 RaiseError(path)
             End If
@@ -390,7 +390,7 @@ Public NotInheritable Class FileSystem
                     RaiseError(path, code)
                 End If
             Finally
-                FindClose(handle)
+                handle.Close()
             End Try
         End Using
         Return lst.ToArray

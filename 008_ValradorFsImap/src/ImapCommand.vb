@@ -26,7 +26,7 @@ Public Class ImapCommand
 
         Dim sp() As String = lineText.Split(New Char() {" "c}, 3)
         If sp.Length < 2 Then
-            Throw New SimpleWebException("", Net.WebExceptionStatus.ProtocolError)
+            Throw New SimpleWebException("", System.Net.WebExceptionStatus.ProtocolError)
         End If
 
         Me.Tag = sp(0)

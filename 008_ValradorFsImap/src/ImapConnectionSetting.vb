@@ -18,7 +18,7 @@ Public Class ImapConnectionSetting
     ''' On a non-matching scheme, c is left unchanged.
     ''' </summary>
     Public Shared Function TryCreate(ByVal target As System.Uri, ByRef c As ConnectionSettingBase) As Boolean
-        If target.Scheme = ImapUriParser.Scheme Then
+        If target.Scheme = ImapUriParser.Scheme OrElse ImapUriParser.IsImaps(target) Then
             c = New ImapConnectionSetting
             c.TargetUri = target
             Return True
@@ -73,7 +73,7 @@ Public Class ImapConnectionSetting
                 Me.SetUserPass(a.UserName, a.Password)
                 ' An unticked box leaves PersistState as it was.
                 If a.Remember Then
-                    Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.PersistWithPassword
+                    Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.NeedPersist
                 End If
                 Return True
             End If

@@ -54,7 +54,7 @@ Public Class ImapConnectionSettingForm
         SplitSizeComboBox.Text = c.SplitSizeMB.ToString
         FolderDeleteCheckBox.Checked = c.UseFolderDelete
 
-        If c.Proxy = ProxyType.SpecificProxy Then
+        If c.Proxy = ProxyType.Specify Then
             SpecifyProxyRadio.Checked = True
             ' A SpecificProxy setting is expected to carry a non-null ProxyUri.
             ProxyURITextBox.Text = c.ProxyUri.ToString
@@ -274,7 +274,7 @@ Public Class ImapConnectionSettingForm
         If DefaultProxyRadio.Checked = True Then
             ret.Proxy = ProxyType.Default
         ElseIf SpecifyProxyRadio.Checked = True Then
-            ret.Proxy = ProxyType.SpecificProxy
+            ret.Proxy = ProxyType.Specify
             ret.ProxyUri = proxyUri
             ret.ProxyByPassList = byPassList
             ret.ProxyByPassLocal = ProxyBypassLocalCheckBox.Checked

@@ -92,9 +92,9 @@ Public Class ImapConnectionTestForm
                 If Valrador.Fs.Imap.ImapUriParser.IsImaps(testUri) Then
                     ' Each box is ticked when its error flag is absent from the last certificate
                     ' result.
-                    Me.CertChainCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = 0
-                    Me.CertNameCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) = 0
-                    Me.CertAvailCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable) = 0
+                    Me.CertChainCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = 0
+                    Me.CertNameCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) = 0
+                    Me.CertAvailCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable) = 0
                 End If
 
                 Me.CapabilityCheck.Checked = client.LastCapabilityResponse IsNot Nothing

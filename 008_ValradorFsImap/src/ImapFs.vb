@@ -37,7 +37,7 @@ Public Class ImapFs
 
     Public Overrides ReadOnly Property Ability() As Valrador.Fs.FsAbility
         Get
-            Return FsAbility.CanCreateCollection Or FsAbility.CanRead Or FsAbility.CanWrite
+            Return FsAbility.Listing Or FsAbility.Read
         End Get
     End Property
 
@@ -50,7 +50,7 @@ Public Class ImapFs
             Try
                 c.Close()
             Catch ex As SocketException
-                Throw New SimpleWebException("Timeout", DirectCast(ex, Exception), WebExceptionStatus.Timeout)
+                Throw New SimpleWebException("Timeout", DirectCast(ex, Exception), WebExceptionStatus.Timeout, Nothing)
             End Try
             Throw New SimpleWebException("Timeout", WebExceptionStatus.Timeout)
         End If

@@ -52,7 +52,7 @@ Inherits Decoder
                     charcount += 1
                     lmode = 0
                 Else
-                    lbase64string.Append(Convert.ToChar(b))
+                    lbase64string.Append(System.Convert.ToChar(b))
                     lmode = 2
                 End If
             Else
@@ -63,11 +63,11 @@ Inherits Decoder
                     Dim base64 As String = lbase64string.Replace(",", "/").ToString
                     lbase64string = New StringBuilder
 
-                    Dim base64tobytes() As Byte = Convert.FromBase64String(base64)
+                    Dim base64tobytes() As Byte = System.Convert.FromBase64String(base64)
                     charcount += Encoding.BigEndianUnicode.GetCharCount(base64tobytes, 0, base64tobytes.Length)
                     lmode = 0
                 Else
-                    lbase64string.Append(Convert.ToChar(b))
+                    lbase64string.Append(System.Convert.ToChar(b))
                 End If
             End If
         Next
@@ -88,7 +88,7 @@ Inherits Decoder
             If Me._mode = 0 Then
                 'OK NO base64
                 If (b <> AscW("&")) AndAlso (b >= AscW(" ")) AndAlso (b <= AscW("~")) Then
-                    chars(charIndex + charcount) = Convert.ToChar(b)
+                    chars(charIndex + charcount) = System.Convert.ToChar(b)
                     charcount += 1
                 ElseIf b = AscW("&") Then
                     'OK MODE BASE64
@@ -112,7 +112,7 @@ Inherits Decoder
                     charcount += 1
                     Me._mode = 0
                 Else
-                    Me._base64string.Append(Convert.ToChar(b))
+                    Me._base64string.Append(System.Convert.ToChar(b))
                     Me._mode = 2
                 End If
             Else
@@ -124,11 +124,11 @@ Inherits Decoder
                     Dim s As String = Me._base64string.Replace(",", "/").ToString
                     Me._base64string = New StringBuilder
 
-                    Dim t() As Byte = Convert.FromBase64String(s)
+                    Dim t() As Byte = System.Convert.FromBase64String(s)
                     charcount += Encoding.BigEndianUnicode.GetChars(t, 0, t.Length, chars, charIndex + charcount)
                     Me._mode = 0
                 Else
-                    Me._base64string.Append(Convert.ToChar(b))
+                    Me._base64string.Append(System.Convert.ToChar(b))
                 End If
             End If
         Next

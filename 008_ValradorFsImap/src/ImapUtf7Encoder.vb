@@ -26,7 +26,7 @@ Inherits Encoder
 
         For i As Integer = 0 To count - 1
             UniChars = chars(i + index)
-            CharInt32 = Convert.ToInt32(UniChars)
+            CharInt32 = System.Convert.ToInt32(UniChars)
 
             If lmode = 0 Then
                 'OK NO base64
@@ -46,7 +46,7 @@ Inherits Encoder
                 If (CharInt32 <> AscW("&")) AndAlso (CharInt32 >= AscW(" ")) AndAlso (CharInt32 <= AscW("~")) Then
                     Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(lbase64string.ToString)
                     lbase64string = New StringBuilder
-                    Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                    Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                     Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                     Dim ts As String = tempstrbase64.Replace("/", ",")
                     base64tobytes = Encoding.ASCII.GetBytes(ts)
@@ -60,7 +60,7 @@ Inherits Encoder
                     'OK NO BASE64
                     Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(lbase64string.ToString)
                     lbase64string = New StringBuilder
-                    Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                    Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                     Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                     Dim ts As String = tempstrbase64.Replace("/", ",")
                     base64tobytes = Encoding.ASCII.GetBytes(ts)
@@ -82,7 +82,7 @@ Inherits Encoder
             If flush Then
                 Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(lbase64string.ToString)
                 lbase64string = New StringBuilder
-                Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                 Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                 Dim ts As String = tempstrbase64.Replace("/", ",")
                 base64tobytes = Encoding.ASCII.GetBytes(ts)
@@ -104,12 +104,12 @@ Inherits Encoder
 
         For i As Integer = 0 To charCount - 1
             UniChars = chars(i + charIndex)
-            CharInt32 = Convert.ToInt32(UniChars)
+            CharInt32 = System.Convert.ToInt32(UniChars)
 
             If Me._mode = 0 Then
                 'OK NO base64
                 If (CharInt32 <> AscW("&")) AndAlso (CharInt32 >= AscW(" ")) AndAlso (CharInt32 <= AscW("~")) Then
-                    bytes(byteIndex + bytecount) = Convert.ToByte(UniChars)
+                    bytes(byteIndex + bytecount) = System.Convert.ToByte(UniChars)
                     bytecount += 1
                 ElseIf CharInt32 = AscW("&") Then
                     bytes(byteIndex + bytecount) = AscW("&")
@@ -128,7 +128,7 @@ Inherits Encoder
                 If (CharInt32 <> AscW("&")) AndAlso (CharInt32 >= AscW(" ")) AndAlso (CharInt32 <= AscW("~")) Then
                     Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(Me._base64string.ToString)
                     Me._base64string = New StringBuilder
-                    Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                    Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                     Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                     Dim ts As String = tempstrbase64.Replace("/", ",")
                     base64tobytes = Encoding.ASCII.GetBytes(ts)
@@ -137,7 +137,7 @@ Inherits Encoder
 
                     bytes(byteIndex + bytecount) = AscW("-")
                     bytecount += 1
-                    bytes(byteIndex + bytecount) = Convert.ToByte(UniChars)
+                    bytes(byteIndex + bytecount) = System.Convert.ToByte(UniChars)
                     bytecount += 1
 
                     Me._mode = 0
@@ -145,7 +145,7 @@ Inherits Encoder
                     'OK NO BASE64
                     Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(Me._base64string.ToString)
                     Me._base64string = New StringBuilder
-                    Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                    Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                     Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                     Dim ts As String = tempstrbase64.Replace("/", ",")
                     base64tobytes = Encoding.ASCII.GetBytes(ts)
@@ -171,7 +171,7 @@ Inherits Encoder
             If flush Then
                 Dim base64tobytes() As Byte = Encoding.BigEndianUnicode.GetBytes(Me._base64string.ToString)
                 Me._base64string = New StringBuilder
-                Dim strbase64 As String = Convert.ToBase64String(base64tobytes)
+                Dim strbase64 As String = System.Convert.ToBase64String(base64tobytes)
                 Dim tempstrbase64 As String = strbase64.TrimEnd("="c)
                 Dim ts As String = tempstrbase64.Replace("/", ",")
                 base64tobytes = Encoding.ASCII.GetBytes(ts)

@@ -1,0 +1,5 @@
+Public Enum ImapConnectionStateType
+    NotAuthenticated
+    Authenticated
+    Logout
+End Enum

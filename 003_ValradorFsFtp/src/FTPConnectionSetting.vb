@@ -62,11 +62,11 @@ Public Class FTPConnectionSetting
 
   Public Overrides ReadOnly Property SecureType() As Valrador.Fs.SecureType
     Get
-      ' Every scheme other than the ftps one, plain ftp included, reports NotSupportSSL.
+      ' Every scheme other than the ftps one, plain ftp included, reports None.
       If Me.TargetUri.Scheme = FtpsUriParser.Scheme Then
-        Return SecureType.ExplicitSSL
+        Return SecureType.Secure
       Else
-        Return SecureType.NotSupportSSL
+        Return SecureType.None
       End If
     End Get
   End Property
@@ -108,9 +108,9 @@ Public Class FTPConnectionSetting
       store.Close()
     End Try
 
-    If Proxy = ProxyType.SystemProxy Then
+    If Proxy = ProxyType.Default Then
       retval.Proxy = WebRequest.GetSystemWebProxy()
-    ElseIf Proxy = ProxyType.SpecifiedProxy Then
+    ElseIf Proxy = ProxyType.Specify Then
       'プロキシ設定の内容を焼き込む。
       Dim cred As System.Net.NetworkCredential
       Dim index As Integer = Me.ProxyUserName.IndexOf("\")
@@ -158,7 +158,7 @@ Public Class FTPConnectionSetting
         Me.SetUserPass(ad.UserName, ad.Password)
         ' Unchecking Remember does not reset PersistState; it keeps its earlier value.
         If ad.Remember Then
-          Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.Persist
+          Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.NeedPersist
         End If
         Return True
       End If

@@ -100,7 +100,7 @@ Public Class FtpConnectionSettingForm
                 ProxyUseDefaultCredential.Checked = setting.ProxyUseDefaultCredential
                 ProxyUsernameTextBox.Text = setting.ProxyUserName
                 ProxyPasswordTextBox.Text = setting.ProxyPassword
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 Me.NoProxyRadio.Checked = True
             ' Default and any other value both fall back to the default proxy.
             Case Else
@@ -373,7 +373,7 @@ Public Class FtpConnectionSettingForm
             setting.ProxyUserName = Me.ProxyUsernameTextBox.Text
             setting.ProxyPassword = Me.ProxyPasswordTextBox.Text
         Else
-            setting.Proxy = ProxyType.None
+            setting.Proxy = ProxyType.NoProxy
         End If
 
         ' The boxes hold seconds and the setting holds milliseconds: "30" becomes 30000. Both

@@ -163,7 +163,7 @@ Public Class FtpFs
         Public Function GetCredential(ByVal uri As System.Uri, ByVal authType As String) As NetworkCredential Implements ICredentials.GetCredential
             SyncLock syncobject
                 If Not Me.m_injected Then
-                    Dim fconnf As FieldInfo = GetType(System.Net.FtpWebRequest).GetField("m_Connection", BindingFlags.Instance Or BindingFlags.NonPublic)
+                    Dim fconnf As FieldInfo = FindField(GetType(System.Net.FtpWebRequest), BindingFlags.Instance Or BindingFlags.NonPublic, "m_Connection", "_connection")
                     Dim fconntype As Type = fconnf.FieldType
                     Dim fconntypebase As Type = fconntype.BaseType
                     Dim fencodingp As PropertyInfo = fconntypebase.GetProperty("Encoding", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -252,10 +252,10 @@ Public Class FtpFs
         ''' TypeInitializationException.
         ''' </summary>
         Shared Sub New()
-            Dim rFTPConnectionInfo As FieldInfo = GetType(FtpWebRequest).GetField("m_Connection", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Dim rFTPConnectionInfo As FieldInfo = FindField(GetType(FtpWebRequest), BindingFlags.Instance Or BindingFlags.NonPublic, "m_Connection", "_connection")
             Dim rFTPConnection As Type = rFTPConnectionInfo.FieldType.BaseType
-            r_IndexInfo = rFTPConnection.GetField("m_Index", BindingFlags.Instance Or BindingFlags.NonPublic)
-            r_CommandsInfo = rFTPConnection.GetField("m_Commands", BindingFlags.Instance Or BindingFlags.NonPublic)
+            r_IndexInfo = FindField(rFTPConnection, BindingFlags.Instance Or BindingFlags.NonPublic, "m_Index", "_index")
+            r_CommandsInfo = FindField(rFTPConnection, BindingFlags.Instance Or BindingFlags.NonPublic, "m_Commands", "_commands")
 
             r_EntryType = r_CommandsInfo.FieldType.GetElementType()
             r_CommandInfo = r_EntryType.GetField("Command", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -346,7 +346,7 @@ Public Class FtpFs
                                 bufcommands.Add(r_EntryConstInfo.Invoke(New Object() _
                                                                                            { _
                                                                                                commandstr, _
-                                                                                               flags _
+                                                                                               CInt(flags) _
                                                                                            }))
                             End If
                         Next
@@ -746,7 +746,7 @@ Public Class FtpFs
         Dim rFTPWebRequestType As Type = GetType(FtpWebRequest)
         Dim rMethodInfoProperty As PropertyInfo = rFTPWebRequestType.GetProperty("MethodInfo", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim rMethodInfoType As Type = rMethodInfoProperty.PropertyType
-        Dim rKnownMethodInfoField As FieldInfo = rMethodInfoType.GetField("KnownMethodInfo", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim rKnownMethodInfoField As FieldInfo = FindField(rMethodInfoType, BindingFlags.Static Or BindingFlags.NonPublic, "KnownMethodInfo", "s_knownMethodInfo")
         Dim rMethodField As FieldInfo = rMethodInfoType.GetField("Method", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim rOperationField As FieldInfo = rMethodInfoType.GetField("Operation", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim rFlagsField As FieldInfo = rMethodInfoType.GetField("Flags", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -794,6 +794,18 @@ Public Class FtpFs
         rKnownMethodInfoField.SetValue(Nothing, rNewKnownMethodsArray)
     End Sub
 
+    ''' <summary>
+    ''' Returns the first of the named fields that the running framework has: the .NET
+    ''' Framework's private name first, then Mono's.
+    ''' </summary>
+    Private Shared Function FindField(ByVal t As Type, ByVal flags As BindingFlags, ByVal ParamArray names As String()) As FieldInfo
+        For Each name As String In names
+            Dim f As FieldInfo = t.GetField(name, flags)
+            If f IsNot Nothing Then Return f
+        Next
+        Return Nothing
+    End Function
+
 #Region "FtpFs"
     Public Sub New(ByVal setting As FTPConnectionSetting)
         MyBase.New(setting)
@@ -827,7 +839,7 @@ Public Class FtpFs
 
     ''' <summary>
     ''' Secure only when the last request was ftps. A recorded certificate policy error
-    ''' downgrades it to SecureCertError.
+    ''' downgrades it to Warning.
     ''' </summary>
     Public Overrides ReadOnly Property LastSecureType() As SecureType
         Get
@@ -837,10 +849,10 @@ Public Class FtpFs
                 If Me.ConnectionSetting.LastCertError = SslPolicyErrors.None Then
                     Return SecureType.Secure
                 Else
-                    Return SecureType.SecureCertError
+                    Return SecureType.Warning
                 End If
             End If
-            Return SecureType.Plain
+            Return SecureType.None
         End Get
     End Property
 
@@ -1003,20 +1015,20 @@ Public Class FtpFs
                     ' plain connection or when a field lookup returns Nothing.
                     If fortest Then
                         Dim secureType As String = ""
-                        Dim frf As FieldInfo = GetType(FtpWebRequest).GetField("m_Connection", BindingFlags.Instance Or BindingFlags.NonPublic)
+                        Dim frf As FieldInfo = FindField(GetType(FtpWebRequest), BindingFlags.Instance Or BindingFlags.NonPublic, "m_Connection", "_connection")
                         If frf IsNot Nothing Then
                             Dim frv As Object = frf.GetValue(request)
                             If frv Is Nothing Then Throw New Exception("m_Connection")
 
                             If frv.GetType() Is Nothing Then Throw New Exception("m_Connection 1")
                             If frv.GetType().BaseType Is Nothing Then Throw New Exception("m_Connection 2")
-                            Dim nsf As FieldInfo = frv.GetType().BaseType.BaseType.GetField("m_NetworkStream", BindingFlags.Instance Or BindingFlags.NonPublic)
+                            Dim nsf As FieldInfo = FindField(frv.GetType().BaseType.BaseType, BindingFlags.Instance Or BindingFlags.NonPublic, "m_NetworkStream", "_networkStream")
                             If nsf IsNot Nothing Then
                                 Dim nsv As Object = nsf.GetValue(frv)
-                                Dim wsf As FieldInfo = nsv.GetType().GetField("m_Worker", BindingFlags.Instance Or BindingFlags.NonPublic)
+                                Dim wsf As FieldInfo = FindField(nsv.GetType(), BindingFlags.Instance Or BindingFlags.NonPublic, "m_Worker", "_sslStream")
                                 If wsf IsNot Nothing Then
                                     Dim wsv As Object = wsf.GetValue(nsv)
-                                    Dim spep As PropertyInfo = wsv.GetType().GetProperty("SslProtocol", BindingFlags.Instance Or BindingFlags.NonPublic)
+                                    Dim spep As PropertyInfo = wsv.GetType().GetProperty("SslProtocol", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
                                     If spep IsNot Nothing Then
                                         Dim spev As Object = spep.GetValue(wsv, Nothing)
                                         secureType = spev.ToString().ToUpperInvariant()
@@ -1796,7 +1808,7 @@ nextContinue:
             If Not Date.TryParse(line.Substring(startindex, scaningindex - startindex), cWriteTime) Then Return False
             ' Builds year/month/day and a 24-hour time from the parsed clock time. For
             ' example, "11-13-18" and "12:46PM" give "18/11/13 12:46:00".
-            If Not Date.TryParse(cDateFields(2) & "/" & cDateFields(0) & "/" & cDateFields(1) & " " & cWriteTime.ToString("HH:mm:ss"), cLastWriteTime) Then Return False
+            If Not Date.TryParseExact(cDateFields(2) & "/" & cDateFields(0) & "/" & cDateFields(1) & " " & cWriteTime.ToString("HH:mm:ss"), "yy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, cLastWriteTime) Then Return False
 
             'Size or <DIR>
             While True

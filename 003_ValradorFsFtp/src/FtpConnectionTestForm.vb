@@ -75,12 +75,12 @@ Public Class FtpConnectionTestForm
                 Me.CertAvailCheckBox.Enabled = False
             End If
 
-            Dim ipad As Net.IPAddress = Nothing
-            If Net.IPAddress.TryParse(testUri.Host, ipad) = True Then
+            Dim ipad As System.Net.IPAddress = Nothing
+            If System.Net.IPAddress.TryParse(testUri.Host, ipad) = True Then
                 Me.ResolveDNSCheck.CheckState = CheckState.Indeterminate
             Else
                 Try
-                    Net.Dns.GetHostEntry(testUri.Host)
+                    System.Net.Dns.GetHostEntry(testUri.Host)
                 Catch ex As Exception
                     Me.DetailTextBox.Text = ex.Message
                     Exit Sub
@@ -92,10 +92,10 @@ Public Class FtpConnectionTestForm
             client = Me.Setting.InnerGetClient()
             client.GroupName = GroupName
 
-            Dim previousIgnores As Net.Security.SslPolicyErrors = Me.Setting.CertErrorIgnores
-            Me.Setting.CertErrorIgnores = Net.Security.SslPolicyErrors.RemoteCertificateChainErrors _
-                Or Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch _
-                Or Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable
+            Dim previousIgnores As System.Net.Security.SslPolicyErrors = Me.Setting.CertErrorIgnores
+            Me.Setting.CertErrorIgnores = System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors _
+                Or System.Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch _
+                Or System.Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable
 
 
             Try
@@ -105,9 +105,9 @@ Public Class FtpConnectionTestForm
                 Me.Setting.CertErrorIgnores = previousIgnores
 
                 If testUri.Scheme = FtpsUriParser.Scheme Then
-                    Me.CertChainCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = 0
-                    Me.CertNameCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) = 0
-                    Me.CertAvailCheckBox.Checked = (Me.Setting.LastCertError And Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable) = 0
+                    Me.CertChainCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = 0
+                    Me.CertNameCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) = 0
+                    Me.CertAvailCheckBox.Checked = (Me.Setting.LastCertError And System.Net.Security.SslPolicyErrors.RemoteCertificateNotAvailable) = 0
                 End If
 
                 Me.ModeZCheck.Checked = client.ModeZEnabled

@@ -54,7 +54,7 @@ Namespace Valrador.Fs
         Inherits Exception
         Public ReadOnly CanRetry As Boolean
         Public Sub New(ByVal innerexception As Exception)
-            Me.New(innerexception, False)
+            Me.New(innerexception, True)
         End Sub
         Public Sub New(ByVal innerexception As Exception, ByVal canretry As Boolean)
             Me.New("Unauthorized.", innerexception, canretry)

@@ -13,7 +13,7 @@ case "${1:-start}" in
   start)
     [ -f "$pidfile" ] && kill -0 "$(cat "$pidfile")" 2>/dev/null && exit 0
     exe="$here/StandIns/bin/Debug/StandIns.exe"
-    [ -f "$exe" ] || dotnet build "$here/StandIns/StandIns.vbproj" >/dev/null
+    [ -n "${CI:-}" ] && [ -f "$exe" ] || dotnet build "$here/StandIns/StandIns.vbproj" >/dev/null
     mkdir -p "$data"
     nohup mono "$exe" "$port" "$data" >"$data.log" 2>&1 &
     echo $! >"$pidfile"

@@ -1464,7 +1464,7 @@ BadGateway:
         Return
     End Sub
 
-    Private Function SendResponse(ByVal con As MyHttpServerConnection, ByVal res As MyHttpServerResponse) As IO.Stream
+    Private Function SendResponse(ByVal con As MyHttpServerConnection, ByVal res As MyHttpServerResponse) As System.IO.Stream
         res.Headers.Add("Server", Me.ServerName)
         OnLogMessage("(" & res.StatusCode & " " & res.StatusDescription)
         For i As Integer = 0 To res.Headers.Count - 1

@@ -47,9 +47,9 @@ Public Class SwiftConnectionSetting
         Get
             ' Only https counts as SSL. Every other scheme reports Insecure.
             If TargetUri.Scheme = Uri.UriSchemeHttps Then
-                Return Fs.SecureType.SSL
+                Return Fs.SecureType.Secure
             Else
-                Return Fs.SecureType.Insecure
+                Return Fs.SecureType.None
             End If
         End Get
     End Property
@@ -65,9 +65,9 @@ Public Class SwiftConnectionSetting
         kc.SegmentSize = SegmentSize
         kc.DeleteSegmentsInSlo = DeleteSegments
 
-        If Proxy = ProxyType.System Then
-            kc.Proxy = Net.WebRequest.GetSystemWebProxy()
-        ElseIf Proxy = ProxyType.Custom Then
+        If Proxy = ProxyType.Default Then
+            kc.Proxy = System.Net.WebRequest.GetSystemWebProxy()
+        ElseIf Proxy = ProxyType.Specify Then
             Dim idx As Integer = ProxyUserName.IndexOf("\")
             Dim cred As ICredentials
             If idx >= 0 Then
@@ -107,7 +107,7 @@ Public Class SwiftConnectionSetting
             If F.ShowDialog(mainform) = Windows.Forms.DialogResult.OK Then
                 SetUserPass(F.UserName, F.Password)
                 If F.Remember Then
-                    PersistState = PersistStateType.Explicit
+                    PersistState = PersistStateType.NeedPersist
                 End If
                 Dim client As SwiftFs = InnerGetClient()
                 client.GroupName = "Auth"

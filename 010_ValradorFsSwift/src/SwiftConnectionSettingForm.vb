@@ -79,7 +79,7 @@ Public Class SwiftConnectionSettingForm
 
 
             Select Case .Proxy
-                Case ProxyType.Specific
+                Case ProxyType.Specify
                     SpecifyProxyRadio.Checked = True
                     ' When Proxy is Specific, ProxyUri must be non-null.
                     ProxyURITextBox.Text = .ProxyUri.ToString()
@@ -88,7 +88,7 @@ Public Class SwiftConnectionSettingForm
                     ProxyUseDefaultCredential.Checked = .ProxyUseDefaultCredential
                     ProxyUsernameTextBox.Text = .ProxyUserName
                     ProxyPasswordTextBox.Text = .ProxyPassword
-                Case ProxyType.None
+                Case ProxyType.NoProxy
                     NoProxyRadio.Checked = True
                 Case Else
                     DefaultProxyRadio.Checked = True
@@ -323,9 +323,9 @@ Public Class SwiftConnectionSettingForm
 
             ' This WebProxy only validates input. The setting stores the individual fields, not
             ' this object.
-            Dim proxy As Net.WebProxy
+            Dim proxy As System.Net.WebProxy
             Try
-                proxy = New Net.WebProxy(proxyUri)
+                proxy = New System.Net.WebProxy(proxyUri)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 ProxyURITextBox.Focus()
@@ -346,7 +346,7 @@ Public Class SwiftConnectionSettingForm
             If ProxyUseDefaultCredential.Checked Then
                 Try
                     l = ProxyUsernameTextBox.Text.IndexOf("\")
-                    Dim cred As Net.NetworkCredential
+                    Dim cred As System.Net.NetworkCredential
                     If l >= 0 Then
                         cred = New System.Net.NetworkCredential( _
                             ProxyUsernameTextBox.Text.Substring(l + 1), _
@@ -369,7 +369,7 @@ Public Class SwiftConnectionSettingForm
         If DefaultProxyRadio.Checked Then
             setting.Proxy = ProxyType.Default
         ElseIf SpecifyProxyRadio.Checked Then
-            setting.Proxy = ProxyType.Specific
+            setting.Proxy = ProxyType.Specify
             setting.ProxyUri = proxyUri
             setting.ProxyByPassList = proxyByPassList
             setting.ProxyByPassLocal = ProxyBypassLocalCheckBox.Checked
@@ -377,7 +377,7 @@ Public Class SwiftConnectionSettingForm
             setting.ProxyUserName = ProxyUsernameTextBox.Text
             setting.ProxyPassword = ProxyPasswordTextBox.Text
         Else
-            setting.Proxy = ProxyType.None
+            setting.Proxy = ProxyType.NoProxy
         End If
 
         ' Seconds to milliseconds. For example, 30 becomes 30000. The text was already checked

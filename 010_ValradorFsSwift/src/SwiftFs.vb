@@ -57,16 +57,14 @@ Public Class SwiftFs
 
   Public Overrides ReadOnly Property Ability As FsAbility
     Get
-      Return FsAbility.CanMove _
-           Or FsAbility.CanCreateCollection _
-           Or FsAbility.CanSetInfo _
-           Or FsAbility.CanDelete _
-           Or FsAbility.CanList _
-           Or FsAbility.CanRead _
-           Or FsAbility.CanReadRange _
-           Or FsAbility.CanWrite _
-           Or FsAbility.FileRangeWrite _
-           Or FsAbility.DynamicTimeout
+      Return FsAbility.Move Or FsAbility.Rename _
+           Or FsAbility.CreateCollection _
+           Or FsAbility.Delete _
+           Or FsAbility.Listing _
+           Or FsAbility.Read _
+           Or FsAbility.PartialRead _
+           Or FsAbility.Write _
+           Or FsAbility.PartialWrite
     End Get
   End Property
 
@@ -476,8 +474,8 @@ Public Class SwiftFs
         End If
         fi.IsCollection = False
         fi.Id = New ResourceId(New Uri(SwiftFs.Scheme + ":/" + container + EscapeLocalName(name)), tag, hash, Me)
-        fi.CanMove = False
-        fi.CanRename = False
+        fi.CanMove = True
+        fi.CanRename = True
         fi.CanSetInfo = False
         fi.CanCopy = True
         fi.CanDelete = True
@@ -564,6 +562,8 @@ Public Class SwiftFs
         fi.IsCollection = False
         fi.Id = New ResourceId(UriUtil.RemoveLastSlash(New Uri(SwiftFs.Scheme + ":" + EscapeLocalPath(targeturi))), tag, hash, Me)
         fi.CanCopy = True
+        fi.CanMove = True
+        fi.CanRename = True
         fi.CanDelete = True
       End If
     End If
@@ -737,9 +737,19 @@ Public Class SwiftFs
     Throw New InvalidOperationException
   End Function
 
+  Public Overrides Function Move(id As ResourceId, newparentid As ResourceId, newname As String, overwrite As Boolean) As ReturnedInfo
+    Dim ret As ReturnedInfo = Me.Copy(id, newparentid, newname, overwrite)
+    Me.Delete(id)
+    Return ret
+  End Function
+
 #End Region
 
 #Region "Set Info"
+
+  Public Overrides Function SetResourceInfo(info As ResourceInfo, original As ResourceInfo) As ReturnedInfo
+    Throw New NotSupportedException
+  End Function
 
   Public Overrides Function SetProperties(id As ResourceId, prop As ResourceProperties) As ReturnedInfo
     Throw New NotSupportedException
@@ -749,7 +759,7 @@ Public Class SwiftFs
 
 #Region "Read"
 
-  Public Overrides Function OpenRead(id As ResourceId, ByRef start As Long, ByRef length As Long) As IO.Stream
+  Public Overrides Function OpenRead(id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
     If start < 0 AndAlso length < 0 Then Throw New ArgumentOutOfRangeException("start")
     If length = 0 Then Throw New ArgumentOutOfRangeException("length")
     Dim wwww As ExtWebHeaderCollection
@@ -877,7 +887,7 @@ Public Class SwiftFs
 
 #Region "Write"
 
-  Public Overrides Function OpenWrite(parentid As ResourceId, name As String, length As Long, prop As ResourceProperties) As IO.Stream
+  Public Overrides Function OpenWrite(parentid As ResourceId, name As String, length As Long, prop As ResourceProperties) As System.IO.Stream
     If Me.LargeObjectType = LargeObjectType.None OrElse (length >= 0 AndAlso length <= Me.SegmentSize) Then
       Return InnerOpenWrite(UriUtil.CombineName(parentid.Uri, name), Nothing, length)
     ElseIf Me.LargeObjectType = LargeObjectType.DLO OrElse Me.LargeObjectType = LargeObjectType.SLO Then
@@ -887,7 +897,7 @@ Public Class SwiftFs
     End If
   End Function
 
-  Public Overrides Function OpenWriteOver(id As ResourceId, length As Long) As IO.Stream
+  Public Overrides Function OpenWriteOver(id As ResourceId, length As Long) As System.IO.Stream
     If Me.LargeObjectType = LargeObjectType.None OrElse (length >= 0 AndAlso length <= Me.SegmentSize) Then
       Return InnerOpenWrite(id.Uri, Nothing, length)
     ElseIf Me.LargeObjectType = LargeObjectType.DLO OrElse Me.LargeObjectType = LargeObjectType.SLO Then
@@ -895,6 +905,12 @@ Public Class SwiftFs
     Else
       Throw New NotSupportedException("Invalid Large Object Type")
     End If
+  End Function
+
+  Public Overrides Function OpenWriteResume(id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
+    If length >= 0 Then length += start
+    start = 0
+    Return OpenWriteOver(id, length)
   End Function
 
   Private Function InnerOpenWrite(target As Uri, contentrange As String, length As Long) As Stream
@@ -1067,7 +1083,7 @@ Public Class SwiftFs
     Throw New InvalidOperationException
   End Function
 
-  Public Overrides Function CloseWrite(st As IO.Stream) As ReturnedInfo
+  Public Overrides Function CloseWrite(st As System.IO.Stream) As ReturnedInfo
     st.Close()
     Dim cw As CombinedWriteStream = TryCast(st, CombinedWriteStream)
     If cw IsNot Nothing Then
@@ -1120,6 +1136,18 @@ Public Class SwiftFs
         Throw New HashMismatchException
       End If
     End If
+  End Sub
+
+#End Region
+
+#Region "Lock"
+
+  Public Overrides Function GetLock(id As ResourceId, owner As String, timeoutseconds As Integer, scope As LockScope) As String
+    Throw New NotImplementedException()
+  End Function
+
+  Public Overrides Sub ReleaseLock(id As ResourceId, locktoken As String)
+    Throw New NotImplementedException()
   End Sub
 
 #End Region
@@ -1253,7 +1281,7 @@ Public Class SwiftFs
                   Throw New InvalidServerResponseException("invalid content encoding")
                 End If
               End If
-              Using srdr As New IO.StreamReader(rstr2)
+              Using srdr As New System.IO.StreamReader(rstr2)
                 rbody = srdr.ReadToEnd
               End Using
             End Using
@@ -1294,7 +1322,7 @@ Public Class SwiftFs
   Private Shared Function GetResponseBodyInBytes(res As HttpWebResponse) As Byte()
     Dim lis As List(Of Byte()) = New List(Of Byte())
     Dim buflen As Integer = 0
-    Dim rstr As IO.Stream = res.GetResponseStream
+    Dim rstr As System.IO.Stream = res.GetResponseStream
     Try
 
       If res.Headers.Item(HttpResponseHeader.ContentEncoding) IsNot Nothing Then
@@ -1379,7 +1407,7 @@ Public Class SwiftFs
                   Throw New InvalidServerResponseException("invalid content encoding")
                 End If
               End If
-              Using srdr As New IO.StreamReader(rstr2)
+              Using srdr As New System.IO.StreamReader(rstr2)
                 rbody = srdr.ReadToEnd
               End Using
             End Using
@@ -1513,7 +1541,7 @@ Public Class SwiftFs
       Throw New NotSupportedException
     End Sub
 
-    Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long
+    Public Overrides Function Seek(offset As Long, origin As System.IO.SeekOrigin) As Long
       Throw New NotSupportedException
     End Function
 

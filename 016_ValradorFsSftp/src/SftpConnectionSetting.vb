@@ -47,7 +47,7 @@ Public Class SftpConnectionSetting
 
     Public Overrides ReadOnly Property SecureType() As SecureType
         Get
-            Return Valrador.SecureType.Ssh
+            Return Valrador.Fs.SecureType.Secure
         End Get
     End Property
 
@@ -66,9 +66,9 @@ Public Class SftpConnectionSetting
         client.Ciphers = Me.Ciphers
         client.Macs = Me.Macs
         'proxy
-        If Me.Proxy = ProxyType.UseSystemDefault Then
+        If Me.Proxy = ProxyType.Default Then
             client.Proxy = WebRequest.GetSystemWebProxy()
-        ElseIf Me.Proxy = ProxyType.Specific Then
+        ElseIf Me.Proxy = ProxyType.Specify Then
             Dim userName As String = Me.ProxyUserName
             Dim domain As String = ""
             ' Splits at the first backslash: "corp\ops\x" gives domain "corp" and user "ops\x";
@@ -78,7 +78,7 @@ Public Class SftpConnectionSetting
                 domain = userName.Substring(0, d_index)
                 userName = userName.Substring(d_index + 1)
             End If
-            Dim c As New Net.NetworkCredential(userName, Me.ProxyPassword, domain)
+            Dim c As New System.Net.NetworkCredential(userName, Me.ProxyPassword, domain)
 
             client.Proxy = New WebProxy(Me.ProxyUri, Me.ProxyByPassLocal, Me.ProxyByPassList, c)
         Else
@@ -99,7 +99,7 @@ Public Class SftpConnectionSetting
             c.UserName = Me.UserName
             c.Password = Me.Password
             ' With the checkbox hidden, Remember is preset to True, so accepting the dialog sets
-            ' PersistState to Persist.
+            ' PersistState to NeedPersist.
             If PersistSelectable AndAlso Not Me.DontSave Then
                 c.ShowRememberCheckBox = True
                 c.Remember = False
@@ -111,13 +111,18 @@ Public Class SftpConnectionSetting
             If c.ShowDialog(mainform) = Windows.Forms.DialogResult.OK Then
                 Me.SetUserPass(c.UserName, c.Password)
                 If c.Remember Then
-                    Me.PersistState = ConnectionSettingBase.PersistStateType.Persist
+                    Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
                 End If
                 Return True
             End If
         End Using
         Return False
     End Function
+
+    Friend Sub SetHostKey(ByVal key As String)
+        Me.HostKey = key
+        Me.PersistState = PersistStateType.NeedPersist
+    End Sub
 
     Private Sub Chmod(ByVal sender As Object, ByVal e As ResourceInfoEventArgs)
         Dim inis As ResourceInfo() = e.ResourceInfos

@@ -126,7 +126,7 @@ Public Class SftpConnectionSettingForm
         suppotedItems.Clear()
 
         Select Case cn.Proxy
-            Case ProxyType.Setting
+            Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = cn.ProxyUri.ToString()
                 Me.ProxyBypassListTextBox.Text = String.Join("; ", cn.ProxyByPassList)
@@ -135,7 +135,7 @@ Public Class SftpConnectionSettingForm
                 Me.ProxyUsernameTextBox.Text = cn.ProxyUserName
                 Me.ProxyPasswordTextBox.Text = cn.ProxyPassword
 
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 Me.NoProxyRadio.Checked = True
 
             Case Else '.Default
@@ -382,7 +382,7 @@ Public Class SftpConnectionSettingForm
             cn.Proxy = ProxyType.Default
 
         ElseIf Me.SpecifyProxyRadio.Checked Then
-            cn.Proxy = ProxyType.Setting
+            cn.Proxy = ProxyType.Specify
             cn.ProxyUri = proxyuri
             cn.ProxyByPassList = strArr
             cn.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked
@@ -390,7 +390,7 @@ Public Class SftpConnectionSettingForm
             cn.ProxyUserName = Me.ProxyUsernameTextBox.Text
             cn.ProxyPassword = Me.ProxyPasswordTextBox.Text
         Else
-            cn.Proxy = ProxyType.None
+            cn.Proxy = ProxyType.NoProxy
         End If
         ' The combo boxes hold seconds and the setting holds milliseconds: "30" becomes 30000.
         cn.ConnectTimeout = Integer.Parse(Me.ConnectionTimeoutComboBox.Text) * 1000

@@ -58,7 +58,7 @@ Public Class ConnectionSettingForm
 
         ' Proxy
         Select Case t.Proxy
-            Case ProxyType.SpecifyProxy
+            Case ProxyType.Specify
                 SpecifyProxyRadio.Checked = True
                 ProxyURITextBox.Text = t.ProxyUri.ToString
                 ProxyBypassListTextBox.Text = String.Join("; ", t.ProxyByPassList)
@@ -448,9 +448,9 @@ Public Class ConnectionSettingForm
         End If
 
         If DefaultProxyRadio.Checked Then
-            t.Proxy = ProxyType.DefaultProxy
+            t.Proxy = ProxyType.Default
         ElseIf SpecifyProxyRadio.Checked Then
-            t.Proxy = ProxyType.SpecifyProxy
+            t.Proxy = ProxyType.Specify
             t.ProxyUri = pru
             t.ProxyByPassList = bypasslist
             t.ProxyByPassLocal = ProxyBypassLocalCheckBox.Checked

@@ -45,5 +45,15 @@ Namespace My.Resources
                 resourceCulture = value
             End Set
         End Property
+
+        '''<summary>
+        '''  System.Drawing.Icon 型のローカライズされたリソースを検索します。
+        '''</summary>
+        Friend ReadOnly Property security() As System.Drawing.Icon
+            Get
+                Dim obj As Object = ResourceManager.GetObject("security", resourceCulture)
+                Return CType(obj, System.Drawing.Icon)
+            End Get
+        End Property
     End Module
 End Namespace

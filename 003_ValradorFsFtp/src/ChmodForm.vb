@@ -1,8 +1,8 @@
 Public Class ChmodForm
     Public targets() As ResourceInfo
-    Public setting As FTPConnectionSetting
+    Public setting As ConnectionSettingBase
 
-    Private pfs As FtpFs
+    Private pfs As Object
 
     Private Sub ChmodForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         pfs = setting.GetClient()

@@ -1,0 +1,148 @@
+Imports System.IO
+Imports System.Security.Authentication
+Imports Valrador.Fs
+Imports Valrador.Fs.Sftp
+Imports Xunit
+
+' Against .ci/servers/sftp.sh (Debian's sshd on 127.0.0.1); the env vars default to that script's values.
+Public Class SftpFsTests
+    Private Shared Function Env(name As String, def As String) As String
+        Dim v As String = Environment.GetEnvironmentVariable(name)
+        Return If(String.IsNullOrEmpty(v), def, v)
+    End Function
+
+    Private Shared ReadOnly User As String = Env("SFTP_USER", "sftpuser")
+
+    Private Shared Function Setting(Optional password As String = Nothing) As SftpConnectionSetting
+        Dim s As New SftpConnectionSetting
+        s.TargetUri = New Uri("sftp://" & Env("SFTP_HOST", "127.0.0.1") & ":" & Env("SFTP_PORT", "2222") & "/home/" & User & "/")
+        s.SetUserPass(User, If(password, Env("SFTP_PASS", "sftppass")))
+        s.Proxy = ProxyType.NoProxy
+        Return s
+    End Function
+
+    ' The setting form stores the key shown in HostKeyConfirmDialog once the user accepts it.
+    Private Shared Function Confirmed(s As SftpConnectionSetting) As SftpConnectionSetting
+        s.HostKey = DirectCast(s.GetClient(), SftpFs).CheckConnection(s.TargetUri).HostKey
+        Return s
+    End Function
+
+    ' A fresh folder in the user's home for one test, and the client that made it.
+    Private Shared Function NewFolder(ByRef fs As FsBase) As ResourceId
+        fs = Confirmed(Setting()).GetClient()
+        Return DirectCast(fs.CreateCollection(New ResourceId(Setting().TargetUri, fs), "t" & Guid.NewGuid().ToString("N")), ResourceId)
+    End Function
+
+    Private Shared Function Upload(fs As FsBase, st As Stream, data As Byte()) As ResourceId
+        st.Write(data, 0, data.Length)
+        Return DirectCast(fs.CloseWrite(st), ResourceId)
+    End Function
+
+    Private Shared Function Download(fs As FsBase, id As ResourceId, start As Long, length As Long) As Byte()
+        Using st As Stream = fs.OpenRead(id, start, length), ms As New MemoryStream
+            st.CopyTo(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    <Theory>
+    <InlineData("curve25519-sha256", "ssh-ed25519", "aes256-ctr", "hmac-sha2-512")>
+    <InlineData("diffie-hellman-group14-sha256", "rsa-sha2-256", "aes128-ctr", "hmac-sha2-256")>
+    <InlineData("diffie-hellman-group-exchange-sha256", "rsa-sha2-512", "aes192-ctr", "hmac-sha2-512")>
+    Public Sub NegotiatesEachAlgorithmAndLists(kex As String, hostkey As String, cipher As String, mac As String)
+        Dim s As SftpConnectionSetting = Setting()
+        s.KexMethods = {kex}
+        s.HostKeyAlgorithms = {hostkey}
+        s.Ciphers = {cipher}
+        s.Macs = {mac}
+        Dim r As SftpFs.ConnectionCheckResult = DirectCast(Confirmed(s).GetClient(), SftpFs).CheckConnection(s.TargetUri)
+        Assert.Null(r.ex)
+        Assert.Equal("3", r.SftpVersion)
+        Assert.Equal(String.Join(vbCrLf, "kex: " & kex, "hostkey: " & hostkey, "cipher: " & cipher, "mac: " & mac), r.SelectedKeyExchangeInfo)
+        Dim fs As FsBase = s.GetClient()
+        Assert.Contains(fs.GetEntries(New ResourceId(s.TargetUri, fs)), Function(e) UriUtil.GetLastName(e.Id.Uri) = ".profile" AndAlso Not e.IsCollection)
+    End Sub
+
+    <Fact> Public Sub WritesAndReadsBackWithOffset()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim data(299999) As Byte
+        Call New Random(1).NextBytes(data)
+        Dim id As ResourceId = Upload(fs, fs.OpenWrite(dir, "a b.bin", data.Length, Nothing), data)
+        Dim info As ResourceInfo = fs.GetInfo(dir, "a b.bin")
+        Assert.Equal(CLng(data.Length), info.Size)
+        Assert.Equal(data, Download(fs, id, 0, -1))
+        Assert.Equal(data.Skip(1000).Take(200000).ToArray(), Download(fs, id, 1000, 200000))
+        fs.Delete(dir)
+    End Sub
+
+    <Fact> Public Sub OverwritesAndResumes()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim id As ResourceId = Upload(fs, fs.OpenWrite(dir, "f", 6, Nothing), {1, 2, 3, 4, 5, 6})
+        Upload(fs, fs.OpenWriteOver(id, 2), {7, 8})
+        Assert.Equal(New Byte() {7, 8}, Download(fs, id, 0, -1))
+        Upload(fs, fs.OpenWriteResume(id, 2, 2), {9, 9})
+        Assert.Equal(New Byte() {7, 8, 9, 9}, Download(fs, id, 0, -1))
+        fs.Delete(dir)
+    End Sub
+
+    <Fact> Public Sub RenamesAndRefusesExistingDestination()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim a As ResourceId = Upload(fs, fs.OpenWrite(dir, "a", 1, Nothing), {1})
+        Dim b As ResourceId = Upload(fs, fs.OpenWrite(dir, "b", 1, Nothing), {2})
+        Assert.Throws(Of DestinationAlreadyExistsException)(Function() fs.Move(a, Nothing, "b", False))
+        Dim moved = DirectCast(fs.Move(a, Nothing, "b", True), ResourceId)
+        Assert.Equal(New Byte() {1}, Download(fs, moved, 0, -1))
+        Dim sub1 = DirectCast(fs.CreateCollection(dir, "sub"), ResourceId)
+        fs.Move(moved, sub1, "c", False)
+        Assert.Equal({"c"}, fs.GetEntries(sub1).Select(Function(e) UriUtil.GetLastName(e.Id.Uri)).ToArray())
+        Assert.Throws(Of RemoteResourceNotFoundException)(Function() fs.GetInfo(a))
+        fs.Delete(dir)
+    End Sub
+
+    <Fact> Public Sub SetsTimesAndPermissions()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim id As ResourceId = Upload(fs, fs.OpenWrite(dir, "f", 1, Nothing), {1})
+        Dim info As ResourceInfo = fs.GetInfo(id)
+        info.LastModifiedTime = New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc)
+        fs.SetResourceInfo(info, Nothing)
+        DirectCast(fs, SftpFs).Chmod(id, &O600)
+        info = fs.GetInfo(id)
+        Assert.Equal(New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc), info.LastModifiedTime.ToUniversalTime())
+        Assert.Equal("600", info.Properties("permission").Value)
+        fs.Delete(dir)
+    End Sub
+
+    <Fact> Public Sub DeletesFolderWithContents()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Upload(fs, fs.OpenWrite(DirectCast(fs.CreateCollection(dir, "sub"), ResourceId), "f", 1, Nothing), {1})
+        Assert.Throws(Of DestinationAlreadyExistsException)(Function() fs.CreateCollection(dir, "sub"))
+        fs.Delete(dir)
+        Assert.Throws(Of RemoteResourceNotFoundException)(Function() fs.GetEntries(dir))
+    End Sub
+
+    <Fact> Public Sub WrongPasswordIsUnauthorized()
+        Dim s As SftpConnectionSetting = Confirmed(Setting())
+        s.SetUserPass(User, "wrong")
+        Dim fs As FsBase = s.GetClient()
+        Dim ex = Assert.Throws(Of UnauthorizedException)(Function() fs.GetInfo(s.TargetUri))
+        Assert.True(ex.CanRetry)
+    End Sub
+
+    ' The server shows its RSA key while the ed25519 one is stored: refused before the password goes out.
+    <Fact> Public Sub ChangedHostKeyIsRefused()
+        Dim s As SftpConnectionSetting = Confirmed(Setting())
+        s.HostKeyAlgorithms = {"rsa-sha2-512"}
+        Dim fs As SftpFs = DirectCast(s.GetClient(), SftpFs)
+        Assert.Throws(Of AuthenticationException)(Function() fs.GetInfo(s.TargetUri))
+        Dim r As SftpFs.ConnectionCheckResult = fs.CheckConnection(s.TargetUri)
+        Assert.True(r.HostKeyConfirmed)
+        Assert.StartsWith("ssh-rsa ", r.HostKey)
+        Assert.Null(r.SftpVersion)
+        Assert.IsType(Of AuthenticationException)(r.ex)
+    End Sub
+End Class

@@ -410,11 +410,11 @@ Public Class ConnectionSettingForm
                 ProxyURITextBox.Focus()
                 Return Nothing
             End If
-            Dim webproxy As Net.WebProxy
+            Dim webproxy As System.Net.WebProxy
             Try
                 ' The WebProxy is built here only to check the URI and bypass list. A throw from
                 ' the constructor or from the BypassList assignment is reported as invalid input.
-                webproxy = New Net.WebProxy(pru)
+                webproxy = New System.Net.WebProxy(pru)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 ProxyURITextBox.Focus()

@@ -62,7 +62,7 @@ Public Class WsseClient
 
 			request.Headers.Add("X-WSSE", GetAuthString(credential, Encoding.UTF8))
 
-			Return New Net.Authorization("WSSE profile=""UsernameToken""", True)
+			Return New System.Net.Authorization("WSSE profile=""UsernameToken""", True)
 		Catch ex As Exception
 			Return Nothing
 		End Try

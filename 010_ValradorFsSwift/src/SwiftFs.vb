@@ -928,7 +928,6 @@ Public Class SwiftFs
           req.ContentLength = length
         Else
           req.SendChunked = True
-          req.ContentLength = -1
         End If
         req.ContentType = "application/octet-stream"
         If contentrange IsNot Nothing Then
@@ -1240,7 +1239,14 @@ Public Class SwiftFs
     Dim ar As IAsyncResult
     Dim result As HttpWebResponse = Nothing
     Try
-      ar = request.BeginGetResponse(Nothing, Nothing)
+      ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
+      Dim ctx As SynchronizationContext = SynchronizationContext.Current
+      SynchronizationContext.SetSynchronizationContext(Nothing)
+      Try
+        ar = request.BeginGetResponse(Nothing, Nothing)
+      Finally
+        SynchronizationContext.SetSynchronizationContext(ctx)
+      End Try
       If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
         Try
           request.Abort()
@@ -1367,7 +1373,14 @@ Public Class SwiftFs
     Dim ar As IAsyncResult
     Dim result As Stream
     Try
-      ar = request.BeginGetRequestStream(Nothing, Nothing)
+      ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
+      Dim ctx As SynchronizationContext = SynchronizationContext.Current
+      SynchronizationContext.SetSynchronizationContext(Nothing)
+      Try
+        ar = request.BeginGetRequestStream(Nothing, Nothing)
+      Finally
+        SynchronizationContext.SetSynchronizationContext(ctx)
+      End Try
       If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
         Try
           request.Abort()

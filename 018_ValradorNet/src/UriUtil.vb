@@ -39,6 +39,8 @@ Public Class UriUtil
         If Not target.IsAbsoluteUri Then Throw New NotSupportedException
         Dim path As String = target.GetComponents(UriComponents.Scheme Or UriComponents.UserInfo Or UriComponents.Host Or UriComponents.Port, UriFormat.UriEscaped)
         Dim ap As String = target.GetComponents(UriComponents.Path, UriFormat.UriEscaped)
+        ' Mono keeps the leading slash of a path with no host (swift:/container/obj).
+        If ap.StartsWith("/") Then ap = ap.Substring(1)
         Dim parentstr As String
         ' For "dir1/dir2/" the parts are {"dir1","dir2",""}; with or without the trailing
         ' slash the result is "dir1/". Query and fragment are dropped.

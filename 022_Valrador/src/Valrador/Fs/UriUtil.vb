@@ -28,7 +28,7 @@ Namespace Valrador.Fs
         End Function
 
         Public Shared Function IsRoot(ByVal target As Uri) As Boolean
-            Return target.GetComponents(UriComponents.Path, UriFormat.UriEscaped) = ""
+            Return target.GetComponents(UriComponents.Path, UriFormat.UriEscaped).TrimStart("/"c) = ""
         End Function
 
         Public Shared Function GetRoot(ByVal target As Uri) As Uri

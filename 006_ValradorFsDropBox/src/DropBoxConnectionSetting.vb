@@ -43,7 +43,7 @@ Public Class DropBoxConnectionSetting
 
     Public Overrides ReadOnly Property SecureType As SecureType
         Get
-            Return Valrador.Fs.SecureType.OAuth2
+            Return Valrador.Fs.SecureType.Secure
         End Get
     End Property
 
@@ -58,9 +58,9 @@ Public Class DropBoxConnectionSetting
         c.DontRequestDeflate = DontRequestDeflate
         c.DontRequestBrotli = DontRequestBrotli
 
-        If Proxy = ProxyType.DefaultProxy Then
+        If Proxy = ProxyType.Default Then
             c.Proxy = System.Net.WebRequest.GetSystemWebProxy
-        ElseIf Proxy = ProxyType.IsSpecified Then
+        ElseIf Proxy = ProxyType.Specify Then
             ' A user name such as "CORP\alice" splits at the first backslash into domain
             ' "CORP" and user "alice". With no backslash, no domain is passed.
             Dim domindex As Integer = ProxyUserName.IndexOf("\")
@@ -115,7 +115,7 @@ retryDialog:
                 SetUserPass(token(0), token(1))
 
                 If f.Remember Then
-                    PersistState = PersistStateType.HasPassword
+                    PersistState = PersistStateType.NeedPersist
                 End If
                 ' True only when the user left the checkbox unticked; Reset clears it.
                 IsTemporary = Not f.Remember

@@ -67,7 +67,7 @@ Public Class DropBoxConnectionSettingForm
                 ProxyUsernameTextBox.Text = S.ProxyUserName
                 ProxyPasswordTextBox.Text = S.ProxyPassword
 
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 NoProxyRadio.Checked = True
             Case Else
                 DefaultProxyRadio.Checked = True
@@ -211,7 +211,7 @@ Public Class DropBoxConnectionSettingForm
         Dim ProxyByPassList() As String = New String() {}
         ' The WebProxy is built only to check the URI, bypass list and credentials. It is not
         ' stored in the setting.
-        Dim Cred As Net.WebProxy = Nothing
+        Dim Cred As System.Net.WebProxy = Nothing
 
         If SpecifyProxyRadio.Checked Then
             If Uri.TryCreate(ProxyURITextBox.Text, UriKind.Absolute, ProxyUri) = False Then
@@ -232,7 +232,7 @@ Public Class DropBoxConnectionSettingForm
             End If
 
             Try
-                Cred = New Net.WebProxy(ProxyUri)
+                Cred = New System.Net.WebProxy(ProxyUri)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 ProxyURITextBox.Focus()
@@ -253,11 +253,11 @@ Public Class DropBoxConnectionSettingForm
             If ProxyUseDefaultCredential.Checked = True Then
                 Try
                     Dim Index As Integer = ProxyUsernameTextBox.Text.IndexOf("\")
-                    Dim NetCred As Net.NetworkCredential
+                    Dim NetCred As System.Net.NetworkCredential
                     If Index >= 0 Then
-                        NetCred = New Net.NetworkCredential(ProxyUsernameTextBox.Text.Substring(Index + 1), ProxyPasswordTextBox.Text, ProxyUsernameTextBox.Text.Substring(0, Index))
+                        NetCred = New System.Net.NetworkCredential(ProxyUsernameTextBox.Text.Substring(Index + 1), ProxyPasswordTextBox.Text, ProxyUsernameTextBox.Text.Substring(0, Index))
                     Else
-                        NetCred = New Net.NetworkCredential(ProxyUsernameTextBox.Text, ProxyPasswordTextBox.Text)
+                        NetCred = New System.Net.NetworkCredential(ProxyUsernameTextBox.Text, ProxyPasswordTextBox.Text)
                     End If
 
                     Cred.Credentials = NetCred
@@ -273,7 +273,7 @@ Public Class DropBoxConnectionSettingForm
         ' The three radios share one container, so only one can be checked. If neither of the
         ' first two is checked, the result is None.
         If DefaultProxyRadio.Checked Then
-            Setting.Proxy = ProxyType.Windows
+            Setting.Proxy = ProxyType.Default
         ElseIf SpecifyProxyRadio.Checked Then
             Setting.Proxy = ProxyType.Specify
             Setting.ProxyUri = ProxyUri
@@ -283,7 +283,7 @@ Public Class DropBoxConnectionSettingForm
             Setting.ProxyUserName = ProxyUsernameTextBox.Text
             Setting.ProxyPassword = ProxyPasswordTextBox.Text
         Else
-            Setting.Proxy = ProxyType.None
+            Setting.Proxy = ProxyType.NoProxy
         End If
 
 

@@ -15,19 +15,19 @@ Public Class DropBoxConnectionTestForm
                 ' endpoint問い合わせ
                 '----------------
 
-                OAuthUriTextBox.Text = "https://www.dropbox.com/oauth2/authorize"
+                OAuthUriTextBox.Text = My.Settings.AuthorizeUri
             Dim oau = New Uri(OAuthUriTextBox.Text)
             ' A failed lookup throws, so the later hosts and the account info are skipped and
             ' their boxes stay unchecked or empty. The message goes to DetailTextBox.
             Dns.GetHostEntry(oau.Host)
             OAuthUriCheckBox.Checked = True
 
-            ApiUriTextBox.Text = "https://api.dropbox.com/2/"
+            ApiUriTextBox.Text = My.Settings.ApiUri
 			Dim api = New Uri(ApiUriTextBox.Text)
 			Dns.GetHostEntry(api.Host)
 			ApiUriCheckBox.Checked = True
 
-                ContentUriTextBox.Text = "https://content.dropboxapi.com/2/"
+                ContentUriTextBox.Text = My.Settings.ContentUri
             Dim cont = New Uri(ContentUriTextBox.Text)
             Dns.GetHostEntry(cont.Host)
             ContentUriResolvedCheck.Checked = True

@@ -12,6 +12,9 @@ Public Class JsonTests
         Assert.True(j("b")("c").Boolean)
         Assert.True(j("b")("d").IsNothing)
         Assert.True(j("missing")("deeper").IsNothing)
+        ' A bare literal ends the text (a JSON answer of just null).
+        Assert.True(JsonObject.ReadJson("null").IsNothing)
+        Assert.False(JsonObject.ReadJson("false").Boolean)
     End Sub
 
     <Fact> Public Sub MalformedInputIsRefused()

@@ -141,15 +141,15 @@ Namespace Valrador.Fs
                     index = InnreReadJSON_String(index, str, str2)
                     value = New JsonObject(str2)
                     Return index
-                ElseIf str.Length - index > 4 AndAlso _
+                ElseIf str.Length - index >= 4 AndAlso _
                     str.Substring(index, 4).ToLowerInvariant = "true" Then
                     value = New JsonObject(True)
                     Return index + 4
-                ElseIf str.Length - index > 5 AndAlso _
+                ElseIf str.Length - index >= 5 AndAlso _
                     str.Substring(index, 5).ToLowerInvariant = "false" Then
                     value = New JsonObject(False)
                     Return index + 5
-                ElseIf str.Length - index > 4 AndAlso _
+                ElseIf str.Length - index >= 4 AndAlso _
                     str.Substring(index, 4).ToLowerInvariant = "null" Then
                     value = New JsonObject
                     Return index + 4

@@ -33,6 +33,9 @@ Namespace Valrador.Fs
         Inherits GenericUriParser
 
         Public Shared Sub Register(ByVal scheme As String, ByVal defaultport As Integer)
+            ' Mono's parsers all want an authority, while its parsing of an unknown scheme
+            ' already gives the empty host and rooted path, so nothing is registered there.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then Return
             If Not UriParser.IsKnownScheme(scheme) Then
                 UriParser.Register(New NoHostRootedUriParser, scheme, defaultport)
             End If

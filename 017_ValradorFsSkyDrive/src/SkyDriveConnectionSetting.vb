@@ -51,7 +51,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
 
     Public Overrides ReadOnly Property SecureType() As SecureType
         Get
-            Return SecureType.OAuth
+            Return SecureType.Secure
         End Get
     End Property
 
@@ -66,9 +66,9 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
         fs.DontRequestGzip = Me.DontRequestGzip
         fs.DontRequestDeflate = Me.DontRequestDeflate
         fs.DontRequestBrotli = Me.DontRequestBrotli
-        If Me.Proxy = ProxyType.WindowsDefault Then
+        If Me.Proxy = ProxyType.Default Then
             fs.Proxy = System.Net.WebRequest.GetSystemWebProxy()
-        ElseIf Me.Proxy = ProxyType.Custom Then
+        ElseIf Me.Proxy = ProxyType.Specify Then
             Dim domainIndex As Integer = Me.ProxyUserName.IndexOf("\")
             Dim networkCredential As System.Net.NetworkCredential
             If domainIndex >= 0 Then
@@ -115,7 +115,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                 End Try
                 Me.SetUserPass(result(0), result(1))
                 If dialog.Remember Then
-                    Me.PersistState = ConnectionSettingBase.PersistStateType.All
+                    Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
                 End If
                 ' Read by RefreshAccessToken to decide whether refreshed tokens get persisted.
                 IsTemporary = Not dialog.Remember
@@ -148,7 +148,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
             Dim result As String() = client.RefreshAccessToken()
             Me.SetUserPass(result(0), result(1))
             ' Tokens from a session where "remember" was unchecked are not marked for saving.
-            If Not IsTemporary Then Me.PersistState = ConnectionSettingBase.PersistStateType.All
+            If Not IsTemporary Then Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
 
             ' Set only after a successful refresh. If RefreshAccessToken throws, the next call
             ' retries immediately.

@@ -60,7 +60,7 @@ Public Class SkyDriveConnectionSettingForm
         Me.CheckBoxBrotli.Checked = Not currentSetting.DontRequestBrotli
 
         Select Case currentSetting.Proxy
-            Case ProxyType.Specified
+            Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 ' ProxyUri must be set whenever Proxy is Specified, or ToString throws.
                 ' MakeSetting sets both together.
@@ -73,7 +73,7 @@ Public Class SkyDriveConnectionSettingForm
                 Me.ProxyUsernameTextBox.Text = currentSetting.ProxyUserName
                 Me.ProxyPasswordTextBox.Text = currentSetting.ProxyPassword
 
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 Me.NoProxyRadio.Checked = True
 
             Case Else
@@ -257,9 +257,9 @@ Public Class SkyDriveConnectionSettingForm
 
 
             ' This WebProxy only checks the entries. It is not stored in the setting.
-            Dim proxy As Net.WebProxy
+            Dim proxy As System.Net.WebProxy
             Try
-                proxy = New Net.WebProxy(proxyuri)
+                proxy = New System.Net.WebProxy(proxyuri)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 Me.ProxyURITextBox.Focus()
@@ -280,11 +280,11 @@ Public Class SkyDriveConnectionSettingForm
             If Me.ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim index = Me.ProxyUsernameTextBox.Text.IndexOf("\")
-                    Dim cred As Net.NetworkCredential
+                    Dim cred As System.Net.NetworkCredential
                     If index >= 0 Then
-                        cred = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(index + 1), Me.ProxyPasswordTextBox.Text, Me.ProxyUsernameTextBox.Text.Substring(0, index))
+                        cred = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(index + 1), Me.ProxyPasswordTextBox.Text, Me.ProxyUsernameTextBox.Text.Substring(0, index))
                     Else
-                        cred = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
+                        cred = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
                     End If
 
                     proxy.Credentials = cred
@@ -302,7 +302,7 @@ Public Class SkyDriveConnectionSettingForm
             newSetting.Proxy = ProxyType.Default
 
         ElseIf Me.SpecifyProxyRadio.Checked Then
-            newSetting.Proxy = ProxyType.Specified
+            newSetting.Proxy = ProxyType.Specify
             newSetting.ProxyUri = proxyuri
             newSetting.ProxyByPassList = proxybypasslist
             newSetting.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked
@@ -311,7 +311,7 @@ Public Class SkyDriveConnectionSettingForm
             newSetting.ProxyPassword = Me.ProxyPasswordTextBox.Text
 
         Else
-            newSetting.Proxy = ProxyType.None
+            newSetting.Proxy = ProxyType.NoProxy
         End If
 
         ' Timeout

@@ -9,14 +9,14 @@ Public Class SkyDriveConnectionTestForm
             finder = Setting.InnerGetClient()
             finder.GroupName = GroupName
             Dim ainfo As SkyDriveFs.AccountInfo
-            Me.OAuthUriTextBox.Text = "https://login.live.com/oauth20_authorize.srf"
+            Me.OAuthUriTextBox.Text = My.Settings.AuthorizeUri
             Dim ouri As New Uri(Me.OAuthUriTextBox.Text)
             ' Throws if the host does not resolve, so the box is checked only on success and later
             ' steps are skipped.
             System.Net.Dns.GetHostEntry(ouri.Host)
             Me.OAuthUriCheckBox.Checked = True
 
-            Me.TokenUriTextBox.Text = "https://login.live.com/oauth20_token.srf"
+            Me.TokenUriTextBox.Text = My.Settings.TokenUri
             Dim turi As New Uri(Me.TokenUriTextBox.Text)
             System.Net.Dns.GetHostEntry(turi.Host)
             Me.TokenUriCheckBox.Checked = True

@@ -81,7 +81,7 @@ Public Class BoxConnectionSetting
     ''' <remarks></remarks>
     Public Overrides ReadOnly Property SecureType As SecureType
         Get
-            Return SecureType.OAuth2
+            Return SecureType.Secure
         End Get
     End Property
 
@@ -107,11 +107,11 @@ Public Class BoxConnectionSetting
         ins.DontRequestGzip = Me.DontRequestGzip
         ins.DontRequestDeflate = Me.DontRequestDeflate
         ins.DontRequestBrotli = Me.DontRequestBrotli
-        ' IESettings uses the system proxy. Any value other than IESettings or Specified means
+        ' Default uses the system proxy. Any value other than Default or Specify means
         ' no proxy.
-        If Me.Proxy = ProxyType.IESettings Then
+        If Me.Proxy = ProxyType.Default Then
             ins.Proxy = System.Net.WebRequest.GetSystemWebProxy
-        ElseIf Me.Proxy = ProxyType.Specified Then
+        ElseIf Me.Proxy = ProxyType.Specify Then
             Dim index As Integer = Me.ProxyUserName.IndexOf("\")
             Dim cred As System.Net.NetworkCredential
             If index >= 0 Then
@@ -168,10 +168,10 @@ Public Class BoxConnectionSetting
                 ' set username password refreshtoken
                 Me.SetUserPass(res(0), res(1))
                 If frm.Remember Then
-                    Me.PersistState = PersistStateType.Persist
+                    Me.PersistState = PersistStateType.NeedPersist
                 Else
                     ' not remember
-                    Me.PersistState = PersistStateType.NoPersist
+                    Me.PersistState = PersistStateType.Temporary
                 End If
                 Return True
             End If
@@ -201,9 +201,9 @@ Public Class BoxConnectionSetting
             Dim res = cli.RefreshAccessToken()
             ' set username password refreshtoken
             Me.SetUserPass(res(0), res(1))
-            ' Only Neutral is upgraded. A NoPersist chosen in the dialog is kept.
-            If Me.PersistState = PersistStateType.Neutral Then
-                Me.PersistState = PersistStateType.Persist
+            ' Only Normal is upgraded. A Temporary chosen in the dialog is kept.
+            If Me.PersistState = PersistStateType.Normal Then
+                Me.PersistState = PersistStateType.NeedPersist
             End If
             ' 10 sec rule を設定
             Me.RefreshInvalidTime = Date.Now.AddSeconds(10)

@@ -50,7 +50,7 @@ Public Class BoxConnectionSettingForm
 			Me.CheckBoxBrotli.Checked = Not .DontRequestBrotli
 
 			Select Case .Proxy
-				Case ProxyType.SpecificProxy
+				Case ProxyType.Specify
 					Me.SpecifyProxyRadio.Checked = True
 					' This relies on ProxyUri and ProxyByPassList being set whenever Proxy is
 					' SpecificProxy.
@@ -195,9 +195,9 @@ Public Class BoxConnectionSettingForm
 				Return Nothing
 			End If
 			' This WebProxy is built only to check the input and is never stored.
-			Dim prx As Net.WebProxy
+			Dim prx As System.Net.WebProxy
 			Try
-				prx = New Net.WebProxy(proxyuri)
+				prx = New System.Net.WebProxy(proxyuri)
 			Catch ex As Exception
 				MessageBox.Show(("Enter valid Proxy URI."))
 				Me.ProxyURITextBox.Focus()
@@ -216,9 +216,9 @@ Public Class BoxConnectionSettingForm
 				Try
 					Dim backslash As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")
 					If backslash >= 0 Then
-						prx.Credentials = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(backslash + 1), Me.ProxyPasswordTextBox.Text, Me.ProxyUsernameTextBox.Text.Substring(0, backslash))
+						prx.Credentials = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(backslash + 1), Me.ProxyPasswordTextBox.Text, Me.ProxyUsernameTextBox.Text.Substring(0, backslash))
 					Else
-						prx.Credentials = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
+						prx.Credentials = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
 					End If
 				Catch ex As Exception
 					MessageBox.Show(("Enter valid Proxy username and password."))
@@ -229,9 +229,9 @@ Public Class BoxConnectionSettingForm
 		End If
 		' Proxy URI, bypass and credential fields are stored only for the specific-proxy choice.
 		If Me.DefaultProxyRadio.Checked Then
-			setting.Proxy = ProxyType.DefaultProxy
+			setting.Proxy = ProxyType.Default
 		ElseIf Me.SpecifyProxyRadio.Checked Then
-			setting.Proxy = ProxyType.SpecificProxy
+			setting.Proxy = ProxyType.Specify
 			setting.ProxyUri = proxyuri
 			setting.ProxyByPassList = bypasslist
 			setting.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked

@@ -7,11 +7,11 @@ Public Class BoxConnectionTestForm
             bcs = Setting.InnerGetClient()
             bcs.GroupName = GroupName
 
-            Me.TextBoxApiUri2.Text = "https://api.box.com/2.0/"
+            Me.TextBoxApiUri2.Text = My.Settings.ApiUri
             Dim uri As New Uri(Me.TextBoxApiUri2.Text)
             ' Throws if the host does not resolve, so Resolved stays unchecked and the account
             ' fetch is skipped.
-            Net.Dns.GetHostEntry(uri.Host)
+            System.Net.Dns.GetHostEntry(uri.Host)
             Me.CheckBoxApiUri2.Checked = True
 
             Dim info As BoxFs.AccountInfo = bcs.GetAccountInfo()

@@ -41,7 +41,7 @@ Public Class SwiftFs
 
   End Sub
 
-  Public Sub New(setting As SwiftConnectionSetting)
+  Public Sub New(setting As ConnectionSettingBase)
     MyBase.New(setting)
     MyBase.ClientName = pDefClientName
     Proxy = Nothing
@@ -68,11 +68,22 @@ Public Class SwiftFs
     End Get
   End Property
 
-  Public Shadows ReadOnly Property ConnectionSetting As SwiftConnectionSetting
+  ' The scheme of the resource URIs and the storage token and endpoint: a subclass may supply them.
+  Protected Overridable ReadOnly Property UriScheme As String
     Get
-      Return DirectCast(MyBase.ConnectionSetting, SwiftConnectionSetting)
+      Return SwiftFs.Scheme
     End Get
   End Property
+
+  Protected Overridable ReadOnly Property FileApiCredential As SwiftTokenEndpoint
+    Get
+      Return DirectCast(Me.ConnectionSetting, SwiftConnectionSetting).pCredentials
+    End Get
+  End Property
+
+  Protected Overridable Sub RefreshFileApiCredential()
+    DirectCast(Me.ConnectionSetting, SwiftConnectionSetting).RefreshFileApiCredential()
+  End Sub
 
   Public Overrides Sub ResetConnection()
     Dim result As Boolean = True
@@ -227,20 +238,21 @@ Public Class SwiftFs
         Throw New InvalidServerResponseException("invalid json string" + vbCrLf + jsonstring)
       End Try
     End If
-    If String.IsNullOrEmpty(Me.ConnectionSetting.OverrideSwiftAddress) Then
+    Dim setting As SwiftConnectionSetting = DirectCast(Me.ConnectionSetting, SwiftConnectionSetting)
+    If String.IsNullOrEmpty(setting.OverrideSwiftAddress) Then
       rslt.originalendpoint = rslt.endpoint
     Else
-      If Me.ConnectionSetting.OverrideSwiftAddress.Contains(":") Then
+      If setting.OverrideSwiftAddress.Contains(":") Then
         rslt.originalendpoint = rslt.endpoint
         Dim orguri As New Uri(rslt.endpoint)
-        rslt.endpoint = orguri.Scheme + "://" + Me.ConnectionSetting.OverrideSwiftAddress + orguri.AbsolutePath
+        rslt.endpoint = orguri.Scheme + "://" + setting.OverrideSwiftAddress + orguri.AbsolutePath
       Else
         rslt.originalendpoint = rslt.endpoint
         Dim orguri As New Uri(rslt.endpoint)
         If orguri.IsDefaultPort Then
-          rslt.endpoint = orguri.Scheme + "://" + Me.ConnectionSetting.OverrideSwiftAddress + orguri.AbsolutePath
+          rslt.endpoint = orguri.Scheme + "://" + setting.OverrideSwiftAddress + orguri.AbsolutePath
         Else
-          rslt.endpoint = orguri.Scheme + "://" + Me.ConnectionSetting.OverrideSwiftAddress + ":" & orguri.Port & orguri.AbsolutePath
+          rslt.endpoint = orguri.Scheme + "://" + setting.OverrideSwiftAddress + ":" & orguri.Port & orguri.AbsolutePath
         End If
       End If
     End If
@@ -257,7 +269,7 @@ Public Class SwiftFs
     If targeturi.LocalPath = "/" Then
       Dim fi As New ResourceInfo
       fi.IsCollection = True
-      fi.Id = New ResourceId(New Uri(SwiftFs.Scheme + ":/"), Me)
+      fi.Id = New ResourceId(New Uri(Me.UriScheme + ":/"), Me)
       fi.CanCopy = False
       fi.CanDelete = False
       fi.CanMove = False
@@ -286,7 +298,7 @@ Public Class SwiftFs
         ElseIf ex.StatusCode = 401 Then
           If result Then
             result = False
-            Me.ConnectionSetting.RefreshFileApiCredential()
+            Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
           End If
@@ -373,7 +385,7 @@ Public Class SwiftFs
         ElseIf ex.StatusCode = 401 Then
           If result Then
             result = False
-            Me.ConnectionSetting.RefreshFileApiCredential()
+            Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
           End If
@@ -438,7 +450,7 @@ Public Class SwiftFs
       Dim ct As String = "application/directory"
       fi.Properties.Add("content_type", ct, "", False)
       fi.IsCollection = True
-      fi.Id = New ResourceId(New Uri(SwiftFs.Scheme + ":/" + EscapeDataString(name) + "/"), Me)
+      fi.Id = New ResourceId(New Uri(Me.UriScheme + ":/" + EscapeDataString(name) + "/"), Me)
       fi.CanMove = False
       fi.CanRename = False
       fi.CanSetInfo = False
@@ -456,7 +468,7 @@ Public Class SwiftFs
       fi.Properties.Add("content_type", content_type, "", False)
       If content_type = "application/directory" Then
         fi.IsCollection = True
-        fi.Id = New ResourceId(New Uri(SwiftFs.Scheme + ":/" + container + EscapeLocalName(name) + "/"), "", hash, Me)
+        fi.Id = New ResourceId(New Uri(Me.UriScheme + ":/" + container + EscapeLocalName(name) + "/"), "", hash, Me)
         fi.CanMove = False
         fi.CanRename = False
         fi.CanSetInfo = False
@@ -473,7 +485,7 @@ Public Class SwiftFs
           End If
         End If
         fi.IsCollection = False
-        fi.Id = New ResourceId(New Uri(SwiftFs.Scheme + ":/" + container + EscapeLocalName(name)), tag, hash, Me)
+        fi.Id = New ResourceId(New Uri(Me.UriScheme + ":/" + container + EscapeLocalName(name)), tag, hash, Me)
         fi.CanMove = True
         fi.CanRename = True
         fi.CanSetInfo = False
@@ -501,7 +513,7 @@ Public Class SwiftFs
       fi.CanRename = False
       fi.CanSetInfo = False
       fi.IsCollection = True
-      fi.Id = New ResourceId(UriUtil.AddLastSlash(New Uri(SwiftFs.Scheme + ":" + EscapeLocalPath(targeturi))), Me)
+      fi.Id = New ResourceId(UriUtil.AddLastSlash(New Uri(Me.UriScheme + ":" + EscapeLocalPath(targeturi))), Me)
       fi.CanCopy = False
       fi.CanDelete = True
 
@@ -530,7 +542,7 @@ Public Class SwiftFs
 
         fi.Size = -1
         fi.IsCollection = True
-        fi.Id = New ResourceId(UriUtil.AddLastSlash(New Uri(SwiftFs.Scheme + ":" + EscapeLocalPath(targeturi))), "", hash, Me)
+        fi.Id = New ResourceId(UriUtil.AddLastSlash(New Uri(Me.UriScheme + ":" + EscapeLocalPath(targeturi))), "", hash, Me)
         fi.CanCopy = False
         fi.CanDelete = True
 
@@ -560,7 +572,7 @@ Public Class SwiftFs
 
         fi.Size = res.ContentLength
         fi.IsCollection = False
-        fi.Id = New ResourceId(UriUtil.RemoveLastSlash(New Uri(SwiftFs.Scheme + ":" + EscapeLocalPath(targeturi))), tag, hash, Me)
+        fi.Id = New ResourceId(UriUtil.RemoveLastSlash(New Uri(Me.UriScheme + ":" + EscapeLocalPath(targeturi))), tag, hash, Me)
         fi.CanCopy = True
         fi.CanMove = True
         fi.CanRename = True
@@ -572,7 +584,7 @@ Public Class SwiftFs
   End Function
 
   Private Function InnerCreatePlaceholder(container As String, name As String) As ResourceInfo
-    Return InnerCreatePlaceholder(New ResourceId(UriUtil.AddLastSlash(New Uri(SwiftFs.Scheme + ":/" + container + EscapeLocalName(name))), "placeholder", Me))
+    Return InnerCreatePlaceholder(New ResourceId(UriUtil.AddLastSlash(New Uri(Me.UriScheme + ":/" + container + EscapeLocalName(name))), "placeholder", Me))
   End Function
 
   Private Shared Function InnerCreatePlaceholder(id As ResourceId) As ResourceInfo
@@ -622,7 +634,7 @@ Public Class SwiftFs
         ElseIf ex.StatusCode = 401 Then
           If result Then
             result = False
-            Me.ConnectionSetting.RefreshFileApiCredential()
+            Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
           End If
@@ -633,7 +645,7 @@ Public Class SwiftFs
         End If
       End Try
     End While
-    Return New ResourceId(UriUtil.AddLastSlash(New Uri(SwiftFs.Scheme + ":" + EscapeLocalPath(UriUtil.AddLastSlash(UriUtil.CombineName(parentid.Uri, name))))), Me)
+    Return New ResourceId(UriUtil.AddLastSlash(New Uri(Me.UriScheme + ":" + EscapeLocalPath(UriUtil.AddLastSlash(UriUtil.CombineName(parentid.Uri, name))))), Me)
   End Function
 
   Public Overrides Sub Delete(id As ResourceId)
@@ -664,7 +676,7 @@ Public Class SwiftFs
         ElseIf ex.StatusCode = 401 Then
           If result Then
             result = False
-            Me.ConnectionSetting.RefreshFileApiCredential()
+            Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
           End If
@@ -723,7 +735,7 @@ Public Class SwiftFs
         ElseIf ex.StatusCode = 401 Then
           If result Then
             result = False
-            Me.ConnectionSetting.RefreshFileApiCredential()
+            Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
           End If
@@ -1154,10 +1166,10 @@ Public Class SwiftFs
 #Region "Logging"
 
   Private Function CreateRequest(targetpath As String) As HttpWebRequest
-    If Me.ConnectionSetting.pCredentials Is Nothing Then
-      Me.ConnectionSetting.RefreshFileApiCredential()
+    If Me.FileApiCredential Is Nothing Then
+      Me.RefreshFileApiCredential()
     End If
-    Dim target As New Uri(Me.ConnectionSetting.pCredentials.endpoint + targetpath)
+    Dim target As New Uri(Me.FileApiCredential.endpoint + targetpath)
     Dim sp As ServicePoint = ServicePointManager.FindServicePoint(target, Me.Proxy)
     If Not Me.pServicePointList.Contains(sp) Then
       Me.pServicePointList.Add(sp)
@@ -1176,7 +1188,7 @@ Public Class SwiftFs
     req.AllowAutoRedirect = True
     req.AllowWriteStreamBuffering = False
     req.SendChunked = False
-    req.Headers.Add("X-Auth-Token", Me.ConnectionSetting.pCredentials.token)
+    req.Headers.Add("X-Auth-Token", Me.FileApiCredential.token)
 
     Dim lst As New List(Of String)
     If Me.DontRequestDeflate = False Then
@@ -1193,7 +1205,7 @@ Public Class SwiftFs
     Return req
   End Function
 
-  Private Function CreateRequest_Auth(target As Uri) As HttpWebRequest
+  Protected Function CreateRequest_Auth(target As Uri) As HttpWebRequest
     Dim sp As ServicePoint = ServicePointManager.FindServicePoint(target, Me.Proxy)
     If Not Me.pServicePointList.Contains(sp) Then
       Me.pServicePointList.Add(sp)
@@ -1226,7 +1238,7 @@ Public Class SwiftFs
     Return value
   End Function
 
-  Private Function GetResponse(request As HttpWebRequest, notreqstream As Boolean) As HttpWebResponse
+  Protected Function GetResponse(request As HttpWebRequest, notreqstream As Boolean) As HttpWebResponse
     Dim str As String
     If notreqstream Then
       str = "Request To " + request.RequestUri.Authority
@@ -1308,7 +1320,7 @@ Public Class SwiftFs
     Return result
   End Function
 
-  Private Function GetResponseBody(res As HttpWebResponse) As String
+  Protected Function GetResponseBody(res As HttpWebResponse) As String
     Return Me.GetResponseBody(res, System.Text.Encoding.UTF8)
   End Function
 
@@ -1362,7 +1374,7 @@ Public Class SwiftFs
     Return rslt
   End Function
 
-  Private Function GetRequestStream(request As HttpWebRequest) As Stream
+  Protected Function GetRequestStream(request As HttpWebRequest) As Stream
     Dim str As String = "Request To " + request.RequestUri.Authority
     str &= vbCrLf + "> " + request.Method + " " + request.RequestUri.PathAndQuery + " HTTP/" + request.ProtocolVersion.ToString()
     For Each key As String In request.Headers.Keys
@@ -1435,8 +1447,8 @@ Public Class SwiftFs
     Return result
   End Function
 
-  Private Shared Sub CheckUri(target As Uri)
-    If target.Scheme <> SwiftFs.Scheme Then Throw New NotSupportedException("Scheme of target Uri is not supported.")
+  Private Sub CheckUri(target As Uri)
+    If target.Scheme <> Me.UriScheme Then Throw New NotSupportedException("Scheme of target Uri is not supported.")
     If target.Fragment.Length > 0 Then Throw New NotSupportedException("Target URI cannot contain fragment.")
     If target.UserInfo.Length > 0 Then Throw New NotSupportedException("Target URI cannot contain userinfo.")
   End Sub

@@ -28,7 +28,7 @@ Imports Valrador.Fs
     End Function
     Overrides ReadOnly Property SecureType() As SecureType
         Get
-            Return SecureType.OAuth2
+            Return SecureType.Secure
         End Get
     End Property
     Overrides Function GetBaseClient() As FsBase
@@ -44,9 +44,9 @@ Imports Valrador.Fs
         c.DontRequestGzip = DontRequestGzip
         c.DontRequestDeflate = DontRequestDeflate
         c.DontRequestBrotli = DontRequestBrotli
-        If Proxy = ProxyType.IEProxy Then
-            c.Proxy = Net.WebRequest.GetSystemWebProxy
-        ElseIf Proxy = ProxyType.Specified Then
+        If Proxy = ProxyType.Default Then
+            c.Proxy = System.Net.WebRequest.GetSystemWebProxy
+        ElseIf Proxy = ProxyType.Specify Then
             Dim slashpos = ProxyUserName.IndexOf("\")
             Dim pcred As System.Net.NetworkCredential
             If slashpos >= 0 Then
@@ -86,7 +86,7 @@ Imports Valrador.Fs
                 Dim res = c.GetAccessToken(dlg.Code)
                 SetUserPass(res(0), res(1))
                 If dlg.Remember Then
-                    PersistState = PersistStateType.Always
+                    PersistState = PersistStateType.NeedPersist
                 End If
                 ' Later token refreshes persist state only when this is False.
                 IsTemporary = Not dlg.Remember
@@ -128,7 +128,7 @@ Imports Valrador.Fs
             Dim newinfo = c.RefreshAccessToken()
             SetUserPass(newinfo(0), newinfo(1))
             If Not IsTemporary Then
-                PersistState = PersistStateType.Always
+                PersistState = PersistStateType.NeedPersist
             End If
             ' The throttle starts only after SetUserPass; a failed refresh leaves it unset, so the
             ' next call retries.

@@ -43,24 +43,24 @@ Public Class HubicTestForm
 
             con = Setting.InnerGetClient
             con.GroupName = GroupName
-            Me.AuthEndpointTextBox.Text = "https://api.hubic.com/oauth/auth/"
+            Me.AuthEndpointTextBox.Text = My.Settings.AuthorizeUri
             Dim au As New Uri(Me.AuthEndpointTextBox.Text)
             ' Throws if the host does not resolve, so the box below is checked only on success.
             Dns.GetHostEntry(au.Host)
             Me.AuthEndpointResolvedCheck.Checked = True
 
-            Me.TokenEndpointTextBox.Text = "https://api.hubic.com/oauth/token/"
+            Me.TokenEndpointTextBox.Text = My.Settings.TokenUri
             Dim au2 As New Uri(Me.TokenEndpointTextBox.Text)
             Dns.GetHostEntry(au2.Host)
             Me.TokenEndpointResolvedCheck.Checked = True
 
-            Me.RedirectUriTextBox.Text = "https://oauth-redirect.example/oauth.html"
+            Me.RedirectUriTextBox.Text = My.Settings.RedirectUri
             Dim au3 As New Uri(Me.RedirectUriTextBox.Text)
             Dns.GetHostEntry(au3.Host)
             Me.RedirectUriResolvedCheckBox.Checked = True
 
 
-            Me.ApiUriTextBox.Text = "https://api.hubic.com/1.0"
+            Me.ApiUriTextBox.Text = My.Settings.ApiUri
             Dim au4 As New Uri(Me.ApiUriTextBox.Text)
             Dns.GetHostEntry(au4.Host)
             Me.ApiUriResolvedCheckBox.Checked = True

@@ -17,5 +17,57 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.hubic.com/oauth/auth/")> _
+        Public ReadOnly Property AuthorizeUri() As String
+            Get
+                Return CType(Me("AuthorizeUri"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.hubic.com/oauth/token/")> _
+        Public ReadOnly Property TokenUri() As String
+            Get
+                Return CType(Me("TokenUri"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.hubic.com/1.0")> _
+        Public ReadOnly Property ApiUri() As String
+            Get
+                Return CType(Me("ApiUri"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://oauth-redirect.example/oauth.html")> _
+        Public ReadOnly Property RedirectUri() As String
+            Get
+                Return CType(Me("RedirectUri"), String)
+            End Get
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.Valrador.Fs.Hubic.My.MySettings
+            Get
+                Return Global.Valrador.Fs.Hubic.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

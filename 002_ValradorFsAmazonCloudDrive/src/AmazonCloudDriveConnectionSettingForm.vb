@@ -57,7 +57,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
             Me.CheckBoxBrotli.Checked = Not .DontRequestBrotli
 
             Select Case .Proxy
-                Case ProxyType.Specific
+                Case ProxyType.Specify
                     Me.SpecifyProxyRadio.Checked = True
                     ' When the proxy type is Specific, ProxyUri must not be Nothing, or ToString
                     ' throws while the form loads.
@@ -67,7 +67,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
                     Me.ProxyUseDefaultCredential.Checked = .ProxyUseDefaultCredential
                     Me.ProxyUsernameTextBox.Text = .ProxyUserName
                     Me.ProxyPasswordTextBox.Text = .ProxyPassword
-                Case ProxyType.None
+                Case ProxyType.NoProxy
                     Me.NoProxyRadio.Checked = True
                 Case Else
                     Me.DefaultProxyRadio.Checked = True
@@ -311,7 +311,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
         If (Me.DefaultProxyRadio.Checked = True) Then
             setting.Proxy = ProxyType.Default
         ElseIf (Me.SpecifyProxyRadio.Checked = True) Then
-            setting.Proxy = ProxyType.Specific
+            setting.Proxy = ProxyType.Specify
             setting.ProxyUri = proxyUri
             setting.ProxyByPassList = proxyBypass
             setting.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked
@@ -319,7 +319,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
             setting.ProxyUserName = Me.ProxyUsernameTextBox.Text
             setting.ProxyPassword = Me.ProxyPasswordTextBox.Text
         Else
-            setting.Proxy = ProxyType.None
+            setting.Proxy = ProxyType.NoProxy
         End If
 
         'タイムアウト

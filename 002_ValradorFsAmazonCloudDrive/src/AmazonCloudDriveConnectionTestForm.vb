@@ -61,26 +61,26 @@ Public Class AmazonCloudDriveConnectionTestForm
 
             fs.GroupName = GroupName
 
-            Dim auth As String = "https://www.amazon.com/ap/oa"
+            Dim auth As String = My.Settings.AuthorizeUri
             AuthEndpointTextBox.Text = auth
             Dim authUri As Uri = New Uri(auth)
             ' The entry is unused. Only whether GetHostEntry throws matters.
             Dim authEnt As IPHostEntry = Dns.GetHostEntry(authUri.Host)
             AuthEndpointResolvedCheck.Checked = True
 
-            Dim token As String = "https://api.amazon.com/auth/o2/token"
+            Dim token As String = My.Settings.TokenUri
             TokenEndpointTextBox.Text = token
             Dim tokenUri As Uri = New Uri(token)
             Dim tokenEnt As IPHostEntry = Dns.GetHostEntry(tokenUri.Host)
             TokenEndpointResolvedCheck.Checked = True
 
-            Dim redirect As String = "https://redirect.example/oauth.html"
+            Dim redirect As String = My.Settings.RedirectUri
             RedirectUriTextBox.Text = redirect
             Dim redirectUri As Uri = New Uri(redirect)
             Dim redirectEnt As IPHostEntry = Dns.GetHostEntry(redirectUri.Host)
             RedirectUriResolvedCheckBox.Checked = True
 
-            Dim acd As String = "https://drive.amazonaws.com/"
+            Dim acd As String = My.Settings.ApiUri
             ApiUriTextBox.Text = acd
             Dim acdUri As Uri = New Uri(acd)
             Dim acdEnt As IPHostEntry = Dns.GetHostEntry(acdUri.Host)

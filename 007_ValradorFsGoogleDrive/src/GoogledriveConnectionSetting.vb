@@ -38,7 +38,7 @@ Public Class GoogledriveConnectionSetting
 
     Public Overrides ReadOnly Property SecureType As SecureType
         Get
-            Return Fs.SecureType.SSLSTARTTLS
+            Return Fs.SecureType.Secure
         End Get
     End Property
 
@@ -59,10 +59,10 @@ Public Class GoogledriveConnectionSetting
         Config.DontRequestGzip = DontRequestGzip
         Config.DontRequestDeflate = DontRequestDeflate
         Config.DontRequestBrotli = DontRequestBrotli
-        ' Any proxy type other than IESetting or Manual means no proxy.
-        If Proxy = ProxyType.IESetting Then
+        ' Any proxy type other than Default or Specify means no proxy.
+        If Proxy = ProxyType.Default Then
             Config.Proxy = WebRequest.GetSystemWebProxy
-        ElseIf Proxy = ProxyType.Manual Then
+        ElseIf Proxy = ProxyType.Specify Then
             Dim pos As Integer = Me.ProxyUserName.IndexOf("\")
             Dim cred As NetworkCredential
 
@@ -115,7 +115,7 @@ Public Class GoogledriveConnectionSetting
                 form.AuthorizationEndpoint = fs.CreateAuthUri(form.Port, codeChallenge, state)
 
                 ' When the checkbox is hidden, Remember is forced to True, so a successful sign-in
-                ' always sets PersistState to Secret.
+                ' always sets PersistState to NeedPersist.
                 If PersistSelectable AndAlso Not Me.DontSave Then
                     form.ShowRememberCheckBox = True
                     form.Remember = False
@@ -132,9 +132,9 @@ Public Class GoogledriveConnectionSetting
                     ' password pair.
                     SetUserPass(token(0), token(1))
                     If form.Remember Then
-                        Me.PersistState = ConnectionSettingBase.PersistStateType.Secret
+                        Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
                     Else
-                        Me.PersistState = ConnectionSettingBase.PersistStateType.Memory
+                        Me.PersistState = ConnectionSettingBase.PersistStateType.Temporary
                     End If
                     Return True
                 End If
@@ -170,9 +170,9 @@ Public Class GoogledriveConnectionSetting
             fs.GroupName = "Auth"
             Dim token() As String = fs.RefreshAccessToken()
             SetUserPass(token(0), token(1))
-            ' Only the Not state is raised to Secret, and Memory is left as it is.
-            If Me.PersistState = PersistStateType.[Not] Then
-                Me.PersistState = PersistStateType.Secret
+            ' Only the Normal state is raised to NeedPersist, and Temporary is left as it is.
+            If Me.PersistState = PersistStateType.Normal Then
+                Me.PersistState = PersistStateType.NeedPersist
             End If
             RefreshInvalidTime = Date.Now.AddSeconds(10)
         End SyncLock

@@ -76,7 +76,7 @@ Public Class GoogledriveConnectionSettingForm
 
         'proxy
         Select Case connectionSetting.Proxy
-            Case ProxyType.CustomProxy
+            Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = connectionSetting.ProxyUri.ToString()
                 Me.ProxyBypassListTextBox.Text = String.Join("; ", connectionSetting.ProxyByPassList)
@@ -306,11 +306,11 @@ Public Class GoogledriveConnectionSettingForm
                 Return Nothing
             End Try
         End If
-        ' Exactly one radio is checked. Proxy details go into conSet only for CustomProxy.
+        ' Exactly one radio is checked. Proxy details go into conSet only for Specify.
         If Me.DefaultProxyRadio.Checked Then
-            conSet.Proxy = ProxyType.DefaultProxy
+            conSet.Proxy = ProxyType.Default
         ElseIf Me.SpecifyProxyRadio.Checked Then
-            conSet.Proxy = ProxyType.CustomProxy
+            conSet.Proxy = ProxyType.Specify
             conSet.ProxyUri = u2
             conSet.ProxyByPassList = bypassList
             conSet.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked()

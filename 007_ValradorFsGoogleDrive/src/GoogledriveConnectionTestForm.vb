@@ -12,7 +12,7 @@ Public Class GoogledriveConnectionTestForm
             Client.GroupName = GroupName
 
             '' OAuth API
-            OAuthApiUriTextBox.Text = "https://accounts.google.com/o/oauth2/v2/auth"
+            OAuthApiUriTextBox.Text = My.Settings.AuthorizeUri
             Dim EndPoint1 As New Uri(OAuthApiUriTextBox.Text)
             ' GetHostEntry throws when the host does not resolve, so the box is checked only on
             ' success and later steps are skipped.
@@ -20,7 +20,7 @@ Public Class GoogledriveConnectionTestForm
             OAuthApiUriResolvedCheck.Checked = True
 
             '' API
-            ApiUriTextBox.Text = "https://www.googleapis.com/drive/v3/"
+            ApiUriTextBox.Text = My.Settings.ApiUri
             Dim EndPoint2 As New Uri(ApiUriTextBox.Text)
             System.Net.Dns.GetHostEntry(EndPoint2.Host)
             ApiUriResolvedCheck.Checked = True

@@ -85,7 +85,7 @@ Public Class SugarSyncConnectionSettingForm
                 ProxyUseDefaultCredential.Checked = as1.ProxyUseDefaultCredential
                 ProxyUsernameTextBox.Text = as1.ProxyUserName
                 ProxyPasswordTextBox.Text = as1.ProxyPassword
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 NoProxyRadio.Checked = True
             Case Else
                 DefaultProxyRadio.Checked = True
@@ -304,7 +304,7 @@ Public Class SugarSyncConnectionSettingForm
             async.ProxyUserName = ProxyUsernameTextBox.Text
             async.ProxyPassword = ProxyPasswordTextBox.Text
         Else
-            async.Proxy = ProxyType.None
+            async.Proxy = ProxyType.NoProxy
         End If
         '(timeout)
         async.ConnectTimeout = CInt(Integer.Parse(ConnectionTimeoutComboBox.Text) * 1000)

@@ -50,7 +50,7 @@ Public Class iCloudConnectionSettingForm
 
 
         Select Case s.Proxy
-            Case ProxyType.SpecifyProxy
+            Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = s.ProxyUri.ToString()
                 Me.ProxyBypassListTextBox.Text = String.Join("; ", s.ProxyByPassList)
@@ -60,7 +60,7 @@ Public Class iCloudConnectionSettingForm
                 Me.ProxyPasswordTextBox.Text = s.ProxyPassword
             Case ProxyType.NoProxy
                 Me.NoProxyRadio.Checked = True
-            Case Else 'ProxyType.DefaultProxy
+            Case Else 'ProxyType.Default
                 Me.DefaultProxyRadio.Checked = True
         End Select
         ' Timeouts are stored in milliseconds and shown in seconds, for example 30000 shows as
@@ -222,9 +222,9 @@ Public Class iCloudConnectionSettingForm
 
             ' This WebProxy is built only to check the URI, bypass list and credentials. It is not
             ' stored in the setting; only the raw values are copied below.
-            Dim proxy_ As Net.WebProxy
+            Dim proxy_ As System.Net.WebProxy
             Try
-                proxy_ = New Net.WebProxy(ProxyUri)
+                proxy_ = New System.Net.WebProxy(ProxyUri)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 Me.ProxyURITextBox.Focus()
@@ -246,14 +246,14 @@ Public Class iCloudConnectionSettingForm
             If Me.ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim p = Me.ProxyUsernameTextBox.Text.IndexOf("\"c)
-                    Dim proxycred As Net.NetworkCredential
+                    Dim proxycred As System.Net.NetworkCredential
                     If p >= 0 Then
-                        proxycred = New Net.NetworkCredential(
+                        proxycred = New System.Net.NetworkCredential(
                             Me.ProxyUsernameTextBox.Text.Substring(p + 1),
                             Me.ProxyPasswordTextBox.Text,
                             Me.ProxyUsernameTextBox.Text.Substring(0, p))
                     Else
-                        proxycred = New Net.NetworkCredential(
+                        proxycred = New System.Net.NetworkCredential(
                             Me.ProxyUsernameTextBox.Text,
                             Me.ProxyPasswordTextBox.Text)
                     End If
@@ -270,9 +270,9 @@ Public Class iCloudConnectionSettingForm
         ' Exactly one radio is checked. Default proxy is tested first, and NoProxy is the
         ' fall-through.
         If Me.DefaultProxyRadio.Checked Then
-            s.Proxy = ProxyType.DefaultProxy
+            s.Proxy = ProxyType.Default
         ElseIf Me.SpecifyProxyRadio.Checked Then
-            s.Proxy = ProxyType.SpecifyProxy
+            s.Proxy = ProxyType.Specify
             s.ProxyUri = ProxyUri
             s.ProxyByPassList = ProxyBypassList
             s.ProxyByPassLocal = Me.ProxyBypassLocalCheckBox.Checked

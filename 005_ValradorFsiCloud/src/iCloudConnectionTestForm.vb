@@ -11,7 +11,7 @@ Public Class iCloudConnectionTestForm
             fs.GroupName = iCloudConnectionTestForm.GroupName
 
             'Apple SignIn
-            Me.AppleSignInTextBox.Text = "https://idmsa.apple.com/appleauth/auth/"
+            Me.AppleSignInTextBox.Text = My.Settings.AuthUri
             Dim u As New Uri(Me.AppleSignInTextBox.Text)
             ' GetHostEntry throws if the host does not resolve. Each box is checked only after its
             ' step succeeds, so the first unchecked box marks where the check stopped.
@@ -19,7 +19,7 @@ Public Class iCloudConnectionTestForm
             Me.AppleSigninCheckBox.Checked = True
 
             'iCloud SignIn
-            Me.iCloudLoginTextBox.Text = "https://setup.icloud.com/setup/ws/1/"
+            Me.iCloudLoginTextBox.Text = My.Settings.SetupUri
             Dim u3 As New Uri(Me.iCloudLoginTextBox.Text)
             System.Net.Dns.GetHostEntry(u3.Host)
             Me.iCloudSignInCheck.Checked = True

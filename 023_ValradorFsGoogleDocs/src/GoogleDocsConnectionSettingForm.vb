@@ -32,7 +32,7 @@ Public Class GoogleDocsConnectionSettingForm
         Me.UploadFilenameNormalization2ComboBox.SelectedItem = s.UploadFilenameNormalization.ToString
 
         Select Case s.Proxy
-            Case ProxyType.Custom
+            Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = s.ProxyUri.ToString
                 ' The list is joined with "; ". MakeSetting splits on space, comma and semicolon
@@ -43,7 +43,7 @@ Public Class GoogleDocsConnectionSettingForm
                 Me.ProxyUseDefaultCredential.Checked = s.ProxyUseDefaultCredential
                 Me.ProxyUsernameTextBox.Text = s.ProxyUserName
                 Me.ProxyPasswordTextBox.Text = s.ProxyPassword
-            Case ProxyType.None
+            Case ProxyType.NoProxy
                 Me.NoProxyRadio.Checked = True
             Case Else
                 Me.DefaultProxyRadio.Checked = True
@@ -75,7 +75,15 @@ Public Class GoogleDocsConnectionSettingForm
             Return
         End If
 
-
+        ' A plain test: sign in and list the root.
+        Try
+            Dim fs As GoogleDocsFs = newSetting.InnerGetClient
+            fs.GroupName = "Test"
+            fs.GetEntries(fs.GetInfo(newSetting.TargetUri).Id)
+            MessageBox.Show("Signed in and listed the root.", "Test")
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "Test")
+        End Try
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OKButton.Click
@@ -120,13 +128,13 @@ Public Class GoogleDocsConnectionSettingForm
         If newsetting.DontSave Then
         Else
             Try
-                Dim cred As Net.NetworkCredential
+                Dim cred As System.Net.NetworkCredential
                 Dim domainNameLen As Integer = Me.UserNameTextBox.Text.IndexOf("\")
                 If domainNameLen >= 0 Then
-                    cred = New Net.NetworkCredential(Me.UserNameTextBox.Text.Substring(domainNameLen + 1), _
+                    cred = New System.Net.NetworkCredential(Me.UserNameTextBox.Text.Substring(domainNameLen + 1), _
                                                      Me.PasswordTextBox.Text, Me.UserNameTextBox.Text.Substring(0, domainNameLen))
                 Else
-                    cred = New Net.NetworkCredential(Me.UserNameTextBox.Text, Me.PasswordTextBox.Text)
+                    cred = New System.Net.NetworkCredential(Me.UserNameTextBox.Text, Me.PasswordTextBox.Text)
                 End If
             Catch ex As Exception
                 MessageBox.Show("Enter valid username and password.")
@@ -138,14 +146,13 @@ Public Class GoogleDocsConnectionSettingForm
         ' When the credentials are not saved, they are stored as empty strings, and Load leaves
         ' both boxes blank for such a setting.
         If Me.DontSaveCheckBox.Checked Then
-            newsetting.UserName = String.Empty
-            newsetting.Password = String.Empty
+            newsetting.SetUserPass(String.Empty, String.Empty)
             newsetting.DontSave = True
         Else
-            newsetting.UserName = Me.UserNameTextBox.Text
-            newsetting.Password = Me.PasswordTextBox.Text
+            newsetting.SetUserPass(Me.UserNameTextBox.Text, Me.PasswordTextBox.Text)
             newsetting.DontSave = False
         End If
+        newsetting.PersistAuthInfo()
         newsetting.DownloadFilenameNormalization = CType(System.Enum.Parse(GetType(UCSNormalization), Me.DownloadFilenameNormalization2ComboBox.SelectedItem.ToString), UCSNormalization)
         newsetting.UploadFilenameNormalization = CType(System.Enum.Parse(GetType(UCSNormalization), Me.UploadFilenameNormalization2ComboBox.SelectedItem.ToString), UCSNormalization)
 
@@ -169,9 +176,9 @@ Public Class GoogleDocsConnectionSettingForm
                 Me.ProxyURITextBox.Focus()
                 Return Nothing
             End If
-            Dim proxy As Net.WebProxy
+            Dim proxy As System.Net.WebProxy
             Try
-                proxy = New Net.WebProxy(url)
+                proxy = New System.Net.WebProxy(url)
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy URI.")
                 Me.ProxyURITextBox.Focus()
@@ -190,13 +197,13 @@ Public Class GoogleDocsConnectionSettingForm
 
             If Me.ProxyUseDefaultCredential.Checked Then
                 Try
-                    Dim cred As Net.NetworkCredential
+                    Dim cred As System.Net.NetworkCredential
                     Dim domainNameLen As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")
                     If domainNameLen >= 0 Then
-                        cred = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(domainNameLen + 1), _
+                        cred = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text.Substring(domainNameLen + 1), _
                                                          Me.ProxyPasswordTextBox.Text, Me.ProxyUsernameTextBox.Text.Substring(0, domainNameLen))
                     Else
-                        cred = New Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
+                        cred = New System.Net.NetworkCredential(Me.ProxyUsernameTextBox.Text, Me.ProxyPasswordTextBox.Text)
                     End If
                     proxy.Credentials = cred
                 Catch ex As Exception
@@ -210,7 +217,7 @@ Public Class GoogleDocsConnectionSettingForm
         If Me.DefaultProxyRadio.Checked Then
             newsetting.Proxy = ProxyType.Default
         ElseIf Me.SpecifyProxyRadio.Checked Then
-            newsetting.Proxy = ProxyType.Custom
+            newsetting.Proxy = ProxyType.Specify
             newsetting.ProxyUri = url
             ' The setting gets its own copy of the array, which is separate from the one given to
             ' proxy.BypassList.
@@ -220,7 +227,7 @@ Public Class GoogleDocsConnectionSettingForm
             newsetting.ProxyUserName = Me.ProxyUsernameTextBox.Text
             newsetting.ProxyPassword = Me.ProxyPasswordTextBox.Text
         Else
-            newsetting.Proxy = ProxyType.None
+            newsetting.Proxy = ProxyType.NoProxy
         End If
 
         ' Both texts already passed TryParse above. For example, "30" becomes 30000 ms.

@@ -43,64 +43,26 @@ Public Class GoogleDocsFs
         End With
     End Sub
 
-    Public Sub New()
+    Public Sub New(setting As GoogleDocsConnectionSetting)
+        MyBase.New(setting)
         Me.ClientName = pDefClientName
     End Sub
 
 #End Region
 #Region " Properties "
     ''' <summary>
-    ''' Can use SetResourceTimes().
+    ''' Listing, whole-file read, write of new files, delete and folder creation; no copy, move,
+    ''' rename, times, locks, partial read or write resume.
     ''' </summary>
-    Public Overrides ReadOnly Property CanSetTimes() As Boolean
+    Public Overrides ReadOnly Property Ability() As FsAbility
         Get
-            Return False
-        End Get
-    End Property
-    ''' <summary>
-    ''' Can use Copy().
-    ''' </summary>
-    Public Overrides ReadOnly Property CanCopy() As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    ''' <summary>
-    ''' Can use Move().
-    ''' </summary>
-    Public Overrides ReadOnly Property CanMove() As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    ''' <summary>
-    ''' This FileSystem doesn't support LockScope.
-    ''' </summary>
-    Public Overrides ReadOnly Property CanLock() As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    ''' <summary>
-    ''' This file system doesn't support partial read.
-    ''' </summary>
-    Public Overrides ReadOnly Property SupportPartialRead() As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    ''' <summary>
-    ''' This file system doesn't support write resume.
-    ''' </summary>
-    Public Overrides ReadOnly Property SupportWriteResume() As Boolean
-        Get
-            Return False
+            Return FsAbility.Listing Or FsAbility.Read Or FsAbility.Write Or FsAbility.Delete Or FsAbility.CreateCollection
         End Get
     End Property
     ''' <summary>
     ''' This scheme return ProtocolType.
     ''' </summary>
-    Public Overrides ReadOnly Property ProtocolType() As String
+    Public ReadOnly Property ProtocolType() As String
         Get
             Return "gdocs"
         End Get
@@ -116,7 +78,7 @@ Public Class GoogleDocsFs
             If pAuth IsNot Nothing Then Return pAuth
 
             Dim req As HttpWebRequest
-            req = HttpWebRequest.Create("https://www.google.com/accounts/ClientLogin")
+            req = HttpWebRequest.Create(My.Settings.ClientLoginUri)
             req.Method = "POST"
             Dim service As String = "writely"
             req.ContentType = "application/x-www-form-urlencoded"
@@ -129,14 +91,14 @@ Public Class GoogleDocsFs
             payload &= "&source=" & Me.ClientName
 
             ' The body has to be written before GetResponse sends the request.
-            Using rs As IO.Stream = req.GetRequestStream
+            Using rs As System.IO.Stream = req.GetRequestStream
                 Dim payloadbuf() As Byte = System.Text.Encoding.UTF8.GetBytes(payload)
                 rs.Write(payloadbuf, 0, payloadbuf.Length)
             End Using
 
             Try
                 Using response As HttpWebResponse = req.GetResponse
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                             If line.StartsWith("Auth=") Then
@@ -156,14 +118,14 @@ Public Class GoogleDocsFs
             Catch ex As WebException
                 Using response As HttpWebResponse = TryCast(ex.Response, HttpWebResponse)
                     If response IsNot Nothing Then
-                        Using sr As New IO.StreamReader(response.GetResponseStream)
+                        Using sr As New System.IO.StreamReader(response.GetResponseStream)
                             While Not sr.EndOfStream
                                 Dim line As String = sr.ReadLine
                                 ' An "Error=" line in the failure body becomes the message, with
                                 ' the WebException kept as inner; without such a line the original
                                 ' exception is rethrown.
                                 If line.StartsWith("Error=") Then
-                                    Throw New Exception(line.Substring(6), ex)
+                                    Throw New UnauthorizedException(line.Substring(6), ex, True)
                                 End If
                             End While
 
@@ -195,7 +157,8 @@ Public Class GoogleDocsFs
     ''' "a/" and "b/", so three listings are fetched. When names repeat, the first matching title
     ''' wins. A segment naming a file, at any depth, throws RemoteResourceNotFoundException.
     ''' </summary>
-    Public Overrides Function GetEntries(ByRef target As System.Uri) As Valrador.Fs.ResourceInfo()
+    Public Overrides Function GetEntries(ByVal id As ResourceId) As Valrador.Fs.ResourceInfo()
+        Dim target As Uri = id.Uri
         CheckUri(target)
         Dim contenturi As Uri = Nothing
         Dim baseuri As New Uri("gdocs:/")
@@ -214,11 +177,11 @@ Public Class GoogleDocsFs
                 ' Docs".
                 seg = Uri.UnescapeDataString(seg)
                 For j As Integer = 0 To r.Count - 1
-                    If r(j).Name = seg Then
+                    If UriUtil.GetLastName(r(j).Id.Uri) = seg Then
                         If Not r(j).IsCollection Then Throw New RemoteResourceNotFoundException(target)
                         contenturi = New Uri(r(j).Properties("content").Value)
                         i += 1
-                        baseuri = r(j).Uri
+                        baseuri = r(j).Id.Uri
                         ' Jumps to the end of the While body to descend one level. Reaching the
                         ' Throw means no entry matched.
                         GoTo NextGenerationPlease ' Used as 2 loops.
@@ -243,7 +206,7 @@ NextGenerationPlease:
 
         If target.Segments.Length <= 1 Then
             'Always root level is a collection.
-            Dim info As New ResourceInfo("", target, True, 0, Nothing)
+            Dim info As New ResourceInfo(New ResourceId(target, Me), True, 0, Nothing)
             info.Properties.Add("resourceId", "folder:root", "", False)
             'folder does not have own created time and lastmodified time.
             info.CanCopy = False
@@ -260,13 +223,13 @@ NextGenerationPlease:
                 seg = Uri.UnescapeDataString(seg)
 
                 For j As Integer = 0 To r.Count - 1
-                    If r(j).Name = seg Then
+                    If UriUtil.GetLastName(r(j).Id.Uri) = seg Then
                         'Last segment?
                         If i + 1 >= target.Segments.Length Then Return r(j)
                         If Not r(j).IsCollection Then Throw New RemoteResourceNotFoundException(target)
                         contenturi = New Uri(r(j).Properties("content").Value)
                         i += 1
-                        baseuri = r(j).Uri
+                        baseuri = r(j).Id.Uri
                         GoTo NextGenerationPlease ' Used as 2 loops.
                     End If
                 Next
@@ -283,7 +246,7 @@ NextGenerationPlease:
     ''' </summary>
     Private Function InnerGetEntries(ByVal contenturi As Uri, ByVal baseuri As Uri) As List(Of ResourceInfo)
         Dim root As Boolean
-        If contenturi Is Nothing Then contenturi = New Uri("https://docs.google.com/feeds/default/private/full/folder%3Aroot/contents") : root = True
+        If contenturi Is Nothing Then contenturi = New Uri(My.Settings.FeedUri & "folder%3Aroot/contents") : root = True
 
         Dim result As New List(Of ResourceInfo)
         Dim nexturi As Uri = contenturi
@@ -299,7 +262,7 @@ NextGenerationPlease:
             Dim responsebuf As String = ""
             Try
                 Using response As HttpWebResponse = req.GetResponse
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             responsebuf = sr.ReadToEnd
                         End While
@@ -308,7 +271,7 @@ NextGenerationPlease:
             Catch ex As WebException
                 Using response As HttpWebResponse = ex.Response
                     If response IsNot Nothing Then
-                        Using sr As New IO.StreamReader(response.GetResponseStream)
+                        Using sr As New System.IO.StreamReader(response.GetResponseStream)
                             While Not sr.EndOfStream
                                 Dim line As String = sr.ReadLine
                             End While
@@ -337,6 +300,7 @@ NextGenerationPlease:
                     Case "entry"
                         Dim info As New ResourceInfo
                         Dim valid As Boolean = True
+                        Dim title As String = ""
                         For Each k As Xml.XmlNode In e.ChildNodes
                             Select Case k.NamespaceURI
                                 Case "http://schemas.google.com/g/2005"
@@ -359,7 +323,7 @@ NextGenerationPlease:
                                             Dim id As String = k.InnerText
                                             info.Properties.Add("id", id.Substring(32), "", False)
                                         Case "title"
-                                            info.Name = k.InnerText
+                                            title = k.InnerText
                                         Case "published"
                                             info.CreationTime = DateTime.Parse(k.InnerText)
                                         Case "updated"
@@ -394,12 +358,10 @@ SkipThisEntry:
                         If Not valid Then Continue For
 
                         If info.IsCollection Then
-                            ' Folders get a trailing slash so that children resolve inside them.
-                            ' For example gdocs:/a/ with "b/" gives gdocs:/a/b/; without the
-                            ' slash, "b" would replace "a".
-                            info.Uri = New Uri(baseuri, info.Name & "/")
+                            ' Folders get a trailing slash, as folder URIs have it.
+                            info.Id = New ResourceId(UriUtil.AddLastSlash(UriUtil.CombineName(baseuri, title)), Me)
                         Else
-                            info.Uri = New Uri(baseuri, info.Name)
+                            info.Id = New ResourceId(UriUtil.CombineName(baseuri, title), Me)
                         End If
                         info.CanCopy = False
                         info.CanDelete = True
@@ -422,16 +384,16 @@ SkipThisEntry:
     ''' </summary>
     ''' <param name="target">Target</param>
     ''' <remarks>Throw exception when the target doesn't exist.</remarks>
-    Public Overrides Sub Delete(ByVal target As System.Uri)
+    Public Overrides Sub Delete(ByVal id As ResourceId)
         ' GetInfo makes a missing path throw before any delete request is sent.
-        Dim info As ResourceInfo = Me.GetInfo(target)
+        Dim info As ResourceInfo = Me.GetInfo(id.Uri)
 
         Dim requri As Uri
         ' Without delete=true the request moves the item to trash, as TrashOnDelete describes.
         If Me.TrashOnDelete Then
-            requri = New Uri("https://docs.google.com/feeds/default/private/full/" & Uri.EscapeDataString(info.Properties("resourceId").Value))
+            requri = New Uri(My.Settings.FeedUri & Uri.EscapeDataString(info.Properties("resourceId").Value))
         Else
-            requri = New Uri("https://docs.google.com/feeds/default/private/full/" & Uri.EscapeDataString(info.Properties("resourceId").Value) & "?delete=true")
+            requri = New Uri(My.Settings.FeedUri & Uri.EscapeDataString(info.Properties("resourceId").Value) & "?delete=true")
         End If
 
         Dim req As HttpWebRequest
@@ -454,7 +416,7 @@ SkipThisEntry:
         Catch ex As WebException
             Using response As HttpWebResponse = ex.Response
                 If response IsNot Nothing Then
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                         End While
@@ -471,7 +433,8 @@ SkipThisEntry:
     ''' </summary>
     ''' <param name="target">Target to create</param>
     ''' <remarks>Throw exception when the same name item is in the parent, or fail to create collection.</remarks>
-    Public Overrides Sub CreateCollection(ByVal target As System.Uri)
+    Public Overrides Function CreateCollection(ByVal parentid As ResourceId, ByVal name As String) As ReturnedInfo
+        Dim target As Uri = UriUtil.AddLastSlash(UriUtil.CombineName(parentid.Uri, name))
         'If root
         If target.Segments.Length <= 1 Then Throw New ArgumentOutOfRangeException()
 
@@ -480,7 +443,7 @@ SkipThisEntry:
         Dim requri As Uri
         ' For a parent at the root this gives .../full/folder%3Aroot/contents, since the colon is
         ' escaped.
-        requri = New Uri("https://docs.google.com/feeds/default/private/full/" & Uri.EscapeDataString(info.Properties("resourceId").Value) & "/contents")
+        requri = New Uri(My.Settings.FeedUri & Uri.EscapeDataString(info.Properties("resourceId").Value) & "/contents")
         Dim req As HttpWebRequest
         req = HttpWebRequest.Create(requri)
         req.Method = "POST"
@@ -491,7 +454,7 @@ SkipThisEntry:
         req.AllowWriteStreamBuffering = True
 
         Try
-            Using ws As New IO.StreamWriter(req.GetRequestStream)
+            Using ws As New System.IO.StreamWriter(req.GetRequestStream)
                 ws.WriteLine("<?xml version='1.0' encoding='UTF-8'?>")
                 ws.WriteLine("<entry xmlns=""http://www.w3.org/2005/Atom"">")
                 ws.WriteLine("<category scheme=""http://schemas.google.com/g/2005#kind"" term=""http://schemas.google.com/docs/2007#folder""/>")
@@ -513,7 +476,7 @@ SkipThisEntry:
         Catch ex As WebException
             Using response As HttpWebResponse = ex.Response
                 If response IsNot Nothing Then
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                         End While
@@ -523,16 +486,29 @@ SkipThisEntry:
             End Using
             Throw
         End Try
-    End Sub
+        Return New ResourceId(target, Me)
+    End Function
 
     ''' <summary>
     ''' Move resource.
     ''' </summary>
     ''' <param name="source">Move source</param>
     ''' <param name="destination">Move destination</param>
-    Public Overrides Sub Move(ByVal source As System.Uri, ByVal destination As System.Uri, ByVal overwrite As Boolean)
+    Public Overrides Function Move(ByVal id As ResourceId, ByVal newparentid As ResourceId, ByVal newname As String, ByVal overwrite As Boolean) As ReturnedInfo
 
-    End Sub
+    End Function
+
+    Public Overrides Function Copy(ByVal id As ResourceId, ByVal newparentid As ResourceId, ByVal newname As String, ByVal overwrite As Boolean) As ReturnedInfo
+        Throw New NotSupportedException
+    End Function
+
+    Public Overrides Function SetResourceInfo(ByVal info As ResourceInfo, ByVal original As ResourceInfo) As ReturnedInfo
+        Throw New NotSupportedException
+    End Function
+
+    Public Overrides Function SetProperties(ByVal id As ResourceId, ByVal prop As ResourceProperties) As ReturnedInfo
+        Throw New NotSupportedException
+    End Function
 
 #End Region
 #Region " Stream "
@@ -541,12 +517,12 @@ SkipThisEntry:
     ''' set to 0 and -1 to tell the caller the offset was ignored and the length is unknown. A
     ''' length of 0 is rejected; negative values pass.
     ''' </summary>
-    Public Overrides Function OpenRead(ByVal target As System.Uri, ByRef start As Long, ByRef length As Long) As System.IO.Stream
+    Public Overrides Function OpenRead(ByVal id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
         If start < 0 Then Throw New ArgumentOutOfRangeException("start")
         If length = 0 Then Throw New ArgumentOutOfRangeException("length")
-        CheckUri(target)
+        CheckUri(id.Uri)
 
-        Dim info As ResourceInfo = Me.GetInfo(target)
+        Dim info As ResourceInfo = Me.GetInfo(id.Uri)
 
         Dim requri As Uri
         requri = New Uri(info.Properties("content").Value)
@@ -567,7 +543,7 @@ SkipThisEntry:
         Catch ex As WebException
             Using response2 As HttpWebResponse = ex.Response
                 If response2 IsNot Nothing Then
-                    Using sr As New IO.StreamReader(response2.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response2.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                         End While
@@ -578,16 +554,16 @@ SkipThisEntry:
             Throw
         End Try
 
-        Dim stream As IO.Stream = response.GetResponseStream
+        Dim stream As System.IO.Stream = response.GetResponseStream
 
         ' The body is decompressed according to Content-Encoding; any other encoding is returned
         ' as received.
         If response.Headers(HttpResponseHeader.ContentEncoding) IsNot Nothing Then
             Select Case response.Headers(HttpResponseHeader.ContentEncoding).ToLower
                 Case "gzip", "x-gzip"
-                    stream = New IO.Compression.GZipStream(stream, IO.Compression.CompressionMode.Decompress)
+                    stream = New System.IO.Compression.GZipStream(stream, System.IO.Compression.CompressionMode.Decompress)
                 Case "deflate"
-                    stream = New ZlibStream(stream, IO.Compression.CompressionMode.Decompress, False, True)
+                    stream = New ZlibStream(stream, System.IO.Compression.CompressionMode.Decompress, False, True)
                 Case Else
             End Select
         End If
@@ -602,7 +578,8 @@ SkipThisEntry:
     ''' exist. Length 0 is accepted and a negative length is rejected. The returned stream must be
     ''' closed to finish the upload.
     ''' </summary>
-    Public Overrides Function OpenWrite(ByVal target As System.Uri, ByVal length As Long) As System.IO.Stream
+    Public Overrides Function OpenWrite(ByVal parentid As ResourceId, ByVal name As String, ByVal length As Long, ByVal prop As ResourceProperties) As System.IO.Stream
+        Dim target As Uri = UriUtil.CombineName(parentid.Uri, name)
         If length < 0 Then Throw New ArgumentOutOfRangeException("length")
         CheckUri(target)
         'If root
@@ -611,14 +588,14 @@ SkipThisEntry:
         Dim info As ResourceInfo = Me.GetInfo(UriUtil.GetParent(target))
 
         Dim requri As Uri
-        requri = New Uri("https://docs.google.com/feeds/default/private/full/" & Uri.EscapeDataString(info.Properties("resourceId").Value) & "/contents?convert=false")
+        requri = New Uri(My.Settings.FeedUri & Uri.EscapeDataString(info.Properties("resourceId").Value) & "/contents?convert=false")
         Dim req As HttpWebRequest
         req = HttpWebRequest.Create(requri)
         req.Method = "POST"
         req.Headers.Add("Authorization", Auth)
         req.Headers.Add("GData-Version", "3.0")
         ' The file name travels escaped in the Slug header, since the body is the raw content.
-        req.Headers.Add("Slug", Uri.EscapeDataString(UriUtil.GetLastSegment(target)))
+        req.Headers.Add("Slug", Uri.EscapeDataString(name))
         req.ContentType = "application/octet-stream"
         req.Proxy = Me.Proxy
         ' With buffering off and chunked sending, bytes go out as they are written and no
@@ -626,13 +603,13 @@ SkipThisEntry:
         req.AllowWriteStreamBuffering = False
         req.SendChunked = True
 
-        Dim writestream As IO.Stream = Nothing
+        Dim writestream As System.IO.Stream = Nothing
         Try
             writestream = req.GetRequestStream
         Catch ex As WebException
             Using response As HttpWebResponse = ex.Response
                 If response IsNot Nothing Then
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                         End While
@@ -648,7 +625,7 @@ SkipThisEntry:
             cn = New CloseNotifyStream(writestream)
             ' Tag carries the request so the close handler can fetch its response. The handler is
             ' attached before the stream is handed out, so no close is missed.
-            AddHandler cn.ClosedEvent, AddressOf WriteStream_Close
+            AddHandler cn.CloseEvent, AddressOf WriteStream_Close
         Catch ex As Exception
             ' If wrapping fails, the raw request stream is closed here because nothing else holds
             ' it.
@@ -684,7 +661,7 @@ SkipThisEntry:
         Catch ex As WebException
             Using response As HttpWebResponse = ex.Response
                 If response IsNot Nothing Then
-                    Using sr As New IO.StreamReader(response.GetResponseStream)
+                    Using sr As New System.IO.StreamReader(response.GetResponseStream)
                         While Not sr.EndOfStream
                             Dim line As String = sr.ReadLine
                         End While
@@ -694,6 +671,29 @@ SkipThisEntry:
             End Using
             Throw
         End Try
+    End Sub
+
+    Public Overrides Function OpenWriteOver(ByVal id As ResourceId, ByVal length As Long) As System.IO.Stream
+        Throw New NotSupportedException
+    End Function
+
+    Public Overrides Function OpenWriteResume(ByVal id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
+        Throw New NotSupportedException
+    End Function
+
+    ''' <summary>Closes the upload stream (which reads the answer) and returns the new file's id.</summary>
+    Public Overrides Function CloseWrite(ByVal st As System.IO.Stream) As ReturnedInfo
+        st.Close()
+        Dim cn As CloseNotifyStream = CType(CType(st, PartialStream).BaseStream, CloseNotifyStream)
+        Return New ResourceId(CType(CType(cn.Tag, Object())(1), Uri), Me)
+    End Function
+
+    Public Overrides Function GetLock(ByVal id As ResourceId, ByVal owner As String, ByVal timeoutseconds As Integer, ByVal scope As LockScope) As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Sub ReleaseLock(ByVal id As ResourceId, ByVal locktoken As String)
+        Throw New NotImplementedException()
     End Sub
 #End Region
 #End Region

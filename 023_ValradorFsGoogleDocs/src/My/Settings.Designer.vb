@@ -38,6 +38,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.google.com/accounts/ClientLogin")> _
+        Public ReadOnly Property ClientLoginUri() As String
+            Get
+                Return CType(Me("ClientLoginUri"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://docs.google.com/feeds/default/private/full/")> _
+        Public ReadOnly Property FeedUri() As String
+            Get
+                Return CType(Me("FeedUri"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

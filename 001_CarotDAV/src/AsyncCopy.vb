@@ -613,19 +613,19 @@ Public Class AsyncCopy
 
       Dim IsCollection As Boolean = _
         (vfinfo.FileAttributes And FileAttributes.Directory) <> 0
-      If (vfinfo.Flags And ShellFileDescriptorFlags.FileSize) <> 0 Then
+      If (vfinfo.Flags And Valrador.Com.FDFlags.FD_FILESIZE) <> 0 Then
         Me.Size = CLng(vfinfo.FileSize)
       End If
-      If (vfinfo.Flags And ShellFileDescriptorFlags.Attributes) <> 0 Then
+      If (vfinfo.Flags And Valrador.Com.FDFlags.FD_ATTRIBUTES) <> 0 Then
         Me.Attribute = vfinfo.FileAttributes
       End If
-      If (vfinfo.Flags And ShellFileDescriptorFlags.LastWriteTime) <> 0 Then
+      If (vfinfo.Flags And Valrador.Com.FDFlags.FD_WRITESTIME) <> 0 Then
         Me.LastModifiedTime = vfinfo.LastWriteTime
       End If
-      If (vfinfo.Flags And ShellFileDescriptorFlags.CreationTime) <> 0 Then
+      If (vfinfo.Flags And Valrador.Com.FDFlags.FD_CREATETIME) <> 0 Then
         Me.CreationTime = vfinfo.CreationTime
       End If
-      If (vfinfo.Flags And ShellFileDescriptorFlags.LastAccessTime) <> 0 Then
+      If (vfinfo.Flags And Valrador.Com.FDFlags.FD_ACCESSTIME) <> 0 Then
         Me.LastAccessTime = vfinfo.LastAccessTime
       End If
       ' A folder descriptor overrides any size it carried with 0.
@@ -1402,7 +1402,7 @@ Public Class AsyncCopy
       Me.pCurrentDesc = dtask.GetDownloadFileName
       Try
         Dim local As SimpleResourceInfo = _
-          SimpleResourceInfo.CreateLocalFileInfo(localpath)
+          SimpleResourceInfo.CreateLocal(localpath)
         Dim [ctype] As ConflictType
         If local Is Nothing = True Then
           [ctype] = ConflictType.NoConfliction
@@ -1428,7 +1428,7 @@ Public Class AsyncCopy
           Dim server As New SimpleResourceInfo( _
             dtask.GetDownloadFileName, dtask.Size, dtask.LastModifiedTime, True)
           Dim e As New CopyConflictedEventArgs(server, local, _
-            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialContentGet) > 0, _
+            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialRead) > 0, _
             CType(&H13FFFF, Valrador.Fs.FsAbility), userretrycount)
           RaiseEvent ConflictionOccurred(Me, e)
           cresult = e.Result.Action
@@ -1512,7 +1512,7 @@ Public Class AsyncCopy
       Try
         Dim [resume] As Long = 0L
         Dim iflocal As SimpleResourceInfo = _
-          SimpleResourceInfo.CreateLocalFileInfo(localpath)
+          SimpleResourceInfo.CreateLocal(localpath)
         Dim [ctype] As ConflictType
         If iflocal Is Nothing = True Then
           [ctype] = ConflictType.NoConfliction
@@ -1536,7 +1536,7 @@ Public Class AsyncCopy
           Dim ifserver As New SimpleResourceInfo( _
             dtask.GetDownloadFileName, dtask.Size, dtask.LastModifiedTime, False)
           Dim e As New CopyConflictedEventArgs(ifserver, iflocal, _
-            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialContentGet) > 0, _
+            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialRead) > 0, _
             CType(&H13FFFF, Valrador.Fs.FsAbility), userretrycount)
           RaiseEvent ConflictionOccurred(Me, e)
           cresult = e.Result.Action
@@ -1874,7 +1874,7 @@ Public Class AsyncCopy
             utask.LocalPath, utask.Size, utask.LastModifiedTime, True)
           Dim ifServer As New SimpleResourceInfo(remotefileinfo)
           Dim e As New CopyConflictedEventArgs(ifLocal, ifServer, _
-            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialContentPut) > 0, _
+            [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialWrite) > 0, _
             Me.pFS.Ability, userretrycount)
 
           RaiseEvent ConflictionOccurred(Me, e)
@@ -2009,7 +2009,7 @@ Public Class AsyncCopy
               utask.LocalPath, utask.Size, utask.LastModifiedTime, True)
             Dim ifServer As New SimpleResourceInfo(localinfo)
             Dim e As New CopyConflictedEventArgs(ifLocal, ifServer, _
-              [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialContentPut) > 0, _
+              [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialWrite) > 0, _
               Me.pFS.Ability, userretrycount)
 
             RaiseEvent ConflictionOccurred(Me, e)

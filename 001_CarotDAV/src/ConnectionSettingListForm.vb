@@ -68,7 +68,7 @@ Public Class ConnectionSettingListForm
 
         Dim itemClicked As EventHandler = AddressOf ToolStripMenuItem_Click
 
-        Dim ts As FsManager.TypeNamePair() = Valrador.Fs.FsManager.GetFsNameAndType()
+        Dim ts As FsManager.TypeNamePair() = FsManager.GetFsNameAndType()
         Dim j As Integer
         For j = 0 To ts.Length - 1
             Dim m As ToolStripMenuItem = New ToolStripMenuItem(ts(j).Name)
@@ -120,9 +120,9 @@ Public Class ConnectionSettingListForm
         Dim offsetX As Integer = 0
         e.DrawBackground()
 
-        If elem.HasFavicon Then
-            Using bmp As Bitmap = elem.GetFavicon
-                e.Graphics.DrawImage(elem.GetFavicon(), e.Bounds.Left, e.Bounds.Top, 16, 16)
+        If Not String.IsNullOrEmpty(elem.FaviconName) Then
+            Using bmp As Bitmap = MainForm.GetFavicon(elem).ToBitmap
+                e.Graphics.DrawImage(bmp, e.Bounds.Left, e.Bounds.Top, 16, 16)
             End Using
             offsetX += 16
         End If
@@ -319,16 +319,16 @@ Public Class ConnectionSettingListForm
             Dim f As String = SaveFileDialog1.FileName
             ' FsTypes is passed as extra known types so derived settings serialize under the base
             ' type. Import uses the same list, so exported files read back.
-            Dim xS As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(ConnectionSettingBase), Valrador.Fs.FsManager.FsTypes)
+            Dim xS As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(ConnectionSettingBase), FsManager.FsTypes)
             ' Serializing to memory first means the file is only created once serialization has
             ' succeeded. ToArray still works after the StreamWriter closes ms.
-            Using ms As New IO.MemoryStream
-                Using sw As IO.TextWriter = New IO.StreamWriter(ms)
+            Using ms As New System.IO.MemoryStream
+                Using sw As System.IO.TextWriter = New System.IO.StreamWriter(ms)
                     xS.Serialize(sw, Me.SelectedConnectionSetting)
                 End Using
 
                 ' ファイルへ書き込む
-                Using fs As New IO.FileStream(f, IO.FileMode.Create, IO.FileAccess.Write)
+                Using fs As New System.IO.FileStream(f, System.IO.FileMode.Create, System.IO.FileAccess.Write)
                     Dim bytes As Byte() = ms.ToArray()
                     fs.Write(bytes, 0, bytes.Length)
                 End Using
@@ -351,9 +351,9 @@ Public Class ConnectionSettingListForm
         Try
             Dim f As String = OpenFileDialog1.FileName
 
-            Dim xS As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(ConnectionSettingBase), Valrador.Fs.FsManager.FsTypes)
+            Dim xS As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(ConnectionSettingBase), FsManager.FsTypes)
             Dim c As ConnectionSettingBase
-            Using sr As IO.TextReader = New IO.StreamReader(f)
+            Using sr As System.IO.TextReader = New System.IO.StreamReader(f)
                 Dim readerSettings As New Xml.XmlReaderSettings()
                 ' A file containing a DTD makes Create or Deserialize throw, and no external
                 ' resources are resolved. That error is reported by the catch below.

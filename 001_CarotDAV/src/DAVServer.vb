@@ -672,7 +672,7 @@ ConnectionError:
             Dim tempcreation As DateTime = DateTime.MinValue
             Dim templastmod As DateTime = DateTime.MinValue
             Dim templastaccess As DateTime = DateTime.MinValue
-            Dim tempattr As IO.FileAttributes = Nothing
+            Dim tempattr As System.IO.FileAttributes = Nothing
             Dim propertynode As XmlNode = reqdoc.DocumentElement
             If propertynode.LocalName = "propertyupdate" Then
                 If Not propertynode.NamespaceURI = "DAV:" Then
@@ -706,7 +706,7 @@ ConnectionError:
                                 If Not Integer.TryParse(targetnode.InnerText, Globalization.NumberStyles.HexNumber, Nothing, intemp) Then
                                     GoTo BadRequest
                                 Else
-                                    tempattr = CType(intemp, IO.FileAttributes)
+                                    tempattr = CType(intemp, System.IO.FileAttributes)
                                 End If
                             End If
                         Next
@@ -716,10 +716,10 @@ ConnectionError:
                         GoTo BadRequest
                     End If
                 Next
-                If (fs.Ability And Ability.CanSetAttribute) = 0 Then tempattr = CType(-1, IO.FileAttributes)
-                If (fs.Ability And Ability.CanSetLastModifiedTime) = 0 Then templastmod = DateTime.MinValue
-                If (fs.Ability And Ability.CanSetCreationTime) = 0 Then tempcreation = DateTime.MinValue
-                If (fs.Ability And Ability.CanSetLastAccessTime) = 0 Then templastaccess = DateTime.MinValue
+                If (fs.Ability And FsAbility.Attribute) = 0 Then tempattr = CType(-1, System.IO.FileAttributes)
+                If (fs.Ability And FsAbility.LastModifiedTime) = 0 Then templastmod = DateTime.MinValue
+                If (fs.Ability And FsAbility.CreationTime) = 0 Then tempcreation = DateTime.MinValue
+                If (fs.Ability And FsAbility.LastAccessTime) = 0 Then templastaccess = DateTime.MinValue
                 Dim ri As ResourceInfo
                 Try
                     ri = fs.GetInfo(path)
@@ -749,13 +749,13 @@ ConnectionError:
                     sb &= "<M:Win32CreationTime>" & ri.CreationTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32CreationTime>"
                     sb &= "<M:Win32LastAccessTime>" & ri.LastAccessTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastAccessTime>"
                     sb &= "<M:Win32LastModifiedTime>" & ri.LastModifiedTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastModifiedTime>"
-                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute Or IO.FileAttributes.Directory).ToString("X8") & "</M:Win32FileAttributes>"
+                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute Or System.IO.FileAttributes.Directory).ToString("X8") & "</M:Win32FileAttributes>"
                 Else
                     sb &= "<D:getcontentlength>" & ri.Size & "</D:getcontentlength>"
                     sb &= "<M:Win32CreationTime>" & ri.CreationTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32CreationTime>"
                     sb &= "<M:Win32LastAccessTime>" & ri.LastAccessTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastAccessTime>"
                     sb &= "<M:Win32LastModifiedTime>" & ri.LastModifiedTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastModifiedTime>"
-                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute And (Not IO.FileAttributes.Directory)).ToString("X8") & "</M:Win32FileAttributes>"
+                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute And (Not System.IO.FileAttributes.Directory)).ToString("X8") & "</M:Win32FileAttributes>"
                 End If
                 sb &= "</D:prop><D:status>HTTP/1.1 200 OK</D:status>"
                 sb &= "</D:propstat>"

@@ -195,7 +195,7 @@ Public NotInheritable Class FsManager
     ''' </summary>
     Public Shared Function GetDefaultFaviconPath(ByVal type As Type) As String
         If pGetDefaultFaviconMethodInfos.ContainsKey(type) Then
-            Return IO.Path.Combine(Application.StartupPath, pFsTypeDllNameDic(type))
+            Return System.IO.Path.Combine(Application.StartupPath, pFsTypeDllNameDic(type))
         End If
         Return pFsBaseDllPath
     End Function

@@ -93,25 +93,25 @@ Partial Public Class FsTestForm
         pFS = fs
         TextBox2.Text = root.ToString
         ' Abilities
-        CheckBoxL.Checked = pFS.Ability And FsAbility.List
-        CheckBoxR.Checked = pFS.Ability And FsAbility.ReadFile
-        CheckBoxW.Checked = pFS.Ability And FsAbility.WriteFile
-        CheckBoxC.Checked = pFS.Ability And FsAbility.CreateDirectory
-        CheckBoxCP.Checked = pFS.Ability And FsAbility.CopyFile
-        CheckBoxMV.Checked = pFS.Ability And FsAbility.MoveFile
+        CheckBoxL.Checked = pFS.Ability And FsAbility.Listing
+        CheckBoxR.Checked = pFS.Ability And FsAbility.Read
+        CheckBoxW.Checked = pFS.Ability And FsAbility.Write
+        CheckBoxC.Checked = pFS.Ability And FsAbility.CreateCollection
+        CheckBoxCP.Checked = pFS.Ability And FsAbility.Copy
+        CheckBoxMV.Checked = pFS.Ability And FsAbility.Move
         CheckBoxRN.Checked = pFS.Ability And FsAbility.Rename
-        CheckBoxLO.Checked = pFS.Ability And FsAbility.LocalCopy
-        CheckBoxOW.Checked = pFS.Ability And FsAbility.Overwrite
+        CheckBoxLO.Checked = pFS.Ability And FsAbility.Lock
+        CheckBoxOW.Checked = pFS.Ability And FsAbility.OverWriteFile
         CheckBoxLMT.Checked = pFS.Ability And FsAbility.LastModifiedTime
         CheckBoxCT.Checked = pFS.Ability And FsAbility.CreationTime
         CheckBoxLAT.Checked = pFS.Ability And FsAbility.LastAccessTime
         CheckBoxPR.Checked = pFS.Ability And FsAbility.PartialRead
         CheckBoxPW.Checked = pFS.Ability And FsAbility.PartialWrite
-        CheckBoxPP.Checked = pFS.Ability And FsAbility.PreAuth
+        CheckBoxPP.Checked = pFS.Ability And FsAbility.Property
         CheckBoxIG.Checked = pFS.Ability And FsAbility.IgnoreCase
         CheckBoxMoveOver.Checked = pFS.Ability And FsAbility.MoveOver
         CheckBoxCopyOver.Checked = pFS.Ability And FsAbility.CopyOver
-        CheckBoxSameName.Checked = pFS.Ability And FsAbility.CopyToSameName
+        CheckBoxSameName.Checked = pFS.Ability And FsAbility.IgnoreSameName
     End Sub
 
     ''' <summary>

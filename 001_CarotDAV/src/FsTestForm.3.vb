@@ -443,16 +443,16 @@ Partial Public Class FsTestForm
                 ' Each editable property is tested alone. DateTime.MinValue fills the times that
                 ' are not under test, and CType(-1, FileAttributes) fills the attributes when they
                 ' are not under test.
-                If (pFS.Ability And FsAbility.EditableAttributes) <> 0 Then
+                If (pFS.Ability And FsAbility.Attribute) <> 0 Then
                     Call SetPropTest1(targeturi, name, New ResourceProperties(dte, dte, dte, a))
                 End If
-                If (pFS.Ability And FsAbility.EditableCreationTime) <> 0 Then
+                If (pFS.Ability And FsAbility.CreationTime) <> 0 Then
                     Call SetPropTest1(targeturi, name, New ResourceProperties(ca, dte, dte, CType(-1, FileAttributes)))
                 End If
-                If (pFS.Ability And FsAbility.EditableLastWriteTime) <> 0 Then
+                If (pFS.Ability And FsAbility.LastModifiedTime) <> 0 Then
                     Call SetPropTest1(targeturi, name, New ResourceProperties(dte, ca, dte, CType(-1, FileAttributes)))
                 End If
-                If (pFS.Ability And FsAbility.EditableLastAccessTime) <> 0 Then
+                If (pFS.Ability And FsAbility.LastAccessTime) <> 0 Then
                     Call SetPropTest1(targeturi, name, New ResourceProperties(dte, dte, ca, CType(-1, FileAttributes)))
                 End If
 

@@ -63,7 +63,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move file to existing file
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFile(baseid, name, seed, FileSize)
             ' The target gets seed2 and 10 bytes, unlike the source's seed and FileSize. After the
             ' refused move, reading both back shows that neither file was touched or swapped.
@@ -111,7 +111,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move folder to existing folder
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFolder(baseid, name).Id
             Dim destid As ResourceId = SubCreateFolder(baseid, destname).Id
             Try
@@ -174,7 +174,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move file to existing destination
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFile(baseid, name, seed, FileSize)
             ' The occupying file sits under dirid with the same name, so it clashes with a move
             ' that keeps the name.
@@ -218,7 +218,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move dir to existing destination
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFolder(baseid, name).Id
             Dim destid As ResourceId = SubCreateFolder(dirid, name).Id
             Try
@@ -282,7 +282,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move file to existing destination
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFile(baseid, name, seed, FileSize)
             Dim destid As ResourceId = SubCreateFile(dirid, destname, seed2, 10)
             Try
@@ -325,7 +325,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo3.Id)
 
         'move dir to existing destination
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 Then
             sourceid = SubCreateFolder(baseid, name).Id
             Dim destid As ResourceId = SubCreateFolder(dirid, destname).Id
             Try
@@ -525,7 +525,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo0.Id)
 
         'copy file to existing file
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 AndAlso (pFS.Ability And InternalFileSystemAbility.Overwrite) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 AndAlso (pFS.Ability And FsAbility.OverWriteFile) = 0 Then
             sourceid = SubCreateFile(baseid, name, seed, FileSize)
             Dim destid As ResourceId = SubCreateFile(baseid, destname, seed2, 10)
             Try
@@ -577,7 +577,7 @@ Partial Public Class FsTestForm
         pFS.Delete(tinfo0.Id)
 
         'copy folder to existing folder
-        If (pFS.Ability And FileSystemAbility.CheckDestinationExists) = 0 AndAlso (pFS.Ability And InternalFileSystemAbility.Overwrite) = 0 Then
+        If (pFS.Ability And FsAbility.ForceOverwrite) = 0 AndAlso (pFS.Ability And FsAbility.OverWriteFile) = 0 Then
             tinfo = SubCreateFolder(baseid, name)
             ' If CanCopy is False, tinfo still refers to the folder just created, so the delete
             ' after this block still removes it.

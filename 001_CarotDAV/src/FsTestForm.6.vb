@@ -98,8 +98,8 @@ Partial Public Class FsTestForm
 
         ' Copy -> AlreadyExists
         If True AndAlso _
-            ((pFS.Ability And FsAbility.Overwrite) = 0) AndAlso _
-            ((pFS.Ability And FsAbility.DestinationIsReadonlyCollection) = 0) Then
+            ((pFS.Ability And FsAbility.OverWriteFile) = 0) AndAlso _
+            ((pFS.Ability And FsAbility.None) = 0) Then
             ' Overwriteしない場合
             ' DestinationにAlreadyExistsで失敗する
 
@@ -204,8 +204,8 @@ Partial Public Class FsTestForm
 
         ' Copy -> AlreadyExists、Collection
         If True AndAlso _
-            ((pFS.Ability And FsAbility.Overwrite) = 0) AndAlso _
-            ((pFS.Ability And FsAbility.DestinationIsReadonlyCollection) = 0) Then
+            ((pFS.Ability And FsAbility.OverWriteFile) = 0) AndAlso _
+            ((pFS.Ability And FsAbility.None) = 0) Then
             ' Overwriteしない場合
             ' DestinationにAlreadyExistsで失敗する
 
@@ -226,13 +226,13 @@ Partial Public Class FsTestForm
     
                 ' source
                 sourceColl = pFS.GetInfo(baseId, name)
-                If Not sourceColl.IsCollection() Then
+                If Not sourceColl.IsCollection Then
                     Throw New Exception()
                 End If
     
                 ' destination
                 rd = pFS.GetInfo(destinationDirId, name)
-                If Not rd.IsCollection() Then
+                If Not rd.IsCollection Then
                     Throw New Exception()
                 End If
                 pFS.Delete(rd.Id)
@@ -330,8 +330,8 @@ Partial Public Class FsTestForm
 
         ' Copy -> AlreadyExists
         If True AndAlso _
-            ((pFS.Ability And FsAbility.Overwrite) = 0) AndAlso _
-            ((pFS.Ability And FsAbility.DestinationIsReadonlyCollection) = 0) Then
+            ((pFS.Ability And FsAbility.OverWriteFile) = 0) AndAlso _
+            ((pFS.Ability And FsAbility.None) = 0) Then
             ' Overwriteしない場合
             ' DestinationにAlreadyExistsで失敗する
 
@@ -425,8 +425,8 @@ Partial Public Class FsTestForm
 
         ' Copy -> AlreadyExists、Collection
         If True AndAlso _
-            ((pFS.Ability And FsAbility.Overwrite) = 0) AndAlso _
-            ((pFS.Ability And FsAbility.DestinationIsReadonlyCollection) = 0) Then
+            ((pFS.Ability And FsAbility.OverWriteFile) = 0) AndAlso _
+            ((pFS.Ability And FsAbility.None) = 0) Then
             ' Overwriteしない場合
             ' DestinationにAlreadyExistsで失敗する
 
@@ -447,13 +447,13 @@ Partial Public Class FsTestForm
 
                 ' source
                 sourceColl = pFS.GetInfo(baseId, name)
-                If Not sourceColl.IsCollection() Then
+                If Not sourceColl.IsCollection Then
                     Throw New Exception()
                 End If
 
                 ' destination
                 rd = pFS.GetInfo(destinationDirId, destname)
-                If Not rd.IsCollection() Then
+                If Not rd.IsCollection Then
                     Throw New Exception()
                 End If
                 pFS.Delete(rd.Id)
@@ -730,7 +730,7 @@ Partial Public Class FsTestForm
         ' Each property the backend cannot set is reset to a sentinel: -1 for Attributes, MinValue
         ' for the times. Every later check skips a sentinel, so only supported properties are
         ' verified.
-        If (pFS.Ability() And FsAbility.Attributes) = 0 Then
+        If (pFS.Ability() And FsAbility.Attribute) = 0 Then
             prop.Attributes = CType(-1, FileAttributes)
         End If
         If (pFS.Ability() And FsAbility.LastModifiedTime) = 0 Then
@@ -798,7 +798,7 @@ Partial Public Class FsTestForm
         If Not (fileId.IsCollection()) Then
             Throw New Exception()
         End If
-        If Not (info3.IsCollection()) Then
+        If Not (info3.IsCollection) Then
             Throw New Exception()
         End If
         ' Directory is ORed into both sides, so a collection passes whether or not the server
@@ -851,7 +851,7 @@ Partial Public Class FsTestForm
         End If
         ' The attributes the test set are cleared before Delete, so the item is not deleted with
         ' them still applied.
-        If (pFS.Ability() And FsAbility.Attributes) <> 0 Then
+        If (pFS.Ability() And FsAbility.Attribute) <> 0 Then
             pFS.SetProperties(fileId, New ResourceProperties(CType(0, FileAttributes)))
         End If
         ' The collection must be gone before SubCreateFile reuses the same name for the file
@@ -925,7 +925,7 @@ Partial Public Class FsTestForm
         If Not RiEqual(info, di) Then
             Throw New Exception()
         End If
-        If (pFS.Ability() And FsAbility.Attributes) <> 0 Then
+        If (pFS.Ability() And FsAbility.Attribute) <> 0 Then
             pFS.SetProperties(fileId, New ResourceProperties(CType(0, FileAttributes)))
         End If
         pFS.Delete(fileId)

@@ -248,6 +248,8 @@ Partial Public Class MainForm
 
         ' 画面上の設定をしておく
         Me.Size = pSetting.FormSize
+        ' Windows raises a size below MinimumSize (as the empty size of new settings) to it; Mono does not.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Me.Size = New Size(Math.Max(Me.Width, MinimumSize.Width), Math.Max(Me.Height, MinimumSize.Height))
 
         ' ステータスバーの表示
         StatusBarChange(pSetting.ShowStatusBar)
@@ -609,8 +611,8 @@ Partial Public Class MainForm
         For Each t As Uri In targets
 
             Try
-                Using stream As IO.Stream = pCache.OpenRead(fs, t)
-                    Using ms As New IO.MemoryStream
+                Using stream As System.IO.Stream = pCache.OpenRead(fs, t)
+                    Using ms As New System.IO.MemoryStream
                         Dim readCount As Integer
                         Do
                             readCount = stream.Read(buffer, 0, buffer.Length)
@@ -686,7 +688,7 @@ Partial Public Class MainForm
                     Directory.CreateDirectory(tempPath)
                 End If
                 tempPath = Path.Combine(tempPath, faviconname)
-                Using fs As New IO.FileStream(tempPath, FileMode.Create)
+                Using fs As New System.IO.FileStream(tempPath, FileMode.Create)
                     fs.Write(buffer, 0, buffer.Length)
                 End Using
                 ' Reopening the written file confirms it loads as a 16x16 icon before the setting

@@ -79,11 +79,11 @@ Partial Public Class MainForm
 
                 Me.ResourceListView.SetTileVisibleColumn(item.Index, 1)
                 Select Case cs.SecureType
-                    Case SecureType.Insecure
+                    Case SecureType.None
                         WallMarkListView.ListViewOverlay(item, WallMarkListView.MarkType.Warning)
                     Case SecureType.Secure
                         'NOP
-                    Case SecureType.ExceptSelfSignedCA
+                    Case SecureType.Warning
                         WallMarkListView.ListViewOverlay(item, WallMarkListView.MarkType.Warning)
                 End Select
 
@@ -244,11 +244,11 @@ Partial Public Class MainForm
                 If Not encid Is Nothing Then
                     info.IsEncrypted = encid.Encrypted
                 End If
-                info.CanCopy = (Me.pFs.Ability And Valrador.Fs.FsAbility.CoreCopy) <> Valrador.Fs.FsAbility.None
-                info.CanDelete = (Me.pFs.Ability And Valrador.Fs.FsAbility.CoreDelete) <> Valrador.Fs.FsAbility.None
-                info.CanMove = (Me.pFs.Ability And Valrador.Fs.FsAbility.CoreMove) <> Valrador.Fs.FsAbility.None
-                info.CanRename = (Me.pFs.Ability And Valrador.Fs.FsAbility.CoreRename) <> Valrador.Fs.FsAbility.None
-                info.CanSetInfo = (Me.pFs.Ability And Valrador.Fs.FsAbility.ExtensionSetInfo) <> Valrador.Fs.FsAbility.None
+                info.CanCopy = (Me.pFs.Ability And Valrador.Fs.FsAbility.Copy) <> Valrador.Fs.FsAbility.None
+                info.CanDelete = (Me.pFs.Ability And Valrador.Fs.FsAbility.Delete) <> Valrador.Fs.FsAbility.None
+                info.CanMove = (Me.pFs.Ability And Valrador.Fs.FsAbility.Move) <> Valrador.Fs.FsAbility.None
+                info.CanRename = (Me.pFs.Ability And Valrador.Fs.FsAbility.Rename) <> Valrador.Fs.FsAbility.None
+                info.CanSetInfo = (Me.pFs.Ability And Valrador.Fs.FsAbility.BasicProp) <> Valrador.Fs.FsAbility.None
             Else
                 id = info.Id
             End If

@@ -72,7 +72,7 @@ Partial Public Class MainForm
         If Not IsConnected Then Exit Sub
 
         ' Move is offered only if the file system supports it and every selected item CanMove.
-        Dim CanMove As Boolean = ((pFs.Ability And AvailableOperation.Move) <> 0)
+        Dim CanMove As Boolean = ((pFs.Ability And FsAbility.Move) <> 0)
         Dim ResourceInfos(ResourceListView.SelectedItems.Count - 1) As ResourceInfo
         Dim i As Integer
         For i = 0 To ResourceListView.SelectedItems.Count - 1

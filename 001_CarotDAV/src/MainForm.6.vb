@@ -61,7 +61,7 @@ Partial Public Class MainForm
 				Me.SecureToolStripLabel.Image = My.Resources.Lock
 				Me.SecureToolStripLabel.Visible = True
 				Me.UriToolStripTextBox.BackColor = Color.PaleGreen
-			ElseIf pFs.LastSecureType = SecureType.Insecure Then
+			ElseIf pFs.LastSecureType = SecureType.None Then
 				Me.SecureToolStripLabel.Image = My.Resources.Warning
 				Me.SecureToolStripLabel.Visible = True
 				Me.UriToolStripTextBox.BackColor = Color.Pink

@@ -129,7 +129,7 @@ Public Class OleStream
 		pClonelist = New List(Of OleStream)
 
 		'STATSTG•ÏŠ·
-		pStatstg.type = System.Runtime.InteropServices.ComTypes.STGTY.STGTY_STREAM
+		pStatstg.type = 2 ' STGTY_STREAM
 		pStatstg.pwcsName = pName
 		' A negative size means the length is unknown; Read then treats a zero-byte read as
 		' the end of the file.
@@ -285,7 +285,7 @@ Retry:
 					' It is then moved forward by seeking or by discarding data.
 					If p < pSeekPointer Then
 						If pStream.CanSeek Then
-							p = pStream.Seek(pSeekPointer, IO.SeekOrigin.Begin)
+							p = pStream.Seek(pSeekPointer, System.IO.SeekOrigin.Begin)
 						End If
 						' Discards data in chunks of up to 65536 bytes. For example, with p =
 						' 0 and pSeekPointer = 100000, it reads 65536 bytes and then 34464.

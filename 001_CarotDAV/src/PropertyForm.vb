@@ -191,7 +191,7 @@ Public Class PropertyForm
             newProp.LastAccessTime = _
                 DateTime.Parse(TextBoxLastAccessTime.Text, System.Globalization.CultureInfo.CurrentCulture)
         End If
-        If (pFs.Ability And FsAbility.Attributes) <> 0 Then
+        If (pFs.Ability And FsAbility.Attribute) <> 0 Then
             ' Start from the original bits so that flags without a checkbox here, such as
             ' Directory, survive. Clear the four editable flags and set them from the boxes.
             ' Example: Directory|Hidden with Hidden unchecked and ReadOnly checked gives
@@ -254,7 +254,7 @@ Public Class PropertyForm
             newProp.LastAccessTime = _
                 DateTime.Parse(TextBoxLastAccessTime.Text, System.Globalization.CultureInfo.CurrentCulture)
         End If
-        If (pFs.Ability And FsAbility.Attributes) <> 0 Then
+        If (pFs.Ability And FsAbility.Attribute) <> 0 Then
             newProp.Attributes = pOriginalInfo.Attribute
             newProp.Attributes = newProp.Attributes And (Not FileAttributes.ReadOnly) And _
                 (Not FileAttributes.Hidden) And (Not FileAttributes.System) And (Not FileAttributes.Archive)
@@ -296,14 +296,14 @@ Public Class PropertyForm
         TextBoxLastModifiedTime.ReadOnly = (pFs.Ability And FsAbility.LastModifiedTime) = 0
         TextBoxCreationTime.ReadOnly = (pFs.Ability And FsAbility.CreationTime) = 0
         TextBoxLastAccessTime.ReadOnly = (pFs.Ability And FsAbility.LastAccessTime) = 0
-        Dim f As Boolean = (pFs.Ability And FsAbility.Attributes) <> 0
+        Dim f As Boolean = (pFs.Ability And FsAbility.Attribute) <> 0
         CheckBoxReadOnly.Enabled = f
         CheckBoxHidden.Enabled = f
         CheckBoxSystem.Enabled = f
         CheckBoxArchive.Enabled = f
         ' Custom properties are editable only when both the item and the file system allow it.
         ' Otherwise the two fields are locked.
-        If pCurrentInfo.CanSetInfo AndAlso (pFs.Ability And FsAbility.Properties) <> 0 Then
+        If pCurrentInfo.CanSetInfo AndAlso (pFs.Ability And FsAbility.Property) <> 0 Then
             Dim name As String = ElementNameTextBox.Text
             Dim i As Integer = pCurrentInfo.Properties.IndexOf(name)
             If i >= 0 Then

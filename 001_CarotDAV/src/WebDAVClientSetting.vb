@@ -144,7 +144,7 @@ Imports Valrador.Fs
     ''' <summary>
     ''' サポートしていない接続情報
     ''' </summary>
-    <NonSerialized()> <XmlIgnore()> Public UnsupportedConections As List(Of XmlElement)
+    <NonSerialized()> <XmlIgnore()> Public UnsupportedConections As New List(Of XmlElement)
     ''' <summary>
     ''' その他設定
     ''' </summary>

@@ -225,6 +225,9 @@ Public NotInheritable Class XmlSettingManager
 				Next
 			Catch ex As CryptographicException
 				Throw New MasterPasswordException(True)
+			Catch ex As XmlException
+				' A wrong key can pass the padding check; the text it gives is no XML then.
+				Throw New MasterPasswordException(True)
 			End Try
 		End If
 

@@ -432,6 +432,21 @@ Public Module FileSystem
             path = path.Substring(0, path.Length - 1)
         End While
 
+        ' Off Windows there is no kernel32: the framework sets the times of files and folders.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            Dim isdirectory As Boolean = System.IO.Directory.Exists(path)
+            If creationtime <> DateTime.MinValue Then
+                If isdirectory Then System.IO.Directory.SetCreationTime(path, creationtime) Else System.IO.File.SetCreationTime(path, creationtime)
+            End If
+            If accesstime <> DateTime.MinValue Then
+                If isdirectory Then System.IO.Directory.SetLastAccessTime(path, accesstime) Else System.IO.File.SetLastAccessTime(path, accesstime)
+            End If
+            If writetime <> DateTime.MinValue Then
+                If isdirectory Then System.IO.Directory.SetLastWriteTime(path, writetime) Else System.IO.File.SetLastWriteTime(path, writetime)
+            End If
+            Return
+        End If
+
         ' Backup semantics are needed to open a handle to a folder, so folders can have their
         ' times set too. Share mode 0 requests exclusive access, so the open fails while another
         ' handle to the path is open.

@@ -482,7 +482,7 @@ GETINFOANDENTRIES:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim ris() As ResourceInfo = Nothing
@@ -666,7 +666,7 @@ ConnectionError:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim tempcreation As DateTime = DateTime.MinValue
@@ -749,13 +749,13 @@ ConnectionError:
                     sb &= "<M:Win32CreationTime>" & ri.CreationTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32CreationTime>"
                     sb &= "<M:Win32LastAccessTime>" & ri.LastAccessTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastAccessTime>"
                     sb &= "<M:Win32LastModifiedTime>" & ri.LastModifiedTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastModifiedTime>"
-                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute Or System.IO.FileAttributes.Directory).ToString("X8") & "</M:Win32FileAttributes>"
+                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute Or System.IO.FileAttributes.Directory).ToString("X") & "</M:Win32FileAttributes>"
                 Else
                     sb &= "<D:getcontentlength>" & ri.Size & "</D:getcontentlength>"
                     sb &= "<M:Win32CreationTime>" & ri.CreationTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32CreationTime>"
                     sb &= "<M:Win32LastAccessTime>" & ri.LastAccessTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastAccessTime>"
                     sb &= "<M:Win32LastModifiedTime>" & ri.LastModifiedTime.ToUniversalTime.ToString("r", System.Globalization.CultureInfo.InvariantCulture) & "</M:Win32LastModifiedTime>"
-                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute And (Not System.IO.FileAttributes.Directory)).ToString("X8") & "</M:Win32FileAttributes>"
+                    sb &= "<M:Win32FileAttributes>" & (ri.Attribute And (Not System.IO.FileAttributes.Directory)).ToString("X") & "</M:Win32FileAttributes>"
                 End If
                 sb &= "</D:prop><D:status>HTTP/1.1 200 OK</D:status>"
                 sb &= "</D:propstat>"
@@ -852,7 +852,7 @@ InternalServerError:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim ris() As ResourceInfo = Nothing
@@ -1042,7 +1042,7 @@ InternalServerError:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim ri As ResourceInfo
@@ -1132,7 +1132,7 @@ InternalServerError:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim targetfile As String = UriUtil.GetLastName(path)
@@ -1258,7 +1258,7 @@ NotImplemented:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
 
             Dim targetfile As String = UriUtil.GetLastName(path)
@@ -1347,7 +1347,7 @@ InternalServerError:
                 GoTo BadGateway
             End If
             Dim overwrite As Boolean = False
-            If req.Headers("Overwrite").ToUpperInvariant = "T" Then overwrite = True
+            If If(req.Headers("Overwrite"), "T").ToUpperInvariant = "T" Then overwrite = True
 
             Dim connsetting = FindSetting(configname)
             If connsetting Is Nothing Then
@@ -1357,11 +1357,11 @@ InternalServerError:
 
             Dim path = connsetting.TargetUri
             For i As Integer = 2 To tokens.Length - 1
-                path = UriUtil.CombineSegment(path, tokens(i))
+                path = UriUtil.CombineSegment(path, Uri.UnescapeDataString(tokens(i).TrimEnd("/"c)))
             Next
             Dim desturl = connsetting.TargetUri
             For i As Integer = 2 To desttokens.Length - 1
-                desturl = UriUtil.CombineSegment(desturl, desttokens(i))
+                desturl = UriUtil.CombineSegment(desturl, Uri.UnescapeDataString(desttokens(i).TrimEnd("/"c)))
             Next
 
             Dim targetfile As String = UriUtil.GetLastName(path)

@@ -453,6 +453,11 @@ Partial Public Class MainForm
 
 		Me.EnableWebDAVServerToolStripMenuItem.Checked = True
 
+		If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+			Client_OnMessage(Me, New LogMessageEventArgs("WebDAV server started; mounting a drive or web folder is Windows-only."))
+			Return
+		End If
+
 		If Not String.IsNullOrEmpty(pSetting.AutoMoundDriveLetter) Then
 			MountDrive()
 		End If

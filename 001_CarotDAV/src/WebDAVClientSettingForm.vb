@@ -47,7 +47,13 @@ NEXT_LOOP:
 
         ' The up-down range is 0 to 4294967295 (Maximum is built from a -1 low word), and setting
         ' Value outside that range throws.
-        Me.MaxSizeUpDown.Value = CType(NetDriveManager.ReadMaxFileSize(), Decimal)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Me.MaxSizeUpDown.Value = CType(NetDriveManager.ReadMaxFileSize(), Decimal)
+        Else
+            ' WebClient's registry value and service exist only on Windows.
+            Me.MaxSizeChangeButton.Enabled = False
+            Me.RebootWebClientButton.Enabled = False
+        End If
 
         WebDAVClientSettingForm.SetShieldIcon(Me.MaxSizeChangeButton, True)
         WebDAVClientSettingForm.SetShieldIcon(Me.RebootWebClientButton, True)

@@ -1146,7 +1146,12 @@ InternalServerError:
             Dim target As ReturnedInfo
             Try
                 Using sr = req.InputStream
-                    Dim sm = fs.OpenWrite(parentinfo.Id, targetfile, req.ContentLength, New ResourceProperties)
+                    Dim sm As Stream
+                    Try
+                        sm = fs.OpenWrite(parentinfo.Id, targetfile, req.ContentLength, New ResourceProperties)
+                    Catch ex As DestinationAlreadyExistsException
+                        sm = fs.OpenWriteOver(fs.GetInfo(path).Id, req.ContentLength)
+                    End Try
                     Dim readed As Integer = -1
                     Dim current As Long = 0
                     Dim reported As Long = 1024 * 1024

@@ -74,11 +74,13 @@ Public Class DAVServerTests
         Assert.Contains("<D:href>" & pRoot & "Local%20files/a.txt</D:href><D:propstat><D:prop><D:getcontentlength>5<", pBody)
     End Sub
 
-    <Fact> Public Sub PutThenGetFileWithEscapedName()
+    <Fact> Public Sub PutThenGetFileWithEscapedNameAndPutOverIt()
         Assert.Equal(204, Send("PUT", "Local%20files/b%20c.txt", "uploaded"))
         Assert.Equal("uploaded", File.ReadAllText(Path.Combine(pFolder, "b c.txt")))
         Assert.Equal(200, Send("GET", "Local%20files/b%20c.txt"))
         Assert.Equal("uploaded", pBody)
+        Send("PUT", "Local%20files/b%20c.txt", "replaced")
+        Assert.Equal("replaced", File.ReadAllText(Path.Combine(pFolder, "b c.txt")))
     End Sub
 
     <Fact> Public Sub MkcolMoveWithoutOverwriteHeaderAndDelete()

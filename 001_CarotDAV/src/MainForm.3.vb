@@ -347,7 +347,7 @@ Partial Public Class MainForm
         Return
     End Sub
 
-    Private Sub OpenResource()
+    Private Sub OpenResource() Handles ResourceListView.ItemActivate
         Dim i As Integer
 
 
@@ -370,6 +370,10 @@ Partial Public Class MainForm
             Me.Connect(setting, False)
             Exit Sub
         End If
+    End Sub
+
+    Private Sub ResourceListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ResourceListView.SelectedIndexChanged
+        Me.needUpdateWindow = True
     End Sub
 #End Region
 
@@ -640,6 +644,11 @@ Partial Public Class MainForm
             Return True
         End If
     End Function
+
+    Private Sub ResourceListView_AfterLabelEdit(ByVal sender As Object, ByVal e As LabelEditEventArgs) Handles ResourceListView.AfterLabelEdit
+        If e.Label Is Nothing Then Exit Sub
+        e.CancelEdit = Not Me.RenameResource(Me.ResourceListView.Items(e.Item), e.Label)
+    End Sub
 #End Region
 
 #Region "Transfer Start point"

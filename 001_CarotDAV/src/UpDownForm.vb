@@ -86,7 +86,7 @@ Public Class UpDownForm
         End If
         RaiseEvent TransferFinished(Me, EventArgs.Empty)
         ' A stop after the current file keeps the rest queued, so the window stays to go on.
-        If e.Error Is Nothing AndAlso e.Cancelled AndAlso Not pCloseAfterFinished AndAlso AsyncCopy1.UncompleteTaskCount > 0 Then
+        If e.Error Is Nothing AndAlso e.Cancelled AndAlso AsyncCopy1.StopAfterFile AndAlso Not pCloseAfterFinished AndAlso AsyncCopy1.UncompleteTaskCount > 0 Then
             DescTextBox.Text = "Stopped"
             Exit Sub
         End If

@@ -30,7 +30,7 @@ Public Class CopyConnectionSetting
 
     Public Overrides ReadOnly Property SecureType() As SecureType
         Get
-            Return Valrador.Fs.SecureType.OpenAaurhWebBrowser
+            Return Valrador.Fs.SecureType.Secure
         End Get
     End Property
 
@@ -40,9 +40,9 @@ Public Class CopyConnectionSetting
 
     Public Function InnerGetClient() As CopyFs
         Dim td As New CopyFs(Me)
-        If Me.Proxy = ProxyType.GlobalProxy Then
+        If Me.Proxy = ProxyType.Default Then
             td.Proxy = System.Net.WebRequest.GetSystemWebProxy
-        ElseIf Me.Proxy = ProxyType.SpecificProxy Then
+        ElseIf Me.Proxy = ProxyType.Specify Then
             ' Only the first backslash splits "dom\name" into domain "dom" and user "name";
             ' without one, no domain is passed.
             Dim Dag As Integer = Me.ProxyUserName.IndexOf("\")
@@ -66,14 +66,14 @@ Public Class CopyConnectionSetting
     End Function
 
     Private IsTemporary As Boolean
-    Public Overrides Function DoAuthorization(ByVal target As Uri, ByVal PersistSelectable As Boolean) As Boolean
+    Public Overrides Function DoAuthorization(ByVal parentform As Form, ByVal target As Uri, ByVal PersistSelectable As Boolean) As Boolean
         Dim c As CopyFs = Me.InnerGetClient
         c.GroupName = "Auth"
         ' s(0) goes into the authorisation URL; s(0) and s(1) are needed again below.
         Dim s() As String = c.GetTokenSecret(Nothing, "", Nothing)
         Using h As New OAuth2Dialog
             h.Target = target.ToString
-            h.AuthorizationEndpoint = "https://www.copy.com/applications/authorize?oauth_token=" & s(0)
+            h.AuthorizationEndpoint = CopyFs.OAuthAuthEndPoint & "?oauth_token=" & s(0)
             ' When the checkbox is hidden, Remember is forced True, so the credentials are kept
             ' and not marked temporary.
             If PersistSelectable AndAlso Me.DontSave = False Then
@@ -89,7 +89,7 @@ Public Class CopyConnectionSetting
                 s = c.GetTokenSecret(s(0), s(1), h.Code)
                 Me.SetUserPass(s(0), s(1))
                 ' Or keeps an earlier persist request; the dialog can add one but never clear it.
-                Me.NeedPersist = Me.NeedPersist Or h.Remember
+                Me.PersistState = If(Me.IsNeedPersist Or h.Remember, PersistStateType.NeedPersist, PersistStateType.Temporary)
                 Me.IsTemporary = Not h.Remember
                 Return True
             Else

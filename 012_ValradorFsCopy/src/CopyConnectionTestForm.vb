@@ -12,14 +12,14 @@ Public Class CopyConnectionTestForm
             f = Setting.InnerGetClient
             f.GroupName = GroupName
 
-            OAuthUriTextBox.Text = "https://www.copy.com/applications/authorize"
+            OAuthUriTextBox.Text = CopyFs.OAuthAuthEndPoint
             Dim ou As New Uri(OAuthUriTextBox.Text)
             Dns.GetHostEntry(ou.Host)
             ' Checked only after the lookup returns; a failed lookup throws and leaves this box
             ' unchecked.
             OAuthUriCheckBox.Checked = True
 
-            ApiUriTextBox.Text = "https://api.copy.com/rest/"
+            ApiUriTextBox.Text = CopyFs.ApiUriBase
             Dim au As New Uri(ApiUriTextBox.Text)
             Dns.GetHostEntry(au.Host)
             ApiUriCheckBox.Checked = True

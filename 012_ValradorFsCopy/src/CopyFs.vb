@@ -26,8 +26,8 @@ Public Class CopyFs
 
     Public Overrides ReadOnly Property Ability As FsAbility
         Get
-            ' Every ability except public URIs.
-            Return FsAbility.FullAbility And Not FsAbility.PublicUriSupported
+            ' What the REST API serves: no copy, no time or property setting, no partial write, no locks.
+            Return (FsAbility.AdvancedFs Or FsAbility.PartialRead) And Not FsAbility.Copy
         End Get
     End Property
 
@@ -55,10 +55,10 @@ Public Class CopyFs
 
     Public Const ConsumerKey As String = "YOUR_CONSUMER_KEY"
     Public Const ConsumerSecret As String = "YOUR_CONSUMER_SECRET"
-    Public Const OAuthEndPoint_Request As String = "https://api.copy.com/oauth/request"
-    Public Const OAuthEndPoint_Access As String = "https://api.copy.com/oauth/access"
-    Public Const OAuthAuthEndPoint As String = "https://www.copy.com/applications/authorize"
-    Public Const ApiUriBase As String = "https://api.copy.com/rest/"
+    Public Shared ReadOnly OAuthEndPoint_Request As String = My.Settings.RequestTokenUri
+    Public Shared ReadOnly OAuthEndPoint_Access As String = My.Settings.AccessTokenUri
+    Public Shared ReadOnly OAuthAuthEndPoint As String = My.Settings.AuthorizeUri
+    Public Shared ReadOnly ApiUriBase As String = My.Settings.ApiUri
     Private Shared pDefClientName As String
     Shared Sub New()
         Dim asm As Assembly = Assembly.GetExecutingAssembly
@@ -102,6 +102,8 @@ Public Class CopyFs
             reqauthreq.ReadWriteTimeout = ReadWriteTimeout
             reqauthreq.Accept = "application/json, */*"
             reqauthreq.ConnectionGroupName = GroupName
+            ' Mono sends no Content-Length for a bodiless POST unless it is set (.NET sends 0).
+            reqauthreq.ContentLength = 0
             Try
                 Using resauth As HttpWebResponse = GetResponse(reqauthreq, True)
                     orgstring = GetResponseBody(resauth)
@@ -282,7 +284,7 @@ Public Class CopyFs
     Private Function InnerGetEntries(target As Uri, listing As Boolean) As ResourceInfo()
         ' e.g. copy:/a/b%20c becomes .../rest/meta/copy/a/b%20c; the root maps to
         ' .../rest/meta/copy.
-        Dim reqlsturi As New Uri("https://api.copy.com/rest/meta/copy" & EscapeLocalPath(target))
+        Dim reqlsturi As New Uri(ApiUriBase & "meta/copy" & EscapeLocalPath(target))
         Dim request As HttpWebRequest
         Dim reqlst As String
         Do
@@ -333,7 +335,7 @@ Public Class CopyFs
         Catch ex As Exception
             Throw New InvalidServerResponseException("cannot parse json object")
         End Try
-        If serializer.Type <> JsonObject.JsonType.Object Then
+        If serializer.Type <> JsonObject.JsonType.Hash Then
             Throw New InvalidServerResponseException("Server response is invalid.", resst)
         End If
         item = New ResourceInfo
@@ -431,7 +433,7 @@ Public Class CopyFs
         Catch ex As Exception
             Throw New InvalidServerResponseException("cannot parse json object")
         End Try
-        If serializer.Type <> JsonObject.JsonType.Object Then
+        If serializer.Type <> JsonObject.JsonType.Hash Then
             Throw New InvalidServerResponseException("Server response is invalid.", resst)
         End If
 
@@ -485,7 +487,7 @@ Public Class CopyFs
         Dim request As HttpWebRequest
         Dim response1 As String
         Do
-            request = CreateRequest("POST", New Uri("https://api.copy.com/rest/files" & EscapeLocalPath(target)), {}, UserName, Password)
+            request = CreateRequest("POST", New Uri(ApiUriBase & "files" & EscapeLocalPath(target)), {}, UserName, Password)
             ' The zero-length body still has to be opened and closed before the response is read.
             request.ContentLength = 0
             Try
@@ -535,7 +537,7 @@ Public Class CopyFs
         Dim request As HttpWebRequest
         Dim response1 As String
         Do
-            request = CreateRequest("DELETE", New Uri("https://api.copy.com/rest/files" & EscapeLocalPath(target)), {}, UserName, Password)
+            request = CreateRequest("DELETE", New Uri(ApiUriBase & "files" & EscapeLocalPath(target)), {}, UserName, Password)
             Try
                 Using webresponse As HttpWebResponse = GetResponse(request, True)
                     ' Reading the body also closes the response and frees the connection.
@@ -591,7 +593,7 @@ Public Class CopyFs
         Do
             ' The destination goes as the unescaped "path" query parameter and is signed with the
             ' OAuth fields, e.g. copy:/a/b%20c/ sends path=/a/b c/.
-            request = CreateRequest("PUT", New Uri("https://api.copy.com/rest/files" & EscapeLocalPath(targeturi)), {"path=" & desturi.LocalPath}, UserName, Password)
+            request = CreateRequest("PUT", New Uri(ApiUriBase & "files" & EscapeLocalPath(targeturi)), {"path=" & desturi.LocalPath}, UserName, Password)
             Try
                 Using dummy As Stream = request.GetRequestStream()
                 End Using
@@ -648,7 +650,7 @@ Public Class CopyFs
         Throw New NotImplementedException
     End Function
 
-    Public Overrides Function SetTimes(id As ResourceId, lastmodifiedtime As Date, creationtime As Date, lastaccesstime As Date) As ReturnedInfo
+    Public Overrides Function SetProperties(id As ResourceId, prop As ResourceProperties) As ReturnedInfo
         Throw New NotSupportedException()
     End Function
 
@@ -699,9 +701,7 @@ Public Class CopyFs
             Throw New ArgumentOutOfRangeException("length")
         End If
 
-        Dim orguri As New Uri("https://api.copy.com/rest/files" & EscapeLocalPath(target))
-        start = 0
-        length = -1
+        Dim orguri As New Uri(ApiUriBase & "files" & EscapeLocalPath(target))
 
         Do
             request = CreateRequest("GET", orguri, {}, UserName, Password)
@@ -818,7 +818,7 @@ Public Class CopyFs
     ''' </summary>
     Public Shared Boundary As String
 
-    Public Overrides Function OpenWrite(parentid As ResourceId, name As String, length As Long) As Stream
+    Public Overrides Function OpenWrite(parentid As ResourceId, name As String, length As Long, prop As ResourceProperties) As Stream
         Return InnerOpenWrite(parentid.Uri, name, length)
     End Function
 
@@ -850,7 +850,7 @@ Public Class CopyFs
         Dim innerstream As Stream
         ' Only opening the request stream is retried; once it is open the loop exits.
         Do
-            request = CreateRequest("POST", New Uri("https://api.copy.com/rest/files" & EscapeLocalPath(parenturi)), {}, UserName, Password)
+            request = CreateRequest("POST", New Uri(ApiUriBase & "files" & EscapeLocalPath(parenturi)), {}, UserName, Password)
             request.ContentType = "multipart/form-data; boundary=" & Boundary & ""
             ' Content-Length covers all three parts, e.g. a 120-byte part header, 1000 file bytes
             ' and a 48-byte footer give 1168.
@@ -879,7 +879,7 @@ Public Class CopyFs
         Try
             ' The limit covers the file bytes plus the footer.
             returnstream = New CloseNotifyStream(New FooteredWriteStream(New PartialStream(innerstream, length + afterbinary.Length), afterbinary))
-            AddHandler returnstream.ClosedEvent, AddressOf WriteStream_Closed
+            AddHandler returnstream.CloseEvent, AddressOf WriteStream_Closed
         Catch ex As Exception
             If innerstream IsNot Nothing Then
                 innerstream.Close()
@@ -1061,7 +1061,15 @@ Public Class CopyFs
         End If
         Dim response1 As HttpWebResponse = Nothing
         Try
-            Dim asyncr As IAsyncResult = request.BeginGetResponse(Nothing, Nothing)
+            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
+            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
+            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+            Dim asyncr As IAsyncResult
+            Try
+                asyncr = request.BeginGetResponse(Nothing, Nothing)
+            Finally
+                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
+            End Try
             ' On timeout the request is aborted and ended to collect whatever response exists,
             ' then reported as a Timeout.
             If Not asyncr.AsyncWaitHandle.WaitOne(ConnectTimeout, False) Then
@@ -1223,7 +1231,15 @@ Public Class CopyFs
         Next
         OnLogMessage(lmsg)
         Try
-            Dim asyncr As IAsyncResult = request.BeginGetRequestStream(Nothing, Nothing)
+            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
+            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
+            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+            Dim asyncr As IAsyncResult
+            Try
+                asyncr = request.BeginGetRequestStream(Nothing, Nothing)
+            Finally
+                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
+            End Try
             If Not asyncr.AsyncWaitHandle.WaitOne(ConnectTimeout, False) Then
                 Try
                     request.Abort()

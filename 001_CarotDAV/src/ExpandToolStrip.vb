@@ -24,7 +24,7 @@ Public Class ExpandToolStrip
         If pExpandItem IsNot Nothing AndAlso pExpandItem.Visible AndAlso Items.Contains(pExpandItem) Then
             Dim extendedWidth As Integer = DisplayRectangle.Width - Padding.Horizontal - 1
             For index As Integer = 0 To Items.Count - 1
-                If Not Items(index).Visible Then Continue For
+                If Not Items(index).Available Then Continue For
                 extendedWidth -= Items(index).Margin.Horizontal
                 If Items(index) IsNot pExpandItem Then
                     extendedWidth -= Items(index).Width
@@ -36,6 +36,8 @@ Public Class ExpandToolStrip
             If extendedWidth > 0 Then
                 pExpandItem.AutoSize = False
                 pExpandItem.Width = extendedWidth
+                ' Mono lays a hosted control out at its preferred size, 0 wide for a TextBox.
+                If TypeOf pExpandItem Is ToolStripControlHost Then DirectCast(pExpandItem, ToolStripControlHost).Control.MinimumSize = New Size(extendedWidth, 0)
             End If
         End If
         MyBase.OnLayout(e)

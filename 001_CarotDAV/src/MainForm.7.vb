@@ -16,6 +16,9 @@ Partial Public Class MainForm
             ts.Dock = DockStyle.Top
             Me.Controls.Add(ts)
         Next
+        ' Mono lays a hosted control out at its preferred size, 0 wide for a TextBox; 100 is the
+        ' designer's width.
+        SearchToolStripTextBox.TextBox.MinimumSize = New Size(100, 0)
         Me.ResumeLayout()
     End Sub
 #End Region

@@ -27,7 +27,7 @@ Public Class ExpandToolStrip
                 If Not Items(index).Available Then Continue For
                 extendedWidth -= Items(index).Margin.Horizontal
                 If Items(index) IsNot pExpandItem Then
-                    extendedWidth -= Items(index).Width
+                    extendedWidth -= Items(index).GetPreferredSize(Size.Empty).Width
                 End If
             Next
             If OverflowButton.Visible Then

@@ -185,7 +185,6 @@ Partial Public Class MainForm
                 If Not groups.ContainsKey(key) Then
                     groups.Add(key, New ListViewGroup(key, key))
                 End If
-                item.Group = groups(key)
             Next
             Dim order As New List(Of String)(groups.Keys)
             Dim fixedorder() As String = If(group = WebDAVClientSetting.GroupType.Name, pNameGroupList, If(group = WebDAVClientSetting.GroupType.Size, pSizeGroupList, Nothing))
@@ -196,6 +195,10 @@ Partial Public Class MainForm
             End If
             For Each key As String In order
                 ResourceListView.Groups.Add(groups(key))
+            Next
+            ' Mono takes an item into a group only once the group is in the list.
+            For Each item As ListViewItem In ResourceListView.Items
+                item.Group = groups(GetGroupName(item, group))
             Next
         End If
         ResourceListView.EndUpdate()

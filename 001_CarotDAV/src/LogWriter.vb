@@ -100,6 +100,8 @@ Public NotInheritable Class LogWriter
             End If
 
             Try
+                ' The folder under the user's application data may not exist yet.
+                Directory.CreateDirectory(Path.GetDirectoryName(pLogFilePath))
                 ' The file is opened in append mode and closed for every line, so nothing stays
                 ' buffered.
                 Using w As New StreamWriter(pLogFilePath, True, Encoding.UTF8)

@@ -16,6 +16,9 @@ Partial Public Class MainForm
             ts.Dock = DockStyle.Top
             Me.Controls.Add(ts)
         Next
+        ' Its bottom panel makes no room for the status bar shown later; that goes to the form too.
+        StatusStrip1.Dock = DockStyle.Bottom
+        Me.Controls.Add(StatusStrip1)
         ' Mono lays a hosted control out at its preferred size, 0 wide for a TextBox; 100 is the
         ' designer's width.
         SearchToolStripTextBox.TextBox.MinimumSize = New Size(100, 0)

@@ -5,7 +5,7 @@ Imports Valrador.Fs
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Private Sub ResourceListView_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles ResourceListView.DragOver
+    Private Sub ResourceListView_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles ResourceListView.DragOver, Me.DragOver
         Try
             Dim ClientPoint As Point = ResourceListView.PointToClient(New Point(e.X, e.Y))
             Dim DropPointItem As ListViewItem = ResourceListView.GetItemAt(ClientPoint.X, ClientPoint.Y)
@@ -56,7 +56,7 @@ Partial Public Class MainForm
         End Try
     End Sub
 
-    Private Sub ResourceListView_DragLeave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ResourceListView.DragLeave
+    Private Sub ResourceListView_DragLeave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ResourceListView.DragLeave, Me.DragLeave
         If pCurrentDropHilighted IsNot Nothing Then
             If pCurrentDropHilighted.ListView IsNot Nothing Then
                 WallMarkListView.ListViewItemSetStateDropHilited(pCurrentDropHilighted, False)

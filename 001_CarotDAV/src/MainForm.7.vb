@@ -262,9 +262,15 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub SortSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-        ' A second click on the same column reverses the order.
-        Dim s As String = ResourceListViewColumnNames(3)
+    Private Sub SortSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SortSizeToolStripMenuItem.Click
+        SortResourceListView(3)
+    End Sub
+
+    ''' <summary>
+    ''' Sorts by a column of ResourceListViewColumnNames; the same one again reverses the order.
+    ''' </summary>
+    Private Sub SortResourceListView(ByVal column As Integer)
+        Dim s As String = ResourceListViewColumnNames(column)
         pSetting.SortString = If(pSetting.SortString = s, "-" & s, s)
         ResourceListView.ListViewItemSorter = New ResourceListViewItemComparer(pSetting.SortString)
         ResourceListView.Sort()

@@ -70,8 +70,7 @@ Partial Public Class MainForm
 
 #Region "定数"
 	''' <summary>
-	''' As a Private Const, this value is fixed when compiled, so changing the address means
-	''' rebuilding this assembly.
+	''' The version check reads My.Settings.VersionCheckUri, which defaults to this address.
 	''' </summary>
 	Private Const VersionCheckUri As String = "http://updates.example/carotdav.version.txt"
 	Private Const DownloadUri As String = "http://updates.example/carotdav.html#download"

@@ -159,7 +159,7 @@ Partial Public Class MainForm
             DataObject.AsyncSupported = True
 
             pLastCopyCutDataObject = DataObject
-            Clipboard.SetDataObject(DataObject)
+            SetClipboardDataObject(DataObject)
 
             SyncLock pDataObjectList
                 pDataObjectList.Add(DataObject)
@@ -219,7 +219,7 @@ Partial Public Class MainForm
                 DataObject.AsyncSupported = True
 
                 pLastCopyCutDataObject = DataObject
-                Clipboard.SetDataObject(DataObject)
+                SetClipboardDataObject(DataObject)
 
                 SyncLock pDataObjectList
                     pDataObjectList.Add(DataObject)

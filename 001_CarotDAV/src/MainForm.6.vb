@@ -419,8 +419,9 @@ Partial Public Class MainForm
 			For i = 0 To dataObjects.Length - 1
 				' GetIUnknownForObject adds a COM reference and Release returns the count left
 				' after dropping it, so 0 means no outside COM client still holds this data
-				' object. Objects still in use by this window are skipped.
-				If Not dataObjects(i).IsInUsebymyself AndAlso Marshal.Release(Marshal.GetIUnknownForObject(dataObjects(i))) = 0 Then
+				' object. Objects still in use by this window are skipped. Off Windows no program
+				' holds COM references to them, so they stay until replaced or the window closes.
+				If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Not dataObjects(i).IsInUsebymyself AndAlso Marshal.Release(Marshal.GetIUnknownForObject(dataObjects(i))) = 0 Then
 					DataObject_Release(dataObjects(i), EventArgs.Empty)
 				End If
 			Next

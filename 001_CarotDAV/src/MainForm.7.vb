@@ -288,6 +288,9 @@ Partial Public Class MainForm
             Dim x As New ExtractedData
             x.AllowedEffect = allowed
             x.DataObject = FindCarotDAVDataObject(d)
+            If x.DataObject Is Nothing AndAlso pLastCopyCutDataObject IsNot Nothing AndAlso TryCast(d.GetData(GetType(CarotDAVDataObject).FullName), String) = pLastCopyCutDataObject.GetHashCode().ToString() Then
+                x.DataObject = pLastCopyCutDataObject
+            End If
             If x.DataObject IsNot Nothing Then
                 x.Type = ExtractedData.DataType.CarotDAV
                 x.PreferredEffect = x.DataObject.GetPreferredDropEffect()

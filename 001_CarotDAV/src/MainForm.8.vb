@@ -145,6 +145,18 @@ Partial Public Class MainForm
         UpdateClipBoard()
     End Sub
 
+    ''' <summary>
+    ''' Off Windows the clipboard keeps no objects, only data it can convert: it gets a mark by
+    ''' which ExtractDataObject finds this window's last cut or copy.
+    ''' </summary>
+    Private Sub SetClipboardDataObject(ByVal dobj As CarotDAVDataObject)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Clipboard.SetDataObject(dobj)
+        Else
+            Clipboard.SetDataObject(New DataObject(GetType(CarotDAVDataObject).FullName, dobj.GetHashCode().ToString()))
+        End If
+    End Sub
+
     Private Sub ResourceListView_DragEnter(ByVal sender As Object, ByVal e As DragEventArgs) Handles ResourceListView.DragEnter, Me.DragEnter
         pCurrentExtractedData = ExtractDataObject(e.Data, e.AllowedEffect)
         ResourceListView_DragOver(sender, e)

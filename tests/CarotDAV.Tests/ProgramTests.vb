@@ -48,7 +48,7 @@ Public Class StartFixture
     End Sub
 End Class
 
-Public Class ProgramTests
+Partial Public Class ProgramTests
     Implements IClassFixture(Of StartFixture)
 
     Private ReadOnly pDomain As AppDomain

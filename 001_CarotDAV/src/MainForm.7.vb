@@ -288,6 +288,7 @@ Partial Public Class MainForm
             Dim x As New ExtractedData
             x.AllowedEffect = allowed
             x.DataObject = FindCarotDAVDataObject(d)
+            ' Off Windows the clipboard holds the mark SetClipboardDataObject left instead.
             If x.DataObject Is Nothing AndAlso pLastCopyCutDataObject IsNot Nothing AndAlso TryCast(d.GetData(GetType(CarotDAVDataObject).FullName), String) = pLastCopyCutDataObject.GetHashCode().ToString() Then
                 x.DataObject = pLastCopyCutDataObject
             End If

@@ -16,6 +16,12 @@ Partial Public Class MainForm
             ts.Dock = DockStyle.Top
             Me.Controls.Add(ts)
         Next
+        ' Its bottom panel makes no room for the status bar shown later; that goes to the form too.
+        StatusStrip1.Dock = DockStyle.Bottom
+        Me.Controls.Add(StatusStrip1)
+        ' Mono lays a hosted control out at its preferred size, 0 wide for a TextBox; 100 is the
+        ' designer's width.
+        SearchToolStripTextBox.TextBox.MinimumSize = New Size(100, 0)
         Me.ResumeLayout()
     End Sub
 #End Region
@@ -182,7 +188,6 @@ Partial Public Class MainForm
                 If Not groups.ContainsKey(key) Then
                     groups.Add(key, New ListViewGroup(key, key))
                 End If
-                item.Group = groups(key)
             Next
             Dim order As New List(Of String)(groups.Keys)
             Dim fixedorder() As String = If(group = WebDAVClientSetting.GroupType.Name, pNameGroupList, If(group = WebDAVClientSetting.GroupType.Size, pSizeGroupList, Nothing))
@@ -193,6 +198,10 @@ Partial Public Class MainForm
             End If
             For Each key As String In order
                 ResourceListView.Groups.Add(groups(key))
+            Next
+            ' Mono takes an item into a group only once the group is in the list.
+            For Each item As ListViewItem In ResourceListView.Items
+                item.Group = groups(GetGroupName(item, group))
             Next
         End If
         ResourceListView.EndUpdate()
@@ -253,9 +262,15 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub SortSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-        ' A second click on the same column reverses the order.
-        Dim s As String = ResourceListViewColumnNames(3)
+    Private Sub SortSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SortSizeToolStripMenuItem.Click
+        SortResourceListView(3)
+    End Sub
+
+    ''' <summary>
+    ''' Sorts by a column of ResourceListViewColumnNames; the same one again reverses the order.
+    ''' </summary>
+    Private Sub SortResourceListView(ByVal column As Integer)
+        Dim s As String = ResourceListViewColumnNames(column)
         pSetting.SortString = If(pSetting.SortString = s, "-" & s, s)
         ResourceListView.ListViewItemSorter = New ResourceListViewItemComparer(pSetting.SortString)
         ResourceListView.Sort()
@@ -273,6 +288,10 @@ Partial Public Class MainForm
             Dim x As New ExtractedData
             x.AllowedEffect = allowed
             x.DataObject = FindCarotDAVDataObject(d)
+            ' Off Windows the clipboard holds the mark SetClipboardDataObject left instead.
+            If x.DataObject Is Nothing AndAlso pLastCopyCutDataObject IsNot Nothing AndAlso TryCast(d.GetData(GetType(CarotDAVDataObject).FullName), String) = pLastCopyCutDataObject.GetHashCode().ToString() Then
+                x.DataObject = pLastCopyCutDataObject
+            End If
             If x.DataObject IsNot Nothing Then
                 x.Type = ExtractedData.DataType.CarotDAV
                 x.PreferredEffect = x.DataObject.GetPreferredDropEffect()

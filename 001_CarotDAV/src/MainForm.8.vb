@@ -93,10 +93,6 @@ Partial Public Class MainForm
         Next
     End Sub
 
-    Private Sub ResourceListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ResourceListView.SelectedIndexChanged
-        needUpdateWindow = True
-    End Sub
-
     Private Sub StatusBarToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles StatusBarToolStripMenuItem.Click
         StatusBarChange(Not StatusBarToolStripMenuItem.Checked)
     End Sub

@@ -46,6 +46,9 @@ for s in snippets:
     if group.find("section[@name='%s']" % block.tag) is None:
         ET.SubElement(group, "section", name=block.tag,
             type="System.Configuration.ClientSettingsSection, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
+for el in root.iter():
+    if el.tag[0] == "{":
+        ns, el.tag = el.tag[1:].split("}"); el.set("xmlns", ns)
 tree.write(target, encoding="utf-8", xml_declaration=True)
 PY
     ;;

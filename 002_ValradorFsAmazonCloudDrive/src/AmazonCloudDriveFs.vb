@@ -189,14 +189,14 @@ Public Class AmazonCloudDriveFs
 
     ''' <summary>Renames the node (PATCH name), then moves it from its parent to the new one.</summary>
     Public Overrides Function Move(id As ResourceId, newparentid As ResourceId, newname As String, overwrite As Boolean) As ReturnedInfo
-        Dim target As Uri = UriUtil.CombineName(newparentid.Uri, newname)
+        Dim target As Uri = UriUtil.CombineName(If(newparentid Is Nothing, UriUtil.GetParent(id.Uri), newparentid.Uri), If(newname, UriUtil.GetLastName(id.Uri)))
         Dim nid As String = NodeId(id)
         Dim node As JsonObject = SendJson("GET", Meta("nodes/" & nid), id.Uri)
-        If node("name").String <> newname Then
+        If newname IsNot Nothing AndAlso node("name").String <> newname Then
             node = SendJson("PATCH", Meta("nodes/" & nid), target, "{""name"":" & JsonObject.EscapeString(newname) & "}")
         End If
         Dim oldparent As String = node("parents")(0).String
-        Dim newparent As String = NodeId(newparentid)
+        Dim newparent As String = If(newparentid Is Nothing, oldparent, NodeId(newparentid))
         If oldparent <> newparent Then
             node = SendJson("POST", Meta("nodes/" & newparent & "/children"), target,
                             "{""fromParent"":" & JsonObject.EscapeString(oldparent) & ",""childId"":" & JsonObject.EscapeString(nid) & "}")

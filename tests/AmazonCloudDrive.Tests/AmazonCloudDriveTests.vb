@@ -56,7 +56,7 @@ Public Class AmazonCloudDriveFsTests
             fs.CreateCollection(root, "d" & i)
         Next
         fs.Move(fs.GetInfo(New Uri(root.Uri, "d1")).Id, other, "moved", False)
-        fs.Move(fs.GetInfo(New Uri(root.Uri, "d2")).Id, root, "e 2", False)
+        fs.Move(fs.GetInfo(New Uri(root.Uri, "d2")).Id, Nothing, "e 2", False)
         fs.Delete(fs.GetInfo(New Uri(root.Uri, "d3")).Id)
         Assert.Throws(Of RemoteResourceNotFoundException)(Function() fs.GetInfo(New Uri(root.Uri, "d3")))
         Dim names As String() = fs.GetEntries(root).Select(Function(x) x.Id.Uri.AbsolutePath.Substring(root.Uri.AbsolutePath.Length)).ToArray

@@ -50,14 +50,6 @@ for el in root.iter():
     if el.tag[0] == "{":
         ns, el.tag = el.tag[1:].split("}"); el.set("xmlns", ns)
 tree.write(target, encoding="utf-8", xml_declaration=True)
-# ElementTree declares assemblyBinding's namespace as a prefix on <configuration>, which the
-# configuration system refuses; it goes back onto the element.
-import re
-text = open(target, encoding="utf-8").read()
-ns = re.search(r' xmlns:(\w+)="(urn:schemas-microsoft-com:asm.v1)"', text)
-if ns:
-    text = text.replace(ns.group(0), "").replace("<%s:assemblyBinding>" % ns.group(1), '<assemblyBinding xmlns="%s">' % ns.group(2))
-    open(target, "w", encoding="utf-8").write(text.replace(ns.group(1) + ":", ""))
 PY
     ;;
 esac

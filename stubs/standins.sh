@@ -46,7 +46,10 @@ for s in snippets:
     if group.find("section[@name='%s']" % block.tag) is None:
         ET.SubElement(group, "section", name=block.tag,
             type="System.Configuration.ClientSettingsSection, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
-tree.write(target, encoding="utf-8", xml_declaration=True)
+ns = "urn:schemas-microsoft-com:asm.v1"
+text = ET.tostring(root, encoding="unicode").replace(' xmlns:ns0="%s"' % ns, "")
+text = text.replace("<ns0:assemblyBinding>", '<assemblyBinding xmlns="%s">' % ns).replace("ns0:", "")
+open(target, "w", encoding="utf-8").write('<?xml version="1.0" encoding="utf-8"?>\n' + text)
 PY
     ;;
 esac

@@ -734,11 +734,11 @@ RETRY:
         Me.Close()
     End Sub
 
-    Private Sub GoToParentToolStripItem_Click(sender As Object, e As EventArgs) Handles GoToParentToolStripButton.Click, GoToParentContextMenuItem.Click
+    Private Sub GoToParentToolStripItem_Click(sender As Object, e As EventArgs) Handles GoToParentToolStripButton.Click, GoToParentToolStripMenuItem.Click, GoToParentContextMenuItem.Click
         GoToParentResource()
     End Sub
 
-    Private Sub RefreshToolStripItem_Click(sender As Object, e As EventArgs) Handles RefreshToolStripButton.Click, RefreshContextMenuItem.Click
+    Private Sub RefreshToolStripItem_Click(sender As Object, e As EventArgs) Handles RefreshToolStripButton.Click, RefreshToolStripMenuItem.Click, RefreshContextMenuItem.Click
         RefreshResourceListView()
     End Sub
 
@@ -847,7 +847,7 @@ LOOPSTART:
         OpenPropertyDialog()
     End Sub
 
-    Private Sub FaviconToolStripButton_Click(sender As Object, e As EventArgs) Handles FaviconToolStripButton.Click
+    Private Sub FaviconToolStripButton_Click(sender As Object, e As EventArgs) Handles FaviconToolStripButton.Click, GoToHomeToolStripMenuItem.Click
         GoToHomeUri()
     End Sub
 

@@ -40,7 +40,7 @@ Namespace Valrador.Fs
 
         ''' <summary>Link that opens its own text in the browser; a failure to start one is ignored.</summary>
         Friend Function AddLink(ByVal f As Form, ByVal y As Integer) As LinkLabel
-            Dim c As New LinkLabel With {.Location = New Point(8, y), .Size = New Size(f.ClientSize.Width - 16, 16), .AutoEllipsis = True, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
+            Dim c As New LinkLabel With {.UseMnemonic = False, .Location = New Point(8, y), .Size = New Size(f.ClientSize.Width - 16, 16), .AutoEllipsis = True, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
             AddHandler c.LinkClicked, Sub(sender As Object, e As LinkLabelLinkClickedEventArgs)
                                           Try
                                               Process.Start(c.Text)

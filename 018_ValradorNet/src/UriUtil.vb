@@ -23,6 +23,8 @@ Public Class UriUtil
         Dim builder As New UriBuilder(target)
         ' The same instance is returned when no slash is needed.
         If builder.Path.EndsWith("/") Then Return target
+        ' Mono's UriBuilder drops the "//" of a host-less URI (dropbox:///a).
+        If target.Host = "" Then Return New Uri(target.GetLeftPart(UriPartial.Path) & "/" & target.Query & target.Fragment)
         builder.Path = builder.Path & "/"
         Return builder.Uri
     End Function

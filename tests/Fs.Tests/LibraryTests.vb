@@ -59,6 +59,12 @@ Public Class UriUtilTests
         Assert.False(UriUtil.UriEquals(New Uri("http://host/A/"), New Uri("http://host/a/"), True))
     End Sub
 
+    <Fact> Public Sub HostLessFolderKeepsItsForm()
+        Dim folder As Uri = UriUtil.AddLastSlash(New Uri("googledrive:///a"))
+        Assert.Equal("googledrive:///a/", folder.AbsoluteUri)
+        Assert.True(UriUtil.IsChild(New Uri("googledrive:///"), folder))
+    End Sub
+
     <Fact> Public Sub NextCopyNameCounts()
         Assert.Equal("a (2).txt", UriUtil.CreateNextCopyName("a.txt"))
         Assert.Equal("a (3).txt", UriUtil.CreateNextCopyName("a (2).txt"))

@@ -378,8 +378,12 @@ Public Class SftpFs
         Return Me.GetInfo(info.Id.Uri)
     End Function
 
+    ''' <summary>Only the times are kept; those left at Date.MinValue stay as they are.</summary>
     Public Overrides Function SetProperties(ByVal id As ResourceId, ByVal prop As ResourceProperties) As ReturnedInfo
-        Throw New NotImplementedException()
+        Dim info As ResourceInfo = Me.GetInfo(id.Uri)
+        If prop.LastModifiedTime > Date.MinValue Then info.LastModifiedTime = prop.LastModifiedTime
+        If prop.LastAccessTime > Date.MinValue Then info.LastAccessTime = prop.LastAccessTime
+        Return Me.SetResourceInfo(info, Nothing)
     End Function
 
     Public Function Chmod(ByVal id As ResourceId, ByVal permission As Integer) As ReturnedInfo

@@ -106,11 +106,10 @@ Public Class SftpFsTests
         Dim fs As FsBase = Nothing
         Dim dir As ResourceId = NewFolder(fs)
         Dim id As ResourceId = Upload(fs, fs.OpenWrite(dir, "f", 1, Nothing), {1})
-        Dim info As ResourceInfo = fs.GetInfo(id)
-        info.LastModifiedTime = New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc)
-        fs.SetResourceInfo(info, Nothing)
+        ' An upload sets the times through SetProperties, which goes on to SetResourceInfo.
+        fs.SetProperties(id, New ResourceProperties(New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc), Date.MinValue, Date.MinValue, CType(-1, FileAttributes)))
         DirectCast(fs, SftpFs).Chmod(id, &O600)
-        info = fs.GetInfo(id)
+        Dim info As ResourceInfo = fs.GetInfo(id)
         Assert.Equal(New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc), info.LastModifiedTime.ToUniversalTime())
         Assert.Equal("600", info.Properties("permission").Value)
         fs.Delete(dir)

@@ -44,13 +44,21 @@ Partial Public Class MainForm
 			Me.RefreshToolStripButton.Enabled = True
 			Me.RefreshToolStripMenuItem.Enabled = True
 			Me.RefreshContextMenuItem.Enabled = True
-			Me.NewFolderToolStripButton.Enabled = True
-			Me.NewFolderToolStripMenuItem.Visible = True
-			Me.NewFolderContextMenuItem.Visible = True
-			Me.UploadToolStripButton.Enabled = True
-			Me.UploadToolStripMenuItem.Visible = True
-			Me.UploadFolderToolStripButton.Enabled = True
-			Me.UploadFolderToolStripMenuItem.Visible = True
+			' Only what the file system can do is offered: a read-only one (IMAP) gets no new
+			' folder, upload or in-place rename.
+			Dim canCreate As Boolean = (pFs.Ability And FsAbility.CreateCollection) <> FsAbility.None
+			Dim canWrite As Boolean = (pFs.Ability And FsAbility.Write) <> FsAbility.None
+			Me.NewFolderToolStripButton.Enabled = canCreate
+			Me.NewFolderToolStripMenuItem.Visible = canCreate
+			Me.NewFolderToolStripMenuItem.Enabled = canCreate
+			Me.NewFolderContextMenuItem.Visible = canCreate
+			Me.UploadToolStripButton.Enabled = canWrite
+			Me.UploadToolStripMenuItem.Visible = canWrite
+			Me.UploadToolStripMenuItem.Enabled = canWrite
+			Me.UploadFolderToolStripButton.Enabled = canWrite
+			Me.UploadFolderToolStripMenuItem.Visible = canWrite
+			Me.UploadFolderToolStripMenuItem.Enabled = canWrite
+			Me.ResourceListView.LabelEdit = (pFs.Ability And (FsAbility.Rename Or FsAbility.Move)) <> FsAbility.None
 			Me.DownloadToolStripMenuItem.Visible = True
 			Me.DownloadContextMenuItem.Visible = True
 			Me.ToolStripMenuSeparatorUpDown.Visible = True
@@ -210,6 +218,7 @@ Partial Public Class MainForm
 			' When not connected, the list shows saved connections, and the file commands are
 			' hidden or disabled.
 			sumCount = pSetting.ConnectionSettings.Count
+			Me.ResourceListView.LabelEdit = True
 			showCount = Me.ResourceListView.Items.Count
 			Me.TotalToolStrip.Text = sumCount.ToString() + " connections"
 

@@ -315,10 +315,10 @@ Partial Public Class MainForm
     ''' The effect a drop or paste into the current folder has. Ctrl copies and Shift moves;
     ''' without keys the source's preferred effect applies, else a move inside this window and a
     ''' copy otherwise. Resources of this connection move or copy on the server, those of another
-    ''' connection can only be copied, local files either.
+    ''' connection can only be copied, local files either. Nothing goes into a file system that cannot write.
     ''' </summary>
     Private Function CalcDataTransferEffect(ByVal x As ExtractedData, ByVal keystate As Integer, ByVal internal As Boolean) As DragDropEffects
-        If x Is Nothing OrElse Not IsConnected Then Return DragDropEffects.None
+        If x Is Nothing OrElse Not IsConnected OrElse (pFs.Ability And FsAbility.Write) = FsAbility.None Then Return DragDropEffects.None
         Dim possible As DragDropEffects = DragDropEffects.None
         If x.Type = ExtractedData.DataType.CarotDAV Then
             If x.DataObject.ConnectionSetting Is CurrentConnectionSetting Then

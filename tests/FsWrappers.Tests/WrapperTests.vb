@@ -111,10 +111,13 @@ Public Class WrapperTests
     End Sub
 
     <Fact> Public Sub RenameAndDeleteOfSplitFileTakeAllParts()
-        Dim fs As FsBase = Client(False, True)
+        Dim fs As FsBase = Client(True, True)
         Upload(fs, "big.bin", Data(2 * MB + 1))
-        fs.Move(fs.GetEntries(Root(fs)).Single.Id, Root(fs), "renamed.bin", False)
-        Assert.Equal({"renamed.bin^_0001", "renamed.bin^_0002", "renamed.bin^_0003"}, StoredNames)
+        Dim before() As String = StoredNames()
+        ' The program renames in place: no new parent.
+        fs.Move(fs.GetEntries(Root(fs)).Single.Id, Nothing, "renamed.bin", False)
+        Assert.Equal(3, StoredNames.Length)
+        Assert.Empty(StoredNames.Intersect(before))
         Dim info As ResourceInfo = fs.GetEntries(Root(fs)).Single
         Assert.Equal("renamed.bin", UriUtil.GetLastName(info.Id.Uri))
         Assert.Equal(2L * MB + 1, info.Size)

@@ -120,9 +120,10 @@ Namespace Valrador.Fs
             Return If(s Is Nothing, id, s.BaseId)
         End Function
 
-        ''' <summary>Calls f for each part with its id and the part name for newname.</summary>
+        ''' <summary>Calls f for each part with its id and the part name for newname; Nothing keeps the folder or the name.</summary>
         Private Function EachPart(ByVal s As SplitId, ByVal newparentid As ResourceId, ByVal newname As String, ByVal f As Func(Of ResourceId, String, ReturnedInfo)) As ReturnedInfo
             Dim first As ReturnedInfo = Nothing
+            If newname Is Nothing Then newname = UriUtil.GetLastName(s.Uri)
             Dim ps As IList(Of ResourceInfo) = Parts(s)
             For i As Integer = 0 To ps.Count - 1
                 Dim r As ReturnedInfo = f(ps(i).Id, PartName(newname, i + 1))
@@ -131,7 +132,7 @@ Namespace Valrador.Fs
             Dim info As ResourceInfo = TryCast(first, ResourceInfo)
             Dim baseid As ResourceId = If(info Is Nothing, TryCast(first, ResourceId), info.Id)
             If baseid Is Nothing Then Return Nothing
-            Return New SplitId(UriUtil.CombineName(newparentid.Uri, newname), baseid, Me)
+            Return New SplitId(UriUtil.CombineName(If(newparentid Is Nothing, UriUtil.GetParent(s.Uri), newparentid.Uri), newname), baseid, Me)
         End Function
 #End Region
 

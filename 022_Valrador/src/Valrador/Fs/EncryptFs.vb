@@ -308,12 +308,12 @@ Namespace Valrador.Fs
 
         Public Overrides Function Move(ByVal id As ResourceId, ByVal newparentid As ResourceId, ByVal newname As String, ByVal overwrite As Boolean) As ReturnedInfo
             Dim e As EncryptId = Unwrap(id)
-            Return Wrap(pFs.Move(e.InnerId, Unwrap(newparentid).InnerId, StoredName(e, newname), overwrite))
+            Return Wrap(pFs.Move(e.InnerId, If(newparentid Is Nothing, Nothing, Unwrap(newparentid).InnerId), If(newname Is Nothing, Nothing, StoredName(e, newname)), overwrite))
         End Function
 
         Public Overrides Function Copy(ByVal id As ResourceId, ByVal newparentid As ResourceId, ByVal newname As String, ByVal overwrite As Boolean) As ReturnedInfo
             Dim e As EncryptId = Unwrap(id)
-            Return Wrap(pFs.Copy(e.InnerId, Unwrap(newparentid).InnerId, StoredName(e, newname), overwrite))
+            Return Wrap(pFs.Copy(e.InnerId, If(newparentid Is Nothing, Nothing, Unwrap(newparentid).InnerId), If(newname Is Nothing, Nothing, StoredName(e, newname)), overwrite))
         End Function
 
         Public Overrides Function SetResourceInfo(ByVal info As ResourceInfo, ByVal original As ResourceInfo) As ReturnedInfo

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
 Imports System.Text
-Imports BrotliSharpLib
 Imports Valrador.Fs
 
 ''' <summary>
@@ -12,6 +11,8 @@ Imports Valrador.Fs
 ''' </summary>
 Public Class SugarSyncFs
     Inherits FsBase
+
+    Private ReadOnly Http As New HttpHelper(Me, "authorization", "location")
 
     Public Shared ReadOnly Scheme As String = "sugarsync"
     Public Const ApplicationId As String = "YOUR_APPLICATION_ID"
@@ -227,7 +228,7 @@ Public Class SugarSyncFs
                 length = res.ContentLength
             End If
             If res.Headers(HttpResponseHeader.ContentEncoding) IsNot Nothing Then length = -1
-            Return New PartialStream(OpenBody(res), length)
+            Return New PartialStream(HttpHelper.OpenBody(res), length)
         Catch ex As InvalidServerResponseException
             res.Close()
             Throw New InvalidRangeException(ex)
@@ -272,7 +273,7 @@ Public Class SugarSyncFs
                 req.SendChunked = True
             End If
             Try
-                reqst = GetRequestStream(req)
+                reqst = Http.GetRequestStream(req)
                 Exit Do
             Catch ex As SimpleWebException
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
@@ -289,7 +290,7 @@ Public Class SugarSyncFs
         Dim tag() As Object = DirectCast(DirectCast(sender, CloseNotifyStream).Tag, Object())
         Dim id As ResourceId = DirectCast(tag(1), ResourceId)
         Try
-            GetResponse(DirectCast(tag(0), HttpWebRequest)).Close()
+            Http.GetResponse(DirectCast(tag(0), HttpWebRequest)).Close()
         Catch ex As SimpleWebException
             Throw MapException(ex, id.Uri)
         End Try
@@ -374,7 +375,7 @@ Public Class SugarSyncFs
 
     Private Function CallXml(method As String, uri As Uri, body As XElement, target As Uri) As XElement
         Dim text As String
-        Using res As HttpWebResponse = Send(method, uri, body, True, target), sr As New StreamReader(OpenBody(res), Encoding.UTF8)
+        Using res As HttpWebResponse = Send(method, uri, body, True, target), sr As New StreamReader(HttpHelper.OpenBody(res), Encoding.UTF8)
             text = sr.ReadToEnd
         End Using
         OnLogMessage("<  [MESSAGEBODY LENGTH:" & text.Length.ToString & "]")
@@ -405,11 +406,11 @@ Public Class SugarSyncFs
                 If data IsNot Nothing Then
                     req.ContentType = XmlContentType
                     req.ContentLength = data.Length
-                    Using st As Stream = GetRequestStream(req)
+                    Using st As Stream = Http.GetRequestStream(req)
                         st.Write(data, 0, data.Length)
                     End Using
                 End If
-                Return GetResponse(req)
+                Return Http.GetResponse(req)
             Catch ex As SimpleWebException
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
                 If ex.StatusCode = 401 AndAlso auth AndAlso Not refreshed Then
@@ -442,79 +443,6 @@ Public Class SugarSyncFs
             If Not pServicePointList.Contains(req.ServicePoint) Then pServicePointList.Add(req.ServicePoint)
         End SyncLock
         Return req
-    End Function
-
-    ''' <summary>The response body, decoded by its Content-Encoding.</summary>
-    Private Shared Function OpenBody(res As HttpWebResponse) As Stream
-        Dim st As Stream = res.GetResponseStream
-        Select Case If(res.Headers(HttpResponseHeader.ContentEncoding), "").ToLowerInvariant
-            Case ""
-                Return st
-            Case "gzip", "x-gzip"
-                Return New GZipStream(st, CompressionMode.Decompress)
-            Case "deflate"
-                Return New ZlibStream(st, CompressionMode.Decompress, False, True)
-            Case "br"
-                Return New BrotliStream(st, CompressionMode.Decompress)
-        End Select
-        st.Close()
-        Throw New InvalidServerResponseException("invalid content encoding")
-    End Function
-
-    Private Sub LogRequest(req As HttpWebRequest)
-        Dim lmsg As String = "Request To " & req.RequestUri.Authority & vbCrLf & "> " & req.Method & " " & req.RequestUri.PathAndQuery
-        For Each key As String In req.Headers.Keys
-            lmsg &= vbCrLf & "> " & key & ": " & If(key.ToLowerInvariant = "authorization", "*****", req.Headers(key))
-        Next
-        OnLogMessage(lmsg)
-    End Sub
-
-    Private Sub LogResponse(res As HttpWebResponse)
-        Dim lmsg As String = "<HTTP/" & res.ProtocolVersion.ToString & " " & CInt(res.StatusCode).ToString & " " & res.StatusDescription
-        For Each key As String In res.Headers.Keys
-            lmsg &= vbCrLf & "< " & key & ": " & If(key.ToLowerInvariant = "location", "*****", res.Headers(key))
-        Next
-        OnLogMessage(lmsg)
-    End Sub
-
-    Private Function GetRequestStream(req As HttpWebRequest) As Stream
-        LogRequest(req)
-        Try
-            Return req.GetRequestStream
-        Catch ex As WebException
-            Throw ToSimpleWebException(ex)
-        End Try
-    End Function
-
-    Private Function GetResponse(req As HttpWebRequest) As HttpWebResponse
-        If req.ContentLength < 0 AndAlso Not req.SendChunked Then LogRequest(req)
-        Try
-            Dim res As HttpWebResponse = DirectCast(req.GetResponse, HttpWebResponse)
-            LogResponse(res)
-            Return res
-        Catch ex As WebException
-            Throw ToSimpleWebException(ex)
-        End Try
-    End Function
-
-    ''' <summary>Keeps the status and the error body, and closes the response.</summary>
-    Private Function ToSimpleWebException(ex As WebException) As SimpleWebException
-        Dim hr As HttpWebResponse = TryCast(ex.Response, HttpWebResponse)
-        If hr Is Nothing Then
-            OnLogMessage(ex.ToString)
-            Return New SimpleWebException(ex)
-        End If
-        LogResponse(hr)
-        Dim body As String = Nothing
-        Try
-            Using sr As New StreamReader(hr.GetResponseStream)
-                body = sr.ReadToEnd
-            End Using
-        Catch ex2 As Exception
-        End Try
-        Dim result As New SimpleWebException(ex, body)
-        hr.Close()
-        Return result
     End Function
 #End Region
 

@@ -3,7 +3,6 @@ Imports System.IO.Compression
 Imports System.Net
 Imports System.Security.Cryptography
 Imports System.Text
-Imports BrotliSharpLib
 Imports Valrador.Fs
 
 ''' <summary>
@@ -13,6 +12,8 @@ Imports Valrador.Fs
 ''' </summary>
 Public Class SkyDriveFs
     Inherits FsBase
+
+    Private ReadOnly Http As New HttpHelper(Me, "authorization")
 
     Public Shared ReadOnly Scheme As String = "onedrive"
     Public Shared ReadOnly SchemeSkyDrive As String = "skydrive"
@@ -252,7 +253,7 @@ Public Class SkyDriveFs
                 length = res.ContentLength
             End If
             If res.Headers(HttpResponseHeader.ContentEncoding) IsNot Nothing Then length = -1
-            Return New PartialStream(OpenBody(res), length)
+            Return New PartialStream(HttpHelper.OpenBody(res), length)
         Catch ex As InvalidServerResponseException
             res.Close()
             Throw New InvalidRangeException(ex)
@@ -330,7 +331,7 @@ Public Class SkyDriveFs
             If length >= 0 Then req.ContentLength = length Else req.SendChunked = True
             If range IsNot Nothing Then req.Headers(HttpRequestHeader.ContentRange) = range
             Try
-                Dim st As Stream = GetRequestStream(req)
+                Dim st As Stream = Http.GetRequestStream(req)
                 state.Request = req
                 Return st
             Catch ex As SimpleWebException
@@ -341,7 +342,7 @@ Public Class SkyDriveFs
 
     Private Function FinishUploadRequest(state As UploadState) As JsonObject
         Try
-            Using res As HttpWebResponse = GetResponse(state.Request)
+            Using res As HttpWebResponse = Http.GetResponse(state.Request)
                 Return ReadJson(res)
             End Using
         Catch ex As SimpleWebException
@@ -443,7 +444,7 @@ Public Class SkyDriveFs
 
     Private Function ReadJson(res As HttpWebResponse) As JsonObject
         Dim text As String
-        Using sr As New StreamReader(OpenBody(res), Encoding.UTF8)
+        Using sr As New StreamReader(HttpHelper.OpenBody(res), Encoding.UTF8)
             text = sr.ReadToEnd
         End Using
         OnLogMessage("<  [MESSAGEBODY LENGTH:" & text.Length.ToString & "]")
@@ -465,11 +466,11 @@ Public Class SkyDriveFs
                 If body IsNot Nothing Then
                     req.ContentType = contenttype
                     req.ContentLength = body.Length
-                    Using st As Stream = GetRequestStream(req)
+                    Using st As Stream = Http.GetRequestStream(req)
                         st.Write(body, 0, body.Length)
                     End Using
                 End If
-                Return GetResponse(req)
+                Return Http.GetResponse(req)
             Catch ex As SimpleWebException
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
                 If ex.StatusCode = 401 AndAlso auth AndAlso Not refreshed Then
@@ -506,79 +507,6 @@ Public Class SkyDriveFs
             If Not pServicePointList.Contains(req.ServicePoint) Then pServicePointList.Add(req.ServicePoint)
         End SyncLock
         Return req
-    End Function
-
-    ''' <summary>The response body, decoded by its Content-Encoding.</summary>
-    Private Shared Function OpenBody(res As HttpWebResponse) As Stream
-        Dim st As Stream = res.GetResponseStream
-        Select Case If(res.Headers(HttpResponseHeader.ContentEncoding), "").ToLowerInvariant
-            Case ""
-                Return st
-            Case "gzip", "x-gzip"
-                Return New GZipStream(st, CompressionMode.Decompress)
-            Case "deflate"
-                Return New ZlibStream(st, CompressionMode.Decompress, False, True)
-            Case "br"
-                Return New BrotliStream(st, CompressionMode.Decompress)
-        End Select
-        st.Close()
-        Throw New InvalidServerResponseException("invalid content encoding")
-    End Function
-
-    Private Sub LogRequest(req As HttpWebRequest)
-        Dim lmsg As String = "Request To " & req.RequestUri.Authority & vbCrLf & "> " & req.Method & " " & req.RequestUri.PathAndQuery
-        For Each key As String In req.Headers.Keys
-            lmsg &= vbCrLf & "> " & key & ": " & If(key.ToLowerInvariant = "authorization", "Bearer *****", req.Headers(key))
-        Next
-        OnLogMessage(lmsg)
-    End Sub
-
-    Private Sub LogResponse(res As HttpWebResponse)
-        Dim lmsg As String = "<HTTP/" & res.ProtocolVersion.ToString & " " & CInt(res.StatusCode).ToString & " " & res.StatusDescription
-        For Each key As String In res.Headers.Keys
-            lmsg &= vbCrLf & "< " & key & ": " & res.Headers(key)
-        Next
-        OnLogMessage(lmsg)
-    End Sub
-
-    Private Function GetRequestStream(req As HttpWebRequest) As Stream
-        LogRequest(req)
-        Try
-            Return req.GetRequestStream
-        Catch ex As WebException
-            Throw ToSimpleWebException(ex)
-        End Try
-    End Function
-
-    Private Function GetResponse(req As HttpWebRequest) As HttpWebResponse
-        If req.ContentLength < 0 AndAlso Not req.SendChunked Then LogRequest(req)
-        Try
-            Dim res As HttpWebResponse = DirectCast(req.GetResponse, HttpWebResponse)
-            LogResponse(res)
-            Return res
-        Catch ex As WebException
-            Throw ToSimpleWebException(ex)
-        End Try
-    End Function
-
-    ''' <summary>Keeps the status and the error body, and closes the response.</summary>
-    Private Function ToSimpleWebException(ex As WebException) As SimpleWebException
-        Dim hr As HttpWebResponse = TryCast(ex.Response, HttpWebResponse)
-        If hr Is Nothing Then
-            OnLogMessage(ex.ToString)
-            Return New SimpleWebException(ex)
-        End If
-        LogResponse(hr)
-        Dim body As String = Nothing
-        Try
-            Using sr As New StreamReader(hr.GetResponseStream)
-                body = sr.ReadToEnd
-            End Using
-        Catch ex2 As Exception
-        End Try
-        Dim result As New SimpleWebException(ex, body)
-        hr.Close()
-        Return result
     End Function
 #End Region
 

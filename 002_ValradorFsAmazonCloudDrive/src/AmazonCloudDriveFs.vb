@@ -475,15 +475,7 @@ Public Class AmazonCloudDriveFs
         If notreqstream Then LogRequest(request)
         Dim result As HttpWebResponse
         Try
-            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-            Dim ar As IAsyncResult
-            Try
-                ar = request.BeginGetResponse(Nothing, Nothing)
-            Finally
-                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
-            End Try
+            Dim ar As IAsyncResult = HttpHelper.BeginWithoutContext(Function() request.BeginGetResponse(Nothing, Nothing))
             If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
                 request.Abort()
                 Throw New WebException("Timeout", Nothing, WebExceptionStatus.Timeout, Nothing)
@@ -499,15 +491,7 @@ Public Class AmazonCloudDriveFs
     Private Function GetRequestStream(request As HttpWebRequest) As Stream
         LogRequest(request)
         Try
-            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-            Dim ar As IAsyncResult
-            Try
-                ar = request.BeginGetRequestStream(Nothing, Nothing)
-            Finally
-                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
-            End Try
+            Dim ar As IAsyncResult = HttpHelper.BeginWithoutContext(Function() request.BeginGetRequestStream(Nothing, Nothing))
             If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
                 request.Abort()
                 Throw New WebException("Timeout", Nothing, WebExceptionStatus.Timeout, Nothing)

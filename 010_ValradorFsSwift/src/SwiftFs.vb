@@ -1251,14 +1251,7 @@ Public Class SwiftFs
     Dim ar As IAsyncResult
     Dim result As HttpWebResponse = Nothing
     Try
-      ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-      Dim ctx As SynchronizationContext = SynchronizationContext.Current
-      SynchronizationContext.SetSynchronizationContext(Nothing)
-      Try
-        ar = request.BeginGetResponse(Nothing, Nothing)
-      Finally
-        SynchronizationContext.SetSynchronizationContext(ctx)
-      End Try
+      ar = HttpHelper.BeginWithoutContext(Function() request.BeginGetResponse(Nothing, Nothing))
       If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
         Try
           request.Abort()
@@ -1385,14 +1378,7 @@ Public Class SwiftFs
     Dim ar As IAsyncResult
     Dim result As Stream
     Try
-      ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-      Dim ctx As SynchronizationContext = SynchronizationContext.Current
-      SynchronizationContext.SetSynchronizationContext(Nothing)
-      Try
-        ar = request.BeginGetRequestStream(Nothing, Nothing)
-      Finally
-        SynchronizationContext.SetSynchronizationContext(ctx)
-      End Try
+      ar = HttpHelper.BeginWithoutContext(Function() request.BeginGetRequestStream(Nothing, Nothing))
       If ar.AsyncWaitHandle.WaitOne(Me.ConnectTimeout, False) = False Then
         Try
           request.Abort()

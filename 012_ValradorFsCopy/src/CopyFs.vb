@@ -1061,15 +1061,7 @@ Public Class CopyFs
         End If
         Dim response1 As HttpWebResponse = Nothing
         Try
-            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-            Dim asyncr As IAsyncResult
-            Try
-                asyncr = request.BeginGetResponse(Nothing, Nothing)
-            Finally
-                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
-            End Try
+            Dim asyncr As IAsyncResult = HttpHelper.BeginWithoutContext(Function() request.BeginGetResponse(Nothing, Nothing))
             ' On timeout the request is aborted and ended to collect whatever response exists,
             ' then reported as a Timeout.
             If Not asyncr.AsyncWaitHandle.WaitOne(ConnectTimeout, False) Then
@@ -1231,15 +1223,7 @@ Public Class CopyFs
         Next
         OnLogMessage(lmsg)
         Try
-            ' Mono completes the request on the caller's SynchronizationContext, which WaitOne blocks.
-            Dim ctx As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
-            System.Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-            Dim asyncr As IAsyncResult
-            Try
-                asyncr = request.BeginGetRequestStream(Nothing, Nothing)
-            Finally
-                System.Threading.SynchronizationContext.SetSynchronizationContext(ctx)
-            End Try
+            Dim asyncr As IAsyncResult = HttpHelper.BeginWithoutContext(Function() request.BeginGetRequestStream(Nothing, Nothing))
             If Not asyncr.AsyncWaitHandle.WaitOne(ConnectTimeout, False) Then
                 Try
                     request.Abort()

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
+Imports System.Threading
 Imports BrotliSharpLib
 
 Namespace Valrador.Fs
@@ -18,6 +19,20 @@ Namespace Valrador.Fs
             pFs = fs
             pSecretHeaders = secretheaders
         End Sub
+
+        ''' <summary>
+        ''' Starts an asynchronous request call with no SynchronizationContext: Mono completes it on
+        ''' the caller's context, which a WaitOne on the UI thread would block.
+        ''' </summary>
+        Public Shared Function BeginWithoutContext(ByVal start As Func(Of IAsyncResult)) As IAsyncResult
+            Dim ctx As SynchronizationContext = SynchronizationContext.Current
+            SynchronizationContext.SetSynchronizationContext(Nothing)
+            Try
+                Return start()
+            Finally
+                SynchronizationContext.SetSynchronizationContext(ctx)
+            End Try
+        End Function
 
         ''' <summary>The response body, decoded by its Content-Encoding.</summary>
         Public Shared Function OpenBody(ByVal res As HttpWebResponse) As Stream

@@ -6,10 +6,15 @@ Public Class FtpsUriParser : Inherits FtpStyleUriParser
   Public Shared ReadOnly DefaultPort As Int32 = 21
   Public Shared ReadOnly Scheme As String = "ftps"
 
+  Private Shared ReadOnly pSyncObject As New Object
+
+  ''' <summary>Settings are made on several threads; the check and the registration go together.</summary>
   Public Shared Sub Register()
-    If Not UriParser.IsKnownScheme(Scheme) Then
-      UriParser.Register(New FtpsUriParser(), Scheme, DefaultPort)
-    End If
+    SyncLock pSyncObject
+      If Not UriParser.IsKnownScheme(Scheme) Then
+        UriParser.Register(New FtpsUriParser(), Scheme, DefaultPort)
+      End If
+    End SyncLock
   End Sub
 
 End Class

@@ -36,9 +36,11 @@ Namespace Valrador.Fs
             ' Mono's parsers all want an authority, while its parsing of an unknown scheme
             ' already gives the empty host and rooted path, so nothing is registered there.
             If Type.GetType("Mono.Runtime") IsNot Nothing Then Return
-            If Not UriParser.IsKnownScheme(scheme) Then
-                UriParser.Register(New NoHostRootedUriParser, scheme, defaultport)
-            End If
+            SyncLock GetType(NoHostRootedUriParser)
+                If Not UriParser.IsKnownScheme(scheme) Then
+                    UriParser.Register(New NoHostRootedUriParser, scheme, defaultport)
+                End If
+            End SyncLock
         End Sub
 
         Public Sub New()

@@ -1114,6 +1114,9 @@ Public Class FtpFs
         Const WhereAmI As String = "FtpFs.Delete :: "
 
         If id.IsCollection Then
+            For Each child As ResourceInfo In Me.GetEntries(id)
+                Me.Delete(child.Id)
+            Next
             Try
                 Me.InnerRMD(id.Uri)
             Catch ex As RemoteResourceNotFoundException

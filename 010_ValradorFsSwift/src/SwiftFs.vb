@@ -649,6 +649,11 @@ Public Class SwiftFs
   End Function
 
   Public Overrides Sub Delete(id As ResourceId)
+    If id.IsCollection AndAlso id.Uri.Segments.Length > 2 Then
+      For Each child As ResourceInfo In Me.GetEntries(id)
+        Me.Delete(child.Id)
+      Next
+    End If
     Dim result As Boolean = True
     While True
       Dim req As HttpWebRequest

@@ -68,6 +68,9 @@ Public Class FtpFsTests
         Dim dir As ResourceId = NewFolder(fs)
         Dim sub1 As ResourceId = CType(fs.CreateCollection(dir, "sub"), ResourceId)
         Dim f As ResourceId = Upload(fs, dir, "old.txt", New Byte() {1, 2, 3})
+        ' A folder is deleted with what it holds.
+        Upload(fs, sub1, "in.txt", New Byte() {4})
+        Upload(fs, CType(fs.CreateCollection(sub1, "deeper"), ResourceId), "in.txt", New Byte() {5})
         fs.Move(f, Nothing, "new.txt", False)
         Assert.Throws(Of DestinationAlreadyExistsException)(Function() fs.Move(sub1, Nothing, "new.txt", False))
         Dim entries As ResourceInfo() = fs.GetEntries(dir)

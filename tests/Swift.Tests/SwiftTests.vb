@@ -70,6 +70,9 @@ Public Class SwiftFsTests
         Dim c As ResourceId = NewContainer(fs)
         Dim dir As ResourceId = CType(fs.CreateCollection(c, "dir"), ResourceId)
         Dim f As ResourceInfo = Upload(fs, c, "old.txt", New Byte() {7, 8})
+        ' A pseudo-folder is deleted with what it holds.
+        Upload(fs, dir, "in.txt", New Byte() {4})
+        Upload(fs, CType(fs.CreateCollection(dir, "deeper"), ResourceId), "in.txt", New Byte() {5})
         Assert.True(f.CanRename)
         fs.Move(f.Id, Nothing, "new.txt", False)
         Dim entries As ResourceInfo() = fs.GetEntries(c)

@@ -395,7 +395,7 @@ Public Class ImapFs
                         End If
                     End If
                 End If
-                response = ic.DoCommand(ImapClientCommand.List, New String() {fullpath, "%"})
+                response = ic.DoCommand(ImapClientCommand.List, New String() {If(folderpath = "", fullpath, fullpath.Insert(fullpath.Length - 1, "/")), "%"})
                 Dim dirs As List(Of ResourceInfo) = Me.ParseListResponse(targeturi, response)
                 For i = 0 To dirs.Count - 1
                     For k = 0 To ret.Count - 1

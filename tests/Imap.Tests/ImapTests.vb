@@ -58,6 +58,19 @@ Public Class ImapFsTests
         Next
     End Sub
 
+    <Fact> Public Sub ListsNestedMailbox()
+        Dim fs As FsBase = Client()
+        Dim archiv As ResourceInfo() = fs.GetInfoAndEntries(UriUtil.AddLastSlash(UriUtil.CombineName(Root(), "Archiv")))
+        Dim nested As ResourceInfo = Assert.Single(archiv, Function(e) e.IsCollection AndAlso e.Id.Uri <> archiv(0).Id.Uri)
+        Assert.Equal("2023", UriUtil.GetLastName(nested.Id.Uri))
+        Dim mail As ResourceInfo = Assert.Single(fs.GetInfoAndEntries(nested.Id.Uri), Function(e) Not e.IsCollection)
+        Dim start As Long = 0, length As Long = -1
+        Using st As Stream = fs.OpenRead(mail.Id, start, length), ms As New MemoryStream
+            st.CopyTo(ms)
+            Assert.Equal(File.ReadAllBytes(Assert.Single(Directory.GetFiles(Path.Combine(Maildir, ".Archiv.2023", "cur")))), ms.ToArray())
+        End Using
+    End Sub
+
     <Fact> Public Sub WrongPasswordIsRefused()
         Assert.Throws(Of UnauthorizedException)(Function() Client("wrong").GetInfoAndEntries(Root()))
     End Sub

@@ -60,7 +60,7 @@ Public Class WebdavFs
     Public Overrides ReadOnly Property Ability() As FsAbility
         Get
             Dim a As FsAbility = FsAbility.AdvancedFs Or FsAbility.Lock Or FsAbility.MoveOver Or FsAbility.CopyOver Or FsAbility.PartialRead
-            If Not Me.DontUpdateProperty Then a = a Or FsAbility.BasicProp
+            If Not Me.DontUpdateProperty Then a = a Or FsAbility.BasicProp Or FsAbility.[Property]
             If Not Me.DisableUploadResume Then a = a Or FsAbility.PartialWrite
             Return a
         End Get

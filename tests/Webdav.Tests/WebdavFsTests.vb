@@ -89,6 +89,24 @@ Public Class WebdavFsTests
         fs.Delete(dir)
     End Sub
 
+    <Fact> Public Sub AddsAndRemovesCustomProperty()
+        Dim fs As FsBase = Setting().GetClient()
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim id As ResourceId = Upload(fs, dir, "p.txt", New Byte() {0})
+        ' The property window edits custom properties only with this ability.
+        Assert.NotEqual(FsAbility.None, fs.Ability And FsAbility.[Property])
+        Dim original As ResourceInfo = fs.GetInfo(id.Uri)
+        Dim edited As ResourceInfo = CType(original.Clone(), ResourceInfo)
+        edited.Properties.Add("x:color", "blue", "Added", False)
+        Dim added As ResourceInfo = CType(fs.SetResourceInfo(edited, original), ResourceInfo)
+        Assert.Equal("blue", fs.GetInfo(id.Uri).Properties("x:color").Value)
+        edited = CType(added.Clone(), ResourceInfo)
+        edited.Properties.Remove("x:color")
+        fs.SetResourceInfo(edited, added)
+        Assert.False(fs.GetInfo(id.Uri).Properties.Contains("x:color"))
+        fs.Delete(dir)
+    End Sub
+
     <Fact> Public Sub OptionsShowDavClassesAndAuthType()
         Dim fs As WebdavFs = Setting().InnerGetClient()
         Dim opt As DavResourceOptions = fs.GetResourceOptions(Root)

@@ -117,7 +117,7 @@ Public Class BoxFs
 #Region "GetInfo/GetEntries"
     ''' <summary>Walks from the root folder, listing each folder on the path.</summary>
     Public Overrides Function GetInfo(targeturi As Uri) As ResourceInfo
-        Dim root As New Uri(Scheme & ":/")
+        Dim root As New Uri(ConnectionSetting.TargetUri, "/")
         Dim names() As String = targeturi.AbsolutePath.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
         If names.Length = 0 Then
             Return ToInfo(CallJson("GET", Api("folders/0?fields=" & ItemFields), Nothing, Nothing, True, root), root)

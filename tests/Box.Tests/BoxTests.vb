@@ -12,13 +12,13 @@ Public Module StandIn
     End Function
 
     ''' <summary>Points the plug-in at the stand-in and signs in with a code from its authorize page.</summary>
-    Public Function Connect() As BoxFs
+    Public Function Connect(Optional target As String = "box:/") As BoxFs
         Dim s As Valrador.Fs.Box.My.MySettings = Valrador.Fs.Box.My.MySettings.Default
         s("ApiUri") = Base() & "box/2.0/"
         s("UploadUri") = Base() & "box/upload/2.0/"
         s("AuthorizeUri") = Base() & "box/oauth2/authorize"
         s("TokenUri") = Base() & "box/oauth2/token"
-        Dim setting As New BoxConnectionSetting With {.TargetUri = New Uri("box:/")}
+        Dim setting As New BoxConnectionSetting With {.TargetUri = New Uri(target)}
         Dim page As String
         Using wc As New WebClient
             page = wc.DownloadString(BoxFs.CreateAuthUri())
@@ -96,6 +96,13 @@ Public Class BoxFsTests
         Dim setting As New BoxConnectionSetting With {.TargetUri = New Uri("box:/")}
         setting.SetUserPass("expired", "bad")
         Assert.True(Assert.Throws(Of UnauthorizedException)(Function() setting.GetClient.GetInfo(New Uri("box:/"))).CanRetry)
+    End Sub
+
+    <Fact> Public Sub TypedAddressStaysOnTheConnection()
+        ' The main window keeps the connection only for an address of the same authority.
+        Dim fs As BoxFs = Connect("box:///")
+        Dim typed As New Uri("box:///" & UriUtil.GetLastName(NewFolder(fs).Uri) & "/")
+        Assert.Equal(UriUtil.GetAuthority(typed), UriUtil.GetAuthority(fs.GetInfo(typed).Id.Uri))
     End Sub
 
     <Fact> Public Sub SharedLinkCreateDelete()

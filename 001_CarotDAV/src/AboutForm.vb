@@ -31,7 +31,7 @@ Public Class AboutForm
         Me.SupportLinkLabel.LinkVisited = True
         Try
             ' Errors are ignored so the dialog stays open.
-            System.Diagnostics.Process.Start(SupportLinkLabel.Text)
+            Valrador.Fs.UriUtil.OpenInBrowser(SupportLinkLabel.Text)
         Catch ex As Exception
         End Try
     End Sub
@@ -40,7 +40,7 @@ Public Class AboutForm
         Try
             ' The logo opens whatever the link label shows, so changing that text changes both
             ' targets.
-            System.Diagnostics.Process.Start(SupportLinkLabel.Text)
+            Valrador.Fs.UriUtil.OpenInBrowser(SupportLinkLabel.Text)
         Catch ex As Exception
         End Try
     End Sub

@@ -197,7 +197,7 @@ Partial Public Class MainForm
 
     Private Sub NewVersionToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles NewVersionToolStripMenuItem.Click
         Try
-            Process.Start(DownloadUri)
+            UriUtil.OpenInBrowser(DownloadUri)
         Catch ex As Exception
         End Try
     End Sub

@@ -88,3 +88,30 @@ Public Class BigIntegerTests
         Assert.Equal((Numerics.BigInteger.Parse(x.ToString("D")) * Numerics.BigInteger.Parse(y.ToString("D"))).ToString, UBigInteger.Multiply(x, y).ToString("D"))
     End Sub
 End Class
+
+Public Class SignInDialogTests
+    ' The sign-in link is opened by the desktop's xdg-open off Windows; a stand-in for it records what it is handed.
+    <Fact> Public Sub LinkHandsTheWholeAddressToTheBrowser()
+        Dim dir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "browser-" & Guid.NewGuid().ToString("N"))
+        System.IO.Directory.CreateDirectory(dir)
+        System.IO.File.WriteAllText(System.IO.Path.Combine(dir, "xdg-open"), "#!/bin/sh" & vbLf & "printf '%s' ""$1"" > """ & dir & "/opened""" & vbLf)
+        Process.Start("chmod", "+x " & System.IO.Path.Combine(dir, "xdg-open")).WaitForExit()
+        Dim path As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", dir & System.IO.Path.PathSeparator & path)
+        Dim address As String = "http://127.0.0.1:8790/dropbox/oauth2/authorize?response_type=code&client_id=" & New String("x"c, 200)
+        Try
+            Using d As New OAuth2Dialog With {.AuthorizationEndpoint = address}
+                Dim link As Windows.Forms.LinkLabel = d.Controls.OfType(Of Windows.Forms.LinkLabel)().Single()
+                GetType(Windows.Forms.LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(link, {New Windows.Forms.LinkLabelLinkClickedEventArgs(link.Links(0))})
+            End Using
+            Dim limit As DateTime = DateTime.Now.AddSeconds(10)
+            While Not System.IO.File.Exists(System.IO.Path.Combine(dir, "opened")) AndAlso DateTime.Now < limit
+                Threading.Thread.Sleep(100)
+            End While
+            Assert.Equal(address, System.IO.File.ReadAllText(System.IO.Path.Combine(dir, "opened")))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+            System.IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
+End Class

@@ -43,7 +43,7 @@ Namespace Valrador.Fs
             Dim c As New LinkLabel With {.UseMnemonic = False, .Location = New Point(8, y), .Size = New Size(f.ClientSize.Width - 16, 16), .AutoEllipsis = True, .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
             AddHandler c.LinkClicked, Sub(sender As Object, e As LinkLabelLinkClickedEventArgs)
                                           Try
-                                              Process.Start(c.Text)
+                                              UriUtil.OpenInBrowser(c.Text)
                                           Catch ex As Exception
                                           End Try
                                       End Sub

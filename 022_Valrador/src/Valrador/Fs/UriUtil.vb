@@ -88,6 +88,15 @@ Namespace Valrador.Fs
             Return name & " (" & (n + 1).ToString & ")" & ext
         End Function
 
+        ''' <summary>Opens address in the browser. Off Windows, where Process.Start cannot open an address, xdg-open is started with it.</summary>
+        Public Shared Sub OpenInBrowser(ByVal address As String)
+            Try
+                Process.Start(address)
+            Catch ex As System.ComponentModel.Win32Exception When Environment.OSVersion.Platform <> PlatformID.Win32NT
+                Process.Start("xdg-open", address)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

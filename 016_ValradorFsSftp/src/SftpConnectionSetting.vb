@@ -121,7 +121,6 @@ Public Class SftpConnectionSetting
 
     Friend Sub SetHostKey(ByVal key As String)
         Me.HostKey = key
-        Me.PersistState = PersistStateType.NeedPersist
     End Sub
 
     Private Sub Chmod(ByVal sender As Object, ByVal e As ResourceInfoEventArgs)

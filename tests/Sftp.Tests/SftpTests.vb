@@ -132,6 +132,17 @@ Public Class SftpFsTests
         Assert.True(ex.CanRetry)
     End Sub
 
+    ' Accepting a new server's key keeps it in the setting, but does not save the sign-in with it.
+    <Fact> Public Sub AcceptedHostKeyDoesNotPersistTheSignIn()
+        Dim s As SftpConnectionSetting = Setting()
+        Dim accept As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+        AddHandler accept.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().ToList().ForEach(Sub(f) f.DialogResult = Windows.Forms.DialogResult.OK)
+        s.GetClient().GetInfo(s.TargetUri)
+        accept.Dispose()
+        Assert.StartsWith("ssh-ed25519 ", s.HostKey)
+        Assert.False(s.IsNeedPersist)
+    End Sub
+
     ' The server shows its RSA key while the ed25519 one is stored: refused before the password goes out.
     <Fact> Public Sub ChangedHostKeyIsRefused()
         Dim s As SftpConnectionSetting = Confirmed(Setting())

@@ -51,7 +51,8 @@ Public Class CarotDAVDataObject
         pCache = cache
         pClient = cs.GetClient()
         pClient.GroupName = MainForm.GroupNameUpDown
-        SetPreferredDropEffect(If(type = CarotDAVDataObjectType.Cut, DragDropEffects.Move, DragDropEffects.Copy))
+        ' A drag sets no preferred effect, so the drop target's own rule decides.
+        If type <> CarotDAVDataObjectType.DragDrop Then SetPreferredDropEffect(If(type = CarotDAVDataObjectType.Cut, DragDropEffects.Move, DragDropEffects.Copy))
     End Sub
 
     Public ReadOnly Property ConnectionSetting() As ConnectionSettingBase

@@ -257,6 +257,8 @@ Partial Public Class MainForm
             If Not Valrador.Fs.UriUtil.IsChild(Me.CurrentId.Uri, id.Uri) Then
                 Exit Sub
             End If
+            ' The rows change, so the commands that follow them are updated at the next idle pass.
+            Me.needUpdateWindow = True
 
             Select Case e.Type
                 Case ResourceChangedEventArgs.ChangeType.Delete

@@ -191,7 +191,9 @@ Partial Public Class ProgramTests
     End Sub
 
     Private Shared Sub Drop()
-        Dim root As String = Browse()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "carotdav-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(root)
+        ShowFolder(root)
         Dim source As String = Path.Combine(Path.GetTempPath(), "dropped-" & Guid.NewGuid().ToString("N") & ".txt")
         IO.File.WriteAllText(source, "dropped")
         OnUi(Function(w)
@@ -209,7 +211,45 @@ Partial Public Class ProgramTests
             Thread.Sleep(100)
         End While
         Assert.Equal("dropped", IO.File.ReadAllText(target))
+        ' The folder was empty when listed: Select All follows the new row without a click.
+        limit = DateTime.Now.AddSeconds(5)
+        While Not OnUi(Function(w) w.SelectAllToolStripMenuItem.Enabled) AndAlso DateTime.Now < limit
+            Thread.Sleep(100)
+        End While
+        Assert.True(OnUi(Function(w) w.SelectAllToolStripMenuItem.Enabled))
         IO.File.Delete(source)
+        Directory.Delete(root, True)
+    End Sub
+
+    <Fact> Public Sub DraggedFilesMoveOntoAFolderRow()
+        pDomain.DoCallBack(AddressOf DragInside)
+    End Sub
+
+    ''' <summary>What ItemDrag starts, then the drop onto the row of z with no key held.</summary>
+    Private Shared Sub DragInside()
+        Dim root As String = Browse()
+        OnUi(Function(w)
+                 Dim lv As ListView = w.ResourceListView
+                 Dim rows As List(Of ListViewItem) = lv.Items.Cast(Of ListViewItem)().ToList()
+                 Dim dragged As Valrador.Fs.ResourceInfo() = rows.Where(Function(i) i.Text <> "z" AndAlso i.Text <> "c.dat").Select(Function(i) DirectCast(i.Tag, Valrador.Fs.ResourceInfo)).ToArray()
+                 rows.ForEach(Sub(i) i.Selected = i.Text <> "z" AndAlso i.Text <> "c.dat")
+                 Dim field As Func(Of String, FieldInfo) = Function(n) GetType(MainForm).GetField(n, BindingFlags.NonPublic Or BindingFlags.Instance)
+                 Dim d As New CarotDAVDataObject(w.CurrentConnectionSetting, dragged, CarotDAVDataObject.CarotDAVDataObjectType.DragDrop, DirectCast(GetType(MainForm).GetProperty("pCache", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), CacheManager))
+                 field("pDraggingDataObject").SetValue(w, d)
+                 Dim p As Point = lv.PointToScreen(rows.First(Function(i) i.Text = "z").Bounds.Location + New Size(4, 4))
+                 Dim e As New DragEventArgs(New DataObject(d), 0, p.X, p.Y, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link, DragDropEffects.None)
+                 For Each name As String In {"OnDragEnter", "OnDragOver", "OnDragDrop"}
+                     GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lv, {e})
+                 Next
+                 field("pDraggingDataObject").SetValue(w, Nothing)
+                 Return True
+             End Function)
+        Dim limit As DateTime = DateTime.Now.AddSeconds(30)
+        While IO.File.Exists(Path.Combine(root, "b.txt")) AndAlso DateTime.Now < limit
+            Thread.Sleep(100)
+        End While
+        Assert.Equal({"a.bin", "b.txt"}, Directory.GetFiles(Path.Combine(root, "z")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray())
+        Assert.Equal({"c.dat"}, Directory.GetFiles(root).Select(Function(f) Path.GetFileName(f)).ToArray())
         Directory.Delete(root, True)
     End Sub
 End Class

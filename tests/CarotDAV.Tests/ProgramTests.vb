@@ -32,7 +32,8 @@ Public Class StartFixture
     End Sub
 
     Private Shared Sub ProbeMainForm()
-        AppDomain.CurrentDomain.SetData("shown", Application.OpenForms.OfType(Of MainForm).Any(Function(f) f.Visible))
+        ' Mono shows the window before its Load has run (the list's columns come late in Load).
+        AppDomain.CurrentDomain.SetData("shown", Application.OpenForms.OfType(Of MainForm).Any(Function(f) f.Visible AndAlso f.ResourceListView.Columns.Count > 0))
     End Sub
 
     Private Shared Sub CloseMainForms()

@@ -148,8 +148,8 @@ Public Class SwiftFsTests
         s.ConnectTimeout = 5000
         Dim result As Object = Nothing
         Dim t As New Thread(Sub()
-                                SynchronizationContext.SetSynchronizationContext(New System.Windows.Forms.WindowsFormsSynchronizationContext())
                                 Try
+                                    SynchronizationContext.SetSynchronizationContext(New System.Windows.Forms.WindowsFormsSynchronizationContext())
                                     result = CType(s.GetClient(), SwiftFs).GetAccessTokenEndpoint().token
                                 Catch ex As Exception
                                     result = ex

@@ -44,7 +44,7 @@ Public Class AmazonCloudDrive
         End Select
         If Not signin.Check(ctx) Then Return
         If path = "/drive/v1/account/endpoint" Then
-            Reply(ctx, 200, "application/json", "{""customerExists"":true,""contentUrl"":" & Q(BaseAddress & "amazon/content/") & ",""metadataUrl"":" & Q(BaseAddress & "amazon/metadata/") & "}")
+            Reply(ctx, 200, "application/json", "{""customerExists"":true,""contentUrl"":" & JsonString(BaseAddress & "amazon/content/") & ",""metadataUrl"":" & JsonString(BaseAddress & "amazon/metadata/") & "}")
             Return
         End If
         Dim body As Byte() = ReadBody(ctx)
@@ -162,26 +162,12 @@ Public Class AmazonCloudDrive
     End Function
 
     Private Function ToJson(n As Node) As String
-        Dim s As String = "{""id"":" & Q(n.Id) & ",""name"":" & Q(n.Name) & ",""kind"":" & Q(n.Kind) & ",""status"":" & Q(n.Status) &
-            ",""isRoot"":" & If(n.Parent = "", "true", "false") & ",""parents"":[" & If(n.Parent = "", "", Q(n.Parent)) & "]" &
-            ",""createdDate"":" & Q(n.Created.ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", CultureInfo.InvariantCulture)) &
-            ",""modifiedDate"":" & Q(n.Modified.ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", CultureInfo.InvariantCulture))
-        If n.Kind = "FILE" Then s &= ",""contentProperties"":{""size"":" & New FileInfo(FilePath(n.Id)).Length & ",""md5"":" & Q(n.Md5) & "}"
+        Dim s As String = "{""id"":" & JsonString(n.Id) & ",""name"":" & JsonString(n.Name) & ",""kind"":" & JsonString(n.Kind) & ",""status"":" & JsonString(n.Status) &
+            ",""isRoot"":" & If(n.Parent = "", "true", "false") & ",""parents"":[" & If(n.Parent = "", "", JsonString(n.Parent)) & "]" &
+            ",""createdDate"":" & JsonString(n.Created.ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", CultureInfo.InvariantCulture)) &
+            ",""modifiedDate"":" & JsonString(n.Modified.ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", CultureInfo.InvariantCulture))
+        If n.Kind = "FILE" Then s &= ",""contentProperties"":{""size"":" & New FileInfo(FilePath(n.Id)).Length & ",""md5"":" & JsonString(n.Md5) & "}"
         Return s & "}"
-    End Function
-
-    Private Shared Function Q(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf AscW(c) < 32 Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
     End Function
 
     Private Shared Function Json(s As String) As Byte()
@@ -190,7 +176,7 @@ Public Class AmazonCloudDrive
 
     Private Shared Function Fail(ByRef status As Integer, code As Integer, name As String, message As String) As Byte()
         status = code
-        Return Json("{""code"":" & Q(name) & ",""message"":" & Q(message) & "}")
+        Return Json("{""code"":" & JsonString(name) & ",""message"":" & JsonString(message) & "}")
     End Function
 
     ''' <summary>The string members of a JSON object; an array gives its first element.</summary>

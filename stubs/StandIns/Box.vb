@@ -45,8 +45,8 @@ Public Class Box
             ElseIf seg(0) <> "2.0" OrElse seg.Length < 2 Then
                 BoxError(ctx, 404, "not_found")
             ElseIf seg(1) = "users" AndAlso m = "GET" Then
-                Reply(ctx, 200, "application/json", "{""type"":""user"",""id"":""1"",""name"":" & Js(Environment.UserName) &
-                      ",""login"":" & Js(Environment.UserName & "@localhost") & ",""language"":""en"",""space_amount"":10737418240,""space_used"":" &
+                Reply(ctx, 200, "application/json", "{""type"":""user"",""id"":""1"",""name"":" & JsonString(Environment.UserName) &
+                      ",""login"":" & JsonString(Environment.UserName & "@localhost") & ",""language"":""en"",""space_amount"":10737418240,""space_used"":" &
                       Size(Root).ToString & ",""max_upload_size"":2147483648}")
             ElseIf seg(1) = "folders" AndAlso seg.Length = 2 AndAlso m = "POST" Then
                 Dim j As XElement = ReadJson(ReadBody(ctx))
@@ -219,7 +219,7 @@ Public Class Box
         Dim full As String = Me.Full(rel)
         Dim isdir As Boolean = Directory.Exists(full)
         Dim id As String = IdOf(rel)
-        Dim sb As New StringBuilder("{""type"":""" & If(isdir, "folder", "file") & """,""id"":""" & id & """,""name"":" & Js(If(rel = "", "All Files", Path.GetFileName(rel))))
+        Dim sb As New StringBuilder("{""type"":""" & If(isdir, "folder", "file") & """,""id"":""" & id & """,""name"":" & JsonString(If(rel = "", "All Files", Path.GetFileName(rel))))
         sb.Append(",""size"":").Append(If(isdir, Size(full), New FileInfo(full).Length))
         sb.Append(",""created_at"":""").Append(Directory.GetCreationTimeUtc(full).ToString("yyyy-MM-ddTHH:mm:ss")).Append("+00:00""")
         sb.Append(",""modified_at"":""").Append(Directory.GetLastWriteTimeUtc(full).ToString("yyyy-MM-ddTHH:mm:ss")).Append("+00:00""")
@@ -229,7 +229,7 @@ Public Class Box
             End Using
         End If
         If rel <> "" Then sb.Append(",""parent"":{""type"":""folder"",""id"":""").Append(IdOf(ParentOf(rel))).Append("""}")
-        sb.Append(",""shared_link"":").Append(If(links.ContainsKey(id), "{""url"":" & Js(links(id)) & ",""access"":""open""}", "null"))
+        sb.Append(",""shared_link"":").Append(If(links.ContainsKey(id), "{""url"":" & JsonString(links(id)) & ",""access"":""open""}", "null"))
         Return sb.Append("}").ToString
     End Function
 
@@ -314,20 +314,6 @@ Public Class Box
         Dim e As XElement = j.Element(a)
         If e IsNot Nothing AndAlso b IsNot Nothing Then e = e.Element(b)
         Return If(e Is Nothing OrElse CStr(e.Attribute("type")) = "null", Nothing, e.Value)
-    End Function
-
-    Private Shared Function Js(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf AscW(c) < 32 Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
     End Function
 
     ''' <summary>The parts of a multipart/form-data body by name.</summary>

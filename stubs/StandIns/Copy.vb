@@ -141,26 +141,12 @@ Public Class Copy
         Return If(r = "", "/", r)
     End Function
 
-    Private Shared Function Js(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf c < " "c Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
-    End Function
-
     Private Function Meta(local As String, withchildren As Boolean) As String
         Dim ap As String = ApiPath(local)
         Dim isdir As Boolean = Directory.Exists(local)
         Dim stamp As Long = CLng((If(isdir, Directory.GetLastWriteTimeUtc(local), File.GetLastWriteTimeUtc(local)) - New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
-        Dim sb As New StringBuilder("{""id"":" & Js("/copy" & If(ap = "/", "", ap)) & ",""path"":" & Js(ap) & ",""name"":" & Js(If(ap = "/", "Copy", Path.GetFileName(local))) &
-                                    ",""type"":" & Js(If(ap = "/", "copy", If(isdir, "dir", "file"))) & ",""date_last_synced"":" & stamp.ToString)
+        Dim sb As New StringBuilder("{""id"":" & JsonString("/copy" & If(ap = "/", "", ap)) & ",""path"":" & JsonString(ap) & ",""name"":" & JsonString(If(ap = "/", "Copy", Path.GetFileName(local))) &
+                                    ",""type"":" & JsonString(If(ap = "/", "copy", If(isdir, "dir", "file"))) & ",""date_last_synced"":" & stamp.ToString)
         If Not isdir Then sb.Append(",""size"":" & New FileInfo(local).Length.ToString)
         If isdir AndAlso withchildren Then
             sb.Append(",""children"":[")
@@ -176,7 +162,7 @@ Public Class Copy
     End Function
 
     Private Shared Sub Fail(ctx As HttpListenerContext, status As Integer, code As Integer, message As String)
-        Reply(ctx, status, "application/json", "{""error"":" & code.ToString & ",""message"":" & Js(message) & "}")
+        Reply(ctx, status, "application/json", "{""error"":" & code.ToString & ",""message"":" & JsonString(message) & "}")
     End Sub
 
     Private Sub Rest(ctx As HttpListenerContext, p As String, q As List(Of KeyValuePair(Of String, String)))

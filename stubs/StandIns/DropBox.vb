@@ -54,7 +54,7 @@ Public Class DropBox
         Dim local As String = ToLocal(S(a, "path"))
         Select Case route
             Case "users/get_current_account"
-                Json(ctx, "{""account_id"":""dbid:standin"",""name"":{""display_name"":""Stand-in User""},""email"":""standin@localhost"",""country"":""JP"",""locale"":""en"",""referral_link"":" & Q(BaseAddress & "dropbox/referrals/standin") & "}")
+                Json(ctx, "{""account_id"":""dbid:standin"",""name"":{""display_name"":""Stand-in User""},""email"":""standin@localhost"",""country"":""JP"",""locale"":""en"",""referral_link"":" & JsonString(BaseAddress & "dropbox/referrals/standin", True) & "}")
             Case "files/list_folder", "files/list_folder/continue"
                 Dim dir As String = S(a, "path"), start As Integer = 0
                 If route.EndsWith("continue") Then
@@ -65,7 +65,7 @@ Public Class DropBox
                 If Not Directory.Exists(ToLocal(dir)) Then Fail(ctx, "path/not_found/") : Return
                 Dim entries As String() = Directory.GetFileSystemEntries(ToLocal(dir)).OrderBy(Function(x) x, StringComparer.Ordinal).ToArray
                 Dim cursor As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(dir & ChrW(10) & (start + PageSize).ToString))
-                Json(ctx, "{""entries"":[" & String.Join(",", entries.Skip(start).Take(PageSize).Select(Function(x) Meta(x))) & "],""cursor"":" & Q(cursor) &
+                Json(ctx, "{""entries"":[" & String.Join(",", entries.Skip(start).Take(PageSize).Select(Function(x) Meta(x))) & "],""cursor"":" & JsonString(cursor, True) &
                      ",""has_more"":" & If(start + PageSize < entries.Length, "true", "false") & "}")
             Case "files/get_metadata"
                 If Not Exists(local) Then Fail(ctx, "path/not_found/") : Return
@@ -103,7 +103,7 @@ Public Class DropBox
                 Catch ex As Exception
                     jobs(job) = "{"".tag"":""failed"",""failed"":{"".tag"":""download_failed""}}"
                 End Try
-                Json(ctx, "{"".tag"":""async_job_id"",""async_job_id"":" & Q(job) & "}")
+                Json(ctx, "{"".tag"":""async_job_id"",""async_job_id"":" & JsonString(job, True) & "}")
             Case "files/save_url/check_job_status"
                 Dim answer As String = Nothing
                 If Not jobs.TryGetValue(If(S(a, "async_job_id"), ""), answer) Then Fail(ctx, "invalid_async_job_id/") : Return
@@ -158,7 +158,7 @@ Public Class DropBox
                 Using f As FileStream = File.Create(Path.Combine(Folder("sessions"), id))
                     ctx.Request.InputStream.CopyTo(f)
                 End Using
-                If route = "files/upload" Then Commit(ctx, a, id) Else Json(ctx, "{""session_id"":" & Q(id) & "}")
+                If route = "files/upload" Then Commit(ctx, a, id) Else Json(ctx, "{""session_id"":" & JsonString(id, True) & "}")
             Case "files/upload_session/append_v2", "files/upload_session/finish"
                 Dim id As String = S(a.Element("cursor"), "session_id")
                 Dim sf As String = Path.Combine(Folder("sessions"), Path.GetFileName(If(id, "")))
@@ -211,13 +211,13 @@ Public Class DropBox
     Private Function Meta(local As String, Optional tag As String = Nothing) As String
         Dim rel As String = "/" & local.Substring(Folder("files").Length).Trim("/"c)
         Dim sb As New StringBuilder("{"".tag"":")
-        sb.Append(Q(If(tag, If(Directory.Exists(local), "folder", "file"))))
-        sb.Append(",""name"":" & Q(Path.GetFileName(local)) & ",""path_lower"":" & Q(rel.ToLowerInvariant) & ",""path_display"":" & Q(rel))
-        sb.Append(",""id"":" & Q("id:" & Convert.ToBase64String(Encoding.UTF8.GetBytes(rel.ToLowerInvariant))))
+        sb.Append(JsonString(If(tag, If(Directory.Exists(local), "folder", "file")), True))
+        sb.Append(",""name"":" & JsonString(Path.GetFileName(local), True) & ",""path_lower"":" & JsonString(rel.ToLowerInvariant, True) & ",""path_display"":" & JsonString(rel, True))
+        sb.Append(",""id"":" & JsonString("id:" & Convert.ToBase64String(Encoding.UTF8.GetBytes(rel.ToLowerInvariant)), True))
         If File.Exists(local) Then
-            Dim fi As New FileInfo(local), t As String = Q(fi.LastWriteTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"))
-            sb.Append(",""client_modified"":" & t & ",""server_modified"":" & t & ",""rev"":" & Q(fi.LastWriteTimeUtc.Ticks.ToString("x")))
-            sb.Append(",""size"":" & fi.Length.ToString & ",""content_hash"":" & Q(ContentHash(local)))
+            Dim fi As New FileInfo(local), t As String = JsonString(fi.LastWriteTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"), True)
+            sb.Append(",""client_modified"":" & t & ",""server_modified"":" & t & ",""rev"":" & JsonString(fi.LastWriteTimeUtc.Ticks.ToString("x"), True))
+            sb.Append(",""size"":" & fi.Length.ToString & ",""content_hash"":" & JsonString(ContentHash(local), True))
         End If
         Return sb.Append("}").ToString
     End Function
@@ -228,7 +228,7 @@ Public Class DropBox
 
     Private Function Link(url As String) As String
         Dim local As String = links(url)
-        Return "{"".tag"":" & Q(If(Directory.Exists(local), "folder", "file")) & ",""url"":" & Q(url) & ",""name"":" & Q(Path.GetFileName(local)) & "}"
+        Return "{"".tag"":" & JsonString(If(Directory.Exists(local), "folder", "file"), True) & ",""url"":" & JsonString(url, True) & ",""name"":" & JsonString(Path.GetFileName(local), True) & "}"
     End Function
 
     ''' <summary>SHA-256 over the SHA-256 digests of each 4 MiB block, in hex.</summary>
@@ -251,7 +251,7 @@ Public Class DropBox
     End Function
 
     Private Shared Sub Fail(ctx As HttpListenerContext, summary As String)
-        Reply(ctx, 409, "application/json", "{""error_summary"":" & Q(summary) & ",""error"":{"".tag"":" & Q(summary.Split("/"c)(0)) & "}}")
+        Reply(ctx, 409, "application/json", "{""error_summary"":" & JsonString(summary, True) & ",""error"":{"".tag"":" & JsonString(summary.Split("/"c)(0), True) & "}}")
     End Sub
 
     Private Shared Sub Json(ctx As HttpListenerContext, body As String)
@@ -269,20 +269,5 @@ Public Class DropBox
     Private Shared Function S(x As XElement, name As String) As String
         Dim e As XElement = If(x Is Nothing, Nothing, x.Element(name))
         Return If(e Is Nothing, Nothing, e.Value)
-    End Function
-
-    ''' <summary>A JSON string, non-ASCII as \u escapes (the header form the API uses).</summary>
-    Private Shared Function Q(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf AscW(c) < 32 OrElse AscW(c) > 126 Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
     End Function
 End Class

@@ -385,8 +385,7 @@ Public Class GoogleDrive
     End Function
 
     Private Shared Function Js(s As String) As String
-        If s Is Nothing Then Return "null"
-        Return """" & Regex.Replace(s.Replace("\", "\\").Replace("""", "\"""), "[\x00-\x1f]", Function(m) "\u" & AscW(m.Value(0)).ToString("x4")) & """"
+        Return If(s Is Nothing, "null", JsonString(s))
     End Function
 
     Private Shared Function Md5Hex(data As Byte()) As String

@@ -46,7 +46,7 @@ Public Class OneDrive
                 found = monitors.TryGetValue(p.Substring(9), id)
             End SyncLock
             If found Then
-                Reply(ctx, 200, "application/json", "{""operation"":""ItemCopy"",""percentageComplete"":100.0,""status"":""completed"",""resourceId"":" & Q(id) & "}")
+                Reply(ctx, 200, "application/json", "{""operation"":""ItemCopy"",""percentageComplete"":100.0,""status"":""completed"",""resourceId"":" & JsonString(id) & "}")
             Else
                 Fail(ctx, 404, "itemNotFound")
             End If
@@ -54,9 +54,9 @@ Public Class OneDrive
             Return
         ElseIf p = "/v5.0/me" Then
             Dim user As String = Environment.UserName
-            Reply(ctx, 200, "application/json", "{""id"":""standin"",""name"":" & Q(user & " (stand-in)") & ",""first_name"":" & Q(user) &
-                  ",""last_name"":""Stand-in"",""link"":" & Q(BaseAddress & Name & "/profile/standin") & ",""gender"":null,""locale"":""en_US"",""updated_time"":" &
-                  Q(Directory.GetCreationTimeUtc(Folder("files")).ToString("yyyy-MM-dd'T'HH:mm:ss'+0000'")) & "}")
+            Reply(ctx, 200, "application/json", "{""id"":""standin"",""name"":" & JsonString(user & " (stand-in)") & ",""first_name"":" & JsonString(user) &
+                  ",""last_name"":""Stand-in"",""link"":" & JsonString(BaseAddress & Name & "/profile/standin") & ",""gender"":null,""locale"":""en_US"",""updated_time"":" &
+                  JsonString(Directory.GetCreationTimeUtc(Folder("files")).ToString("yyyy-MM-dd'T'HH:mm:ss'+0000'")) & "}")
         ElseIf p.StartsWith("/v1.0/drive/root") Then
             SyncLock sync
                 Item(ctx, p.Substring(16))
@@ -85,7 +85,7 @@ Public Class OneDrive
             Dim id As String = OAuth2SignIn.NewToken
             sessions(id) = {rel, If(behavior, "fail")}
             File.WriteAllBytes(Path.Combine(Folder("sessions"), id), New Byte() {})
-            Reply(ctx, 200, "application/json", "{""uploadUrl"":" & Q(BaseAddress & Name & "/upload/" & id) & ",""expirationDateTime"":" & Q(Date.UtcNow.AddDays(1).ToString("o")) & ",""nextExpectedRanges"":[""0-""]}")
+            Reply(ctx, 200, "application/json", "{""uploadUrl"":" & JsonString(BaseAddress & Name & "/upload/" & id) & ",""expirationDateTime"":" & JsonString(Date.UtcNow.AddDays(1).ToString("o")) & ",""nextExpectedRanges"":[""0-""]}")
             Return
         ElseIf Not Exists(local) Then
             Fail(ctx, 404, "itemNotFound")
@@ -118,7 +118,7 @@ Public Class OneDrive
                 Dim all As String() = Directory.GetFileSystemEntries(local).Select(Function(e) Path.GetFileName(e)).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray
                 Dim skip As Integer = If(ctx.Request.QueryString("$skiptoken") Is Nothing, 0, CInt(ctx.Request.QueryString("$skiptoken")))
                 Dim body As String = "{""value"":[" & String.Join(",", all.Skip(skip).Take(PageSize).Select(Function(n) Meta(Combine(rel, n)))) & "]"
-                If skip + PageSize < all.Length Then body &= ",""@odata.nextLink"":" & Q(ctx.Request.Url.GetLeftPart(UriPartial.Path) & "?$skiptoken=" & (skip + PageSize).ToString)
+                If skip + PageSize < all.Length Then body &= ",""@odata.nextLink"":" & JsonString(ctx.Request.Url.GetLeftPart(UriPartial.Path) & "?$skiptoken=" & (skip + PageSize).ToString)
                 Reply(ctx, 200, "application/json", body & "}")
             Case "POST /children"
                 Dim j As XElement = ReadJson(ReadBody(ctx))
@@ -234,19 +234,19 @@ Public Class OneDrive
 
     Private Function Permission(id As String) As String
         Dim l As String() = links(id)
-        Return "{""id"":" & Q(id) & ",""roles"":[""" & If(l(1) = "edit", "write", "read") & """],""link"":{""type"":" & Q(l(1)) & ",""webUrl"":" & Q(l(2)) & "}}"
+        Return "{""id"":" & JsonString(id) & ",""roles"":[""" & If(l(1) = "edit", "write", "read") & """],""link"":{""type"":" & JsonString(l(1)) & ",""webUrl"":" & JsonString(l(2)) & "}}"
     End Function
 
     ''' <summary>The item JSON of the file or folder at rel ("" is the root).</summary>
     Private Function Meta(rel As String) As String
         Dim local As String = Full(rel)
         Dim fi As FileSystemInfo = If(Directory.Exists(local), CType(New DirectoryInfo(local), FileSystemInfo), New FileInfo(local))
-        Dim sb As New StringBuilder("{""id"":" & Q(Id(rel)) & ",""name"":" & Q(If(rel = "", "root", Path.GetFileName(local))))
-        sb.Append(",""createdDateTime"":" & Q(fi.CreationTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")) & ",""lastModifiedDateTime"":" & Q(fi.LastWriteTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")))
+        Dim sb As New StringBuilder("{""id"":" & JsonString(Id(rel)) & ",""name"":" & JsonString(If(rel = "", "root", Path.GetFileName(local))))
+        sb.Append(",""createdDateTime"":" & JsonString(fi.CreationTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")) & ",""lastModifiedDateTime"":" & JsonString(fi.LastWriteTimeUtc.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")))
         If rel = "" Then
             sb.Append(",""root"":{}")
         Else
-            sb.Append(",""parentReference"":{""path"":" & Q("/drive/root:" & If(ParentOf(rel) = "", "", "/" & ParentOf(rel))) & "}")
+            sb.Append(",""parentReference"":{""path"":" & JsonString("/drive/root:" & If(ParentOf(rel) = "", "", "/" & ParentOf(rel))) & "}")
         End If
         If TypeOf fi Is DirectoryInfo Then
             sb.Append(",""size"":0,""folder"":{""childCount"":" & Directory.GetFileSystemEntries(local).Length.ToString & "}")
@@ -255,7 +255,7 @@ Public Class OneDrive
             Using sha As SHA1 = SHA1.Create, f As FileStream = File.OpenRead(local)
                 hash = BitConverter.ToString(sha.ComputeHash(f)).Replace("-", "")
             End Using
-            sb.Append(",""size"":" & CType(fi, FileInfo).Length.ToString & ",""file"":{""mimeType"":""application/octet-stream"",""hashes"":{""sha1Hash"":" & Q(hash) & "}}")
+            sb.Append(",""size"":" & CType(fi, FileInfo).Length.ToString & ",""file"":{""mimeType"":""application/octet-stream"",""hashes"":{""sha1Hash"":" & JsonString(hash) & "}}")
         End If
         Return sb.Append("}").ToString
     End Function
@@ -300,7 +300,7 @@ Public Class OneDrive
     End Sub
 
     Private Shared Sub Fail(ctx As HttpListenerContext, status As Integer, code As String)
-        Reply(ctx, status, "application/json", "{""error"":{""code"":" & Q(code) & ",""message"":" & Q(code) & "}}")
+        Reply(ctx, status, "application/json", "{""error"":{""code"":" & JsonString(code) & ",""message"":" & JsonString(code) & "}}")
     End Sub
 
     ''' <summary>Parses a JSON body into XML (JsonReaderWriterFactory's mapping).</summary>
@@ -320,19 +320,5 @@ Public Class OneDrive
     Private Shared Function MemberElement(x As XElement, name As String) As XElement
         If x Is Nothing Then Return Nothing
         Return x.Elements.FirstOrDefault(Function(e) e.Name.LocalName = name OrElse CStr(e.Attribute("item")) = name)
-    End Function
-
-    Private Shared Function Q(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf AscW(c) < 32 Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
     End Function
 End Class

@@ -78,6 +78,21 @@ Public Module Program
         ctx.Response.Close()
     End Sub
 
+    ''' <summary>s as a JSON string; asciionly escapes non-ASCII too (the form an API takes in a header).</summary>
+    Public Function JsonString(s As String, Optional asciionly As Boolean = False) As String
+        Dim sb As New StringBuilder("""")
+        For Each c As Char In s
+            If c = """"c OrElse c = "\"c Then
+                sb.Append("\"c).Append(c)
+            ElseIf AscW(c) < 32 OrElse (asciionly AndAlso AscW(c) > 126) Then
+                sb.Append("\u").Append(AscW(c).ToString("x4"))
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.Append(""""c).ToString
+    End Function
+
     Public Function ReadBody(ctx As HttpListenerContext) As Byte()
         Using ms As New MemoryStream
             ctx.Request.InputStream.CopyTo(ms)

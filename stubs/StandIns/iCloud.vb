@@ -99,7 +99,7 @@ Public Class iCloud
             ctx.Response.AddHeader("scnt", se.Scnt)
             ctx.Response.AddHeader("X-Apple-Session-Token", se.Token)
             If Not se.Verified AndAlso authtype = "hsa2" Then SendCode(se, "the trusted devices", 6)
-            Reply(ctx, If(se.Verified, 200, 409), "application/json", "{""authType"":" & Q(authtype) & "}")
+            Reply(ctx, If(se.Verified, 200, 409), "application/json", "{""authType"":" & JsonString(authtype, True) & "}")
             Return
         End If
         If Not sessions.TryGetValue(If(ctx.Request.Headers("X-Apple-ID-Session-Id"), ""), se) OrElse se.Scnt <> ctx.Request.Headers("scnt") Then
@@ -154,9 +154,9 @@ Public Class iCloud
         Dim w As String = OAuth2SignIn.NewToken
         webauth(w) = True
         ctx.Response.AppendHeader("Set-Cookie", "X-APPLE-WEBAUTH-TOKEN=" & w & "; Path=/icloud/; HttpOnly")
-        Reply(ctx, 200, "application/json", "{""dsInfo"":{""dsid"":""10000001"",""fullName"":""Stand-in User"",""primaryEmail"":" & Q(Account) &
-              "},""webservices"":{""drivews"":{""url"":" & Q(BaseAddress & "icloud/drivews/") & ",""status"":""active""},""docws"":{""url"":" &
-              Q(BaseAddress & "icloud/docws/") & ",""status"":""active""}}}")
+        Reply(ctx, 200, "application/json", "{""dsInfo"":{""dsid"":""10000001"",""fullName"":""Stand-in User"",""primaryEmail"":" & JsonString(Account, True) &
+              "},""webservices"":{""drivews"":{""url"":" & JsonString(BaseAddress & "icloud/drivews/", True) & ",""status"":""active""},""docws"":{""url"":" &
+              JsonString(BaseAddress & "icloud/docws/", True) & ",""status"":""active""}}}")
     End Sub
 #End Region
 
@@ -190,7 +190,7 @@ Public Class iCloud
                     If local Is Nothing OrElse local = Root Then Reply(ctx, 404, "text/plain", "no such item") : Return
                     If route = "deleteItems" Then
                         If Directory.Exists(local) Then Directory.Delete(local, True) Else File.Delete(local)
-                        answer.Add("{""drivewsid"":" & Q(S(i, "drivewsid")) & ",""status"":""OK""}")
+                        answer.Add("{""drivewsid"":" & JsonString(S(i, "drivewsid"), True) & ",""status"":""OK""}")
                         Continue For
                     End If
                     Dim target As String = Child(ctx, If(dest, Path.GetDirectoryName(local)), If(S(i, "name"), Path.GetFileName(local)))
@@ -251,9 +251,9 @@ Public Class iCloud
     Private Function Item(local As String, Optional extra As String = "") As String
         Dim folder As Boolean = Directory.Exists(local)
         Dim docid As String = If(local = Root, "root", local.Substring(Root.Length + 1).Replace(Path.DirectorySeparatorChar, "/"c))
-        Dim sb As New StringBuilder("{""drivewsid"":" & Q(If(folder, "FOLDER", "FILE") & "::" & Zone & "::" & docid))
-        sb.Append(",""docwsid"":" & Q(docid) & ",""name"":" & Q(If(local = Root, "", Path.GetFileName(local))) & ",""type"":" & Q(If(folder, "FOLDER", "FILE")))
-        sb.Append(",""dateModified"":" & Q(If(folder, Directory.GetLastWriteTimeUtc(local), File.GetLastWriteTimeUtc(local)).ToString("yyyy-MM-dd'T'HH:mm:ss'Z'")))
+        Dim sb As New StringBuilder("{""drivewsid"":" & JsonString(If(folder, "FOLDER", "FILE") & "::" & Zone & "::" & docid, True))
+        sb.Append(",""docwsid"":" & JsonString(docid, True) & ",""name"":" & JsonString(If(local = Root, "", Path.GetFileName(local)), True) & ",""type"":" & JsonString(If(folder, "FOLDER", "FILE"), True))
+        sb.Append(",""dateModified"":" & JsonString(If(folder, Directory.GetLastWriteTimeUtc(local), File.GetLastWriteTimeUtc(local)).ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"), True))
         If Not folder Then sb.Append(",""size"":" & New FileInfo(local).Length.ToString)
         Return sb.Append(extra).Append("}").ToString
     End Function
@@ -270,19 +270,5 @@ Public Class iCloud
     Private Shared Function S(x As XElement, name As String) As String
         Dim e As XElement = If(x Is Nothing, Nothing, x.Element(name))
         Return If(e Is Nothing, Nothing, e.Value)
-    End Function
-
-    Private Shared Function Q(s As String) As String
-        Dim sb As New StringBuilder("""")
-        For Each c As Char In s
-            If c = """"c OrElse c = "\"c Then
-                sb.Append("\"c).Append(c)
-            ElseIf AscW(c) < 32 OrElse AscW(c) > 126 Then
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.Append(""""c).ToString
     End Function
 End Class

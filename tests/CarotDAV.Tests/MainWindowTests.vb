@@ -17,6 +17,13 @@ Partial Public Class ProgramTests
         Return DirectCast(w.Invoke(New Func(Of T)(Function() f(w))), T)
     End Function
 
+    ''' <summary>Polls until done answers True or the deadline passes.</summary>
+    Private Shared Sub WaitUntil(ByVal deadline As DateTime, ByVal done As Func(Of Boolean))
+        While Not done() AndAlso DateTime.Now < deadline
+            Thread.Sleep(100)
+        End While
+    End Sub
+
     Private Shared Function Names(ByVal w As MainForm) As String()
         Return w.ResourceListView.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).ToArray()
     End Function
@@ -165,17 +172,13 @@ Partial Public Class ProgramTests
         Dim worker As PropertyInfo = GetType(MainForm).GetProperty("pVersionChecker", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim limit As DateTime = DateTime.Now.AddSeconds(60)
         ' The check started with the program ends first.
-        While OnUi(Function(w) worker.GetValue(w) IsNot Nothing) AndAlso DateTime.Now < limit
-            Thread.Sleep(100)
-        End While
+        WaitUntil(limit, Function() OnUi(Function(w) worker.GetValue(w) Is Nothing))
         OnUi(Function(w)
                  w.NewVersionToolStripMenuItem.Visible = False
                  GetType(MainForm).GetMethod("VersionCheck", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(w, Nothing)
                  Return True
              End Function)
-        While OnUi(Function(w) worker.GetValue(w) IsNot Nothing) AndAlso DateTime.Now < limit
-            Thread.Sleep(100)
-        End While
+        WaitUntil(limit, Function() OnUi(Function(w) worker.GetValue(w) Is Nothing))
         IO.File.Delete(file)
         Return OnUi(Function(w) w.NewVersionToolStripMenuItem.Available)
     End Function
@@ -184,6 +187,14 @@ Partial Public Class ProgramTests
         Dim own As Version = GetType(MainForm).Assembly.GetName().Version
         Assert.True(CheckVersion(New Version(own.Major, own.Minor, own.Build + 1).ToString()))
         Assert.False(CheckVersion(own.ToString()))
+    End Sub
+
+    ''' <summary>What the system raises on the list for a drop at the screen point p.</summary>
+    Private Shared Sub DropAt(ByVal lv As ListView, ByVal data As IDataObject, ByVal p As Point, ByVal allowed As DragDropEffects)
+        Dim e As New DragEventArgs(data, 0, p.X, p.Y, allowed, DragDropEffects.None)
+        For Each name As String In {"OnDragEnter", "OnDragOver", "OnDragDrop"}
+            GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lv, {e})
+        Next
     End Sub
 
     <Fact> Public Sub DroppedFilesAreUploaded()
@@ -199,23 +210,14 @@ Partial Public Class ProgramTests
         OnUi(Function(w)
                  Dim lv As ListView = w.ResourceListView
                  Dim p As Point = lv.PointToScreen(New Point(lv.Width - 5, lv.Height - 5))
-                 Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {source}), 0, p.X, p.Y, DragDropEffects.Copy Or DragDropEffects.Move, DragDropEffects.None)
-                 For Each name As String In {"OnDragEnter", "OnDragOver", "OnDragDrop"}
-                     GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lv, {e})
-                 Next
+                 DropAt(lv, New DataObject(DataFormats.FileDrop, New String() {source}), p, DragDropEffects.Copy Or DragDropEffects.Move)
                  Return True
              End Function)
         Dim target As String = Path.Combine(root, Path.GetFileName(source))
-        Dim limit As DateTime = DateTime.Now.AddSeconds(30)
-        While Not (IO.File.Exists(target) AndAlso New FileInfo(target).Length = 7) AndAlso DateTime.Now < limit
-            Thread.Sleep(100)
-        End While
+        WaitUntil(DateTime.Now.AddSeconds(30), Function() IO.File.Exists(target) AndAlso New FileInfo(target).Length = 7)
         Assert.Equal("dropped", IO.File.ReadAllText(target))
         ' The folder was empty when listed: Select All follows the new row without a click.
-        limit = DateTime.Now.AddSeconds(5)
-        While Not OnUi(Function(w) w.SelectAllToolStripMenuItem.Enabled) AndAlso DateTime.Now < limit
-            Thread.Sleep(100)
-        End While
+        WaitUntil(DateTime.Now.AddSeconds(5), Function() OnUi(Function(w) w.SelectAllToolStripMenuItem.Enabled))
         Assert.True(OnUi(Function(w) w.SelectAllToolStripMenuItem.Enabled))
         IO.File.Delete(source)
         Directory.Delete(root, True)
@@ -231,23 +233,17 @@ Partial Public Class ProgramTests
         OnUi(Function(w)
                  Dim lv As ListView = w.ResourceListView
                  Dim rows As List(Of ListViewItem) = lv.Items.Cast(Of ListViewItem)().ToList()
-                 Dim dragged As Valrador.Fs.ResourceInfo() = rows.Where(Function(i) i.Text <> "z" AndAlso i.Text <> "c.dat").Select(Function(i) DirectCast(i.Tag, Valrador.Fs.ResourceInfo)).ToArray()
-                 rows.ForEach(Sub(i) i.Selected = i.Text <> "z" AndAlso i.Text <> "c.dat")
+                 rows.ForEach(Sub(i) i.Selected = i.Text = "a.bin" OrElse i.Text = "b.txt")
+                 Dim dragged As Valrador.Fs.ResourceInfo() = rows.Where(Function(i) i.Selected).Select(Function(i) DirectCast(i.Tag, Valrador.Fs.ResourceInfo)).ToArray()
                  Dim field As Func(Of String, FieldInfo) = Function(n) GetType(MainForm).GetField(n, BindingFlags.NonPublic Or BindingFlags.Instance)
                  Dim d As New CarotDAVDataObject(w.CurrentConnectionSetting, dragged, CarotDAVDataObject.CarotDAVDataObjectType.DragDrop, DirectCast(GetType(MainForm).GetProperty("pCache", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), CacheManager))
                  field("pDraggingDataObject").SetValue(w, d)
                  Dim p As Point = lv.PointToScreen(rows.First(Function(i) i.Text = "z").Bounds.Location + New Size(4, 4))
-                 Dim e As New DragEventArgs(New DataObject(d), 0, p.X, p.Y, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link, DragDropEffects.None)
-                 For Each name As String In {"OnDragEnter", "OnDragOver", "OnDragDrop"}
-                     GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lv, {e})
-                 Next
+                 DropAt(lv, New DataObject(d), p, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link)
                  field("pDraggingDataObject").SetValue(w, Nothing)
                  Return True
              End Function)
-        Dim limit As DateTime = DateTime.Now.AddSeconds(30)
-        While IO.File.Exists(Path.Combine(root, "b.txt")) AndAlso DateTime.Now < limit
-            Thread.Sleep(100)
-        End While
+        WaitUntil(DateTime.Now.AddSeconds(30), Function() Not IO.File.Exists(Path.Combine(root, "b.txt")))
         Assert.Equal({"a.bin", "b.txt"}, Directory.GetFiles(Path.Combine(root, "z")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray())
         Assert.Equal({"c.dat"}, Directory.GetFiles(root).Select(Function(f) Path.GetFileName(f)).ToArray())
         Directory.Delete(root, True)

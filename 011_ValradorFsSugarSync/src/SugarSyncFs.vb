@@ -10,9 +10,7 @@ Imports Valrador.Fs
 ''' refresh token, the setting's AccessToken the access token.
 ''' </summary>
 Public Class SugarSyncFs
-    Inherits FsBase
-
-    Private ReadOnly Http As New HttpHelper(Me, "authorization", "location")
+    Inherits WebApiFsBase
 
     Public Shared ReadOnly Scheme As String = "sugarsync"
     Public Const ApplicationId As String = "YOUR_APPLICATION_ID"
@@ -21,18 +19,10 @@ Public Class SugarSyncFs
     Private Const XmlContentType As String = "application/xml; charset=UTF-8"
     Private Const PageSize As Integer = 500
 
-    Public DontRequestGzip As Boolean
-    Public DontRequestDeflate As Boolean
-    Public DontRequestBrotli As Boolean
-    Public Proxy As IWebProxy
-    ''' <summary>Milliseconds.</summary>
-    Public ReadWriteTimeout As Integer = 30000
-    Public ConnectTimeout As Integer = 30000
-    Private pServicePointList As New List(Of ServicePoint)
     Private pSyncFolders As String
 
     Public Sub New(setting As SugarSyncConnectionSetting)
-        MyBase.New(setting)
+        MyBase.New(setting, "application/xml, */*", "authorization", "location")
     End Sub
 
     Public Shadows ReadOnly Property ConnectionSetting As SugarSyncConnectionSetting
@@ -47,20 +37,17 @@ Public Class SugarSyncFs
         End Get
     End Property
 
-    Public Overrides Sub ResetConnection()
-        SyncLock pServicePointList
-            For Each sp As ServicePoint In pServicePointList
-                Try
-                    sp.CloseConnectionGroup(GroupName)
-                Catch ex As Exception
-                End Try
-            Next
-            pServicePointList.Clear()
-        End SyncLock
-        MyBase.ResetConnection()
+#Region "Authorization"
+    Protected Overrides ReadOnly Property Authorization As String
+        Get
+            Return ConnectionSetting.AccessToken
+        End Get
+    End Property
+
+    Protected Overrides Sub RenewAccessToken()
+        ConnectionSetting.RefreshAccessToken()
     End Sub
 
-#Region "Authorization"
     ''' <summary>Trades the user's name and password for a refresh token.</summary>
     Public Function GetRefreshToken(username As String, password As String) As String
         Dim body As XElement = <appAuthorization>
@@ -350,20 +337,6 @@ Public Class SugarSyncFs
         Return Date.Parse(s, Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Function MapException(ex As SimpleWebException, target As Uri) As Exception
-        Select Case ex.StatusCode
-            Case 401
-                Return New UnauthorizedException(ex, True)
-            Case 404
-                Return New RemoteResourceNotFoundException(target, ex)
-            Case 409
-                Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
-            Case 416
-                Return New InvalidRangeException(ex)
-        End Select
-        Return ex
-    End Function
-
     ''' <summary>POSTs the XML body and returns the Location of what it created.</summary>
     Private Function PostForLocation(uri As Uri, body As XElement, auth As Boolean, target As Uri) As String
         Using res As HttpWebResponse = Send("POST", uri, body, auth, target)
@@ -375,10 +348,9 @@ Public Class SugarSyncFs
 
     Private Function CallXml(method As String, uri As Uri, body As XElement, target As Uri) As XElement
         Dim text As String
-        Using res As HttpWebResponse = Send(method, uri, body, True, target), sr As New StreamReader(HttpHelper.OpenBody(res), Encoding.UTF8)
-            text = sr.ReadToEnd
+        Using res As HttpWebResponse = Send(method, uri, body, True, target)
+            text = ReadBody(res)
         End Using
-        OnLogMessage("<  [MESSAGEBODY LENGTH:" & text.Length.ToString & "]")
         Try
             Return XElement.Parse(text)
         Catch ex As Xml.XmlException
@@ -391,12 +363,12 @@ Public Class SugarSyncFs
     ''' none). A 401 gets a new access token once and sends again; when the refresh token is
     ''' refused, UnauthorizedException. Errors name target.
     ''' </summary>
-    Private Function Send(method As String, uri As Uri, body As XElement, auth As Boolean, target As Uri,
+    Private Shadows Function Send(method As String, uri As Uri, body As XElement, auth As Boolean, target As Uri,
                           Optional prepare As Action(Of HttpWebRequest) = Nothing) As HttpWebResponse
         Dim data() As Byte = If(body Is Nothing, Nothing, Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""UTF-8""?>" & body.ToString(SaveOptions.DisableFormatting)))
         Dim refreshed As Boolean = False
         If auth AndAlso ConnectionSetting.AccessToken Is Nothing Then
-            ConnectionSetting.RefreshAccessToken()
+            RenewAccessToken()
             refreshed = True
         End If
         Do
@@ -415,34 +387,12 @@ Public Class SugarSyncFs
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
                 If ex.StatusCode = 401 AndAlso auth AndAlso Not refreshed Then
                     refreshed = True
-                    ConnectionSetting.RefreshAccessToken()
+                    RenewAccessToken()
                     Continue Do
                 End If
                 Throw MapException(ex, target)
             End Try
         Loop
-    End Function
-
-    Private Function CreateRequest(method As String, uri As Uri, auth As Boolean) As HttpWebRequest
-        Dim req As HttpWebRequest = DirectCast(WebRequest.Create(uri), HttpWebRequest)
-        req.Method = method
-        req.UserAgent = ClientName
-        req.Proxy = Proxy
-        req.KeepAlive = True
-        req.Timeout = ConnectTimeout
-        req.ReadWriteTimeout = ReadWriteTimeout
-        req.ConnectionGroupName = GroupName
-        req.Accept = "application/xml, */*"
-        If auth Then req.Headers(HttpRequestHeader.Authorization) = ConnectionSetting.AccessToken
-        Dim enc As New List(Of String)
-        If Not DontRequestGzip Then enc.Add("gzip")
-        If Not DontRequestDeflate Then enc.Add("deflate")
-        If Not DontRequestBrotli Then enc.Add("br")
-        If enc.Count > 0 Then req.Headers(HttpRequestHeader.AcceptEncoding) = String.Join(", ", enc)
-        SyncLock pServicePointList
-            If Not pServicePointList.Contains(req.ServicePoint) Then pServicePointList.Add(req.ServicePoint)
-        End SyncLock
-        Return req
     End Function
 #End Region
 

@@ -11,9 +11,7 @@ Imports Valrador.Fs
 ''' access token and Password the refresh token.
 ''' </summary>
 Public Class BoxFs
-    Inherits FsBase
-
-    Private ReadOnly Http As New HttpHelper(Me, "authorization")
+    Inherits WebApiFsBase
 
     Public Shared ReadOnly Scheme As String = "box"
     Public Const ClientId As String = "YOUR_CLIENT_ID"
@@ -21,18 +19,10 @@ Public Class BoxFs
     Private Const ItemFields As String = "type,id,name,size,created_at,modified_at,sha1"
     Private Const JsonContentType As String = "application/json"
 
-    Public DontRequestGzip As Boolean
-    Public DontRequestDeflate As Boolean
-    Public DontRequestBrotli As Boolean
     Public DontCheckHash As Boolean
-    Public Proxy As IWebProxy
-    ''' <summary>Milliseconds.</summary>
-    Public ReadWriteTimeout As Integer = 30000
-    Public ConnectTimeout As Integer = 30000
-    Private pServicePointList As New List(Of ServicePoint)
 
     Public Sub New(setting As BoxConnectionSetting)
-        MyBase.New(setting)
+        MyBase.New(setting, "application/json, */*", "authorization")
     End Sub
 
     Public Shadows ReadOnly Property ConnectionSetting As BoxConnectionSetting
@@ -47,20 +37,17 @@ Public Class BoxFs
         End Get
     End Property
 
-    Public Overrides Sub ResetConnection()
-        SyncLock pServicePointList
-            For Each sp As ServicePoint In pServicePointList
-                Try
-                    sp.CloseConnectionGroup(GroupName)
-                Catch ex As Exception
-                End Try
-            Next
-            pServicePointList.Clear()
-        End SyncLock
-        MyBase.ResetConnection()
+#Region "Authorization"
+    Protected Overrides ReadOnly Property Authorization As String
+        Get
+            Return "Bearer " & UserName
+        End Get
+    End Property
+
+    Protected Overrides Sub RenewAccessToken()
+        ConnectionSetting.RefreshAccessToken()
     End Sub
 
-#Region "Authorization"
     Public Shared Function CreateAuthUri() As String
         Return My.Settings.AuthorizeUri & "?response_type=code&client_id=" & UriUtil.OAuthEncode(ClientId)
     End Function
@@ -368,93 +355,6 @@ Public Class BoxFs
         ri.CanCopy = notroot
         ri.CanDelete = notroot
         Return ri
-    End Function
-
-    Private Shared Function MapException(ex As SimpleWebException, target As Uri) As Exception
-        Select Case ex.StatusCode
-            Case 401
-                Return New UnauthorizedException(ex, True)
-            Case 404
-                Return New RemoteResourceNotFoundException(target, ex)
-            Case 409
-                Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
-            Case 416
-                Return New InvalidRangeException(ex)
-        End Select
-        Return ex
-    End Function
-
-    Private Function CallJson(method As String, uri As Uri, body As Byte(), contenttype As String, auth As Boolean, target As Uri) As JsonObject
-        Using res As HttpWebResponse = Send(method, uri, body, contenttype, auth, target)
-            Return ReadJson(res)
-        End Using
-    End Function
-
-    Private Function ReadJson(res As HttpWebResponse) As JsonObject
-        Dim text As String
-        Using sr As New StreamReader(HttpHelper.OpenBody(res), Encoding.UTF8)
-            text = sr.ReadToEnd
-        End Using
-        OnLogMessage("<  [MESSAGEBODY LENGTH:" & text.Length.ToString & "]")
-        If text.Trim = "" Then Return New JsonObject
-        Return JsonObject.ReadJson(text)
-    End Function
-
-    ''' <summary>
-    ''' Sends one request (with the access token when auth is set). A 401 refreshes the token once
-    ''' and sends again; a failed refresh gives UnauthorizedException. Errors name target.
-    ''' </summary>
-    Private Function Send(method As String, uri As Uri, body As Byte(), contenttype As String, auth As Boolean, target As Uri,
-                          Optional prepare As Action(Of HttpWebRequest) = Nothing) As HttpWebResponse
-        Dim refreshed As Boolean = False
-        Do
-            Dim req As HttpWebRequest = CreateRequest(method, uri, auth)
-            If prepare IsNot Nothing Then prepare(req)
-            Try
-                If body IsNot Nothing Then
-                    req.ContentType = contenttype
-                    req.ContentLength = body.Length
-                    Using st As Stream = Http.GetRequestStream(req)
-                        st.Write(body, 0, body.Length)
-                    End Using
-                End If
-                Return Http.GetResponse(req)
-            Catch ex As SimpleWebException
-                If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
-                If ex.StatusCode = 401 AndAlso auth AndAlso Not refreshed Then
-                    refreshed = True
-                    Try
-                        ConnectionSetting.RefreshAccessToken()
-                    Catch ex2 As Exception
-                        Throw New UnauthorizedException(ex, True)
-                    End Try
-                    Continue Do
-                End If
-                Throw MapException(ex, target)
-            End Try
-        Loop
-    End Function
-
-    Private Function CreateRequest(method As String, uri As Uri, auth As Boolean) As HttpWebRequest
-        Dim req As HttpWebRequest = DirectCast(WebRequest.Create(uri), HttpWebRequest)
-        req.Method = method
-        req.UserAgent = ClientName
-        req.Proxy = Proxy
-        req.KeepAlive = True
-        req.Timeout = ConnectTimeout
-        req.ReadWriteTimeout = ReadWriteTimeout
-        req.ConnectionGroupName = GroupName
-        req.Accept = "application/json, */*"
-        If auth Then req.Headers(HttpRequestHeader.Authorization) = "Bearer " & UserName
-        Dim enc As New List(Of String)
-        If Not DontRequestGzip Then enc.Add("gzip")
-        If Not DontRequestDeflate Then enc.Add("deflate")
-        If Not DontRequestBrotli Then enc.Add("br")
-        If enc.Count > 0 Then req.Headers(HttpRequestHeader.AcceptEncoding) = String.Join(", ", enc)
-        SyncLock pServicePointList
-            If Not pServicePointList.Contains(req.ServicePoint) Then pServicePointList.Add(req.ServicePoint)
-        End SyncLock
-        Return req
     End Function
 #End Region
 

@@ -455,20 +455,10 @@ Public Class AmazonCloudDriveFs
     End Function
 
     Private Function MapError(ex As SimpleWebException, target As Uri) As Exception
-        Select Case ex.StatusCode
-            Case 401
-                Return New UnauthorizedException(ex, True)
-            Case 404
-                Return New RemoteResourceNotFoundException(target, ex)
-            Case 409
-                Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
-            Case 416
-                Return New InvalidRangeException(ex)
-        End Select
         If ex.Status = WebExceptionStatus.TrustFailure AndAlso Me.ConnectionSetting.LastCertError <> SslPolicyErrors.None Then
             Return New RemoteCertificateErrorException(ex, Me.ConnectionSetting.LastCertError)
         End If
-        Return ex
+        Return HttpHelper.MapException(ex, target)
     End Function
 
     Private Function GetResponse(request As HttpWebRequest, notreqstream As Boolean) As HttpWebResponse

@@ -318,7 +318,7 @@ Public Class GoogledriveFs
         Try
             st = req.GetRequestStream
         Catch ex As WebException
-            Throw MapError(ToSimple(ex), target)
+            Throw HttpHelper.MapException(ToSimple(ex), target)
         End Try
         Dim hash As HashWriteStream = Nothing
         If Not DontCheckHash Then
@@ -340,7 +340,7 @@ Public Class GoogledriveFs
                 j = Parse(ReadText(res))
             End Using
         Catch ex As WebException
-            Throw MapError(ToSimple(ex), CType(t(2), Uri))
+            Throw HttpHelper.MapException(ToSimple(ex), CType(t(2), Uri))
         End Try
         If hash IsNot Nothing AndAlso j("md5Checksum").String IsNot Nothing AndAlso
             j("md5Checksum").String <> BitConverter.ToString(hash.Hash).Replace("-", "").ToLowerInvariant Then Throw New HashMismatchException
@@ -414,7 +414,7 @@ Public Class GoogledriveFs
                     End Try
                     Continue Do
                 End If
-                Throw MapError(ex, If(target, New Uri(url)))
+                Throw HttpHelper.MapException(ex, If(target, New Uri(url)))
             End Try
         Loop
     End Function
@@ -439,20 +439,6 @@ Public Class GoogledriveFs
             res.Close()
         End If
         Return New SimpleWebException(ex, body)
-    End Function
-
-    Private Shared Function MapError(ex As SimpleWebException, target As Uri) As Exception
-        Select Case ex.StatusCode
-            Case 401
-                Return New UnauthorizedException(ex, True)
-            Case 404
-                Return New RemoteResourceNotFoundException(target, ex)
-            Case 409
-                Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
-            Case 416
-                Return New InvalidRangeException(ex)
-        End Select
-        Return ex
     End Function
 
     Private Shared Function ReadText(res As HttpWebResponse) As String

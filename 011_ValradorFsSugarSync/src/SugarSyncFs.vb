@@ -264,7 +264,7 @@ Public Class SugarSyncFs
                 Exit Do
             Catch ex As SimpleWebException
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
-                Throw MapException(ex, id.Uri)
+                Throw HttpHelper.MapException(ex, id.Uri)
             End Try
         Loop
         Dim cns As New CloseNotifyStream(reqst)
@@ -279,7 +279,7 @@ Public Class SugarSyncFs
         Try
             Http.GetResponse(DirectCast(tag(0), HttpWebRequest)).Close()
         Catch ex As SimpleWebException
-            Throw MapException(ex, id.Uri)
+            Throw HttpHelper.MapException(ex, id.Uri)
         End Try
         tag(2) = GetInfo(id)
     End Sub
@@ -390,7 +390,7 @@ Public Class SugarSyncFs
                     RenewAccessToken()
                     Continue Do
                 End If
-                Throw MapException(ex, target)
+                Throw HttpHelper.MapException(ex, target)
             End Try
         Loop
     End Function

@@ -322,7 +322,7 @@ Public Class SkyDriveFs
                 state.Request = req
                 Return st
             Catch ex As SimpleWebException
-                If ex.Status <> WebExceptionStatus.KeepAliveFailure Then Throw MapException(ex, state.Target)
+                If ex.Status <> WebExceptionStatus.KeepAliveFailure Then Throw HttpHelper.MapException(ex, state.Target)
             End Try
         Loop
     End Function
@@ -333,7 +333,7 @@ Public Class SkyDriveFs
                 Return ReadJson(res)
             End Using
         Catch ex As SimpleWebException
-            Throw MapException(ex, state.Target)
+            Throw HttpHelper.MapException(ex, state.Target)
         End Try
     End Function
 

@@ -273,7 +273,7 @@ Public Class BoxFs
                 Exit Do
             Catch ex As SimpleWebException
                 If ex.Status = WebExceptionStatus.KeepAliveFailure Then Continue Do
-                Throw MapException(ex, target)
+                Throw HttpHelper.MapException(ex, target)
             End Try
         Loop
         Dim hash As HashWriteStream = Nothing
@@ -305,7 +305,7 @@ Public Class BoxFs
                 o = ReadJson(res)
             End Using
         Catch ex As SimpleWebException
-            Throw MapException(ex, target)
+            Throw HttpHelper.MapException(ex, target)
         End Try
         o = o("entries")(0)
         If o.IsNothing Then Throw New InvalidServerResponseException("Server response is invalid.")

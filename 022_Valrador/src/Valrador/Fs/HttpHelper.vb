@@ -51,6 +51,21 @@ Namespace Valrador.Fs
             Throw New InvalidServerResponseException("invalid content encoding")
         End Function
 
+        ''' <summary>The file system's exception for an HTTP error; target is what it names.</summary>
+        Public Shared Function MapException(ByVal ex As SimpleWebException, ByVal target As Uri) As Exception
+            Select Case ex.StatusCode
+                Case 401
+                    Return New UnauthorizedException(ex, True)
+                Case 404
+                    Return New RemoteResourceNotFoundException(target, ex)
+                Case 409
+                    Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
+                Case 416
+                    Return New InvalidRangeException(ex)
+            End Select
+            Return ex
+        End Function
+
         ''' <summary>A secret value is masked; its first word stays when it has one ("Bearer *****").</summary>
         Private Function HeaderText(ByVal headers As WebHeaderCollection, ByVal key As String) As String
             Dim value As String = headers(key)

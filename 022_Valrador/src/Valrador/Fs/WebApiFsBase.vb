@@ -7,7 +7,7 @@ Namespace Valrador.Fs
     ''' An FsBase over a service's HTTP API (Box, OneDrive, SugarSync): the request settings its
     ''' connection setting fills in, requests made and tracked per ServicePoint (ResetConnection
     ''' closes their connections), a JSON call that renews the access token once on a 401, and
-    ''' HTTP errors turned into the file system's exceptions.
+    ''' HTTP errors turned into the file system's exceptions (HttpHelper.MapException).
     ''' </summary>
     Public MustInherit Class WebApiFsBase
         Inherits FsBase
@@ -50,20 +50,6 @@ Namespace Valrador.Fs
             End SyncLock
             MyBase.ResetConnection()
         End Sub
-
-        Protected Shared Function MapException(ByVal ex As SimpleWebException, ByVal target As Uri) As Exception
-            Select Case ex.StatusCode
-                Case 401
-                    Return New UnauthorizedException(ex, True)
-                Case 404
-                    Return New RemoteResourceNotFoundException(target, ex)
-                Case 409
-                    Return New DestinationAlreadyExistsException(target, ex.ResponseBody, ex)
-                Case 416
-                    Return New InvalidRangeException(ex)
-            End Select
-            Return ex
-        End Function
 
         Protected Function CallJson(ByVal method As String, ByVal uri As Uri, ByVal body As Byte(), ByVal contenttype As String, ByVal auth As Boolean, ByVal target As Uri) As JsonObject
             Using res As HttpWebResponse = Send(method, uri, body, contenttype, auth, target)
@@ -117,7 +103,7 @@ Namespace Valrador.Fs
                         End Try
                         Continue Do
                     End If
-                    Throw MapException(ex, target)
+                    Throw HttpHelper.MapException(ex, target)
                 End Try
             Loop
         End Function

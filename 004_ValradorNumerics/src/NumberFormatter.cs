@@ -487,6 +487,8 @@ namespace Valrador.Numerics {
                             buffer.Scale++;
                         }
                         bLeadingZero = true;
+                    } else if (bDecimal) {
+                        buffer.Scale--;
                     }
                     i++;
                     continue;
@@ -579,6 +581,10 @@ namespace Valrador.Numerics {
             }
             if (i < s.Length) {
                 return null;
+            }
+            // Zero has no scale: the zeros after the decimal point lower it only before a digit.
+            if (digit.Length == 0) {
+                buffer.Scale = 0;
             }
             // Lower-casing keeps hex digits in one case.
             buffer.Digits = digit.ToString().ToLower();
@@ -867,7 +873,7 @@ namespace Valrador.Numerics {
                 case 1: return (info.NegativeSign + number);
                 case 2: return (info.NegativeSign + " " + number);
                 case 3: return (number + info.NegativeSign);
-                case 4: return (number + " " + info.CurrencySymbol);
+                case 4: return (number + " " + info.NegativeSign);
                 default: throw new FormatException();
             }
         }

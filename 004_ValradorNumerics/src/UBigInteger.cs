@@ -1139,7 +1139,7 @@ namespace Valrador.Numerics
         public static bool IsProbablePrime(UBigInteger value, int certainty)
         {
             if (certainty < 0) throw new ArgumentOutOfRangeException();
-            if (value.IsEven) return false;
+            if (value.IsEven || value.IsUnit) return false;
 
             // Writes value - 1 = q * 2^k with q odd. The first halving happens before the loop,
             // which is why k starts at 1. Example: value 13 gives m 12, q 3, k 2.

@@ -183,7 +183,7 @@ namespace Valrador.Net.Ssh
 
         /// <summary>
         /// CTR needs only the forward cipher, so the decryptor uses CreateEncryptor. Inputs longer
-        /// than needed are accepted here.
+        /// than needed are accepted and cut to size here.
         /// </summary>
         public IEncryptionTransformer GetDecryptor(byte[] IV, byte[] key)
         {
@@ -191,6 +191,8 @@ namespace Valrador.Net.Ssh
                 throw new ArgumentOutOfRangeException();
             if (IV.Length < BlockSizeByte)
                 throw new ArgumentOutOfRangeException();
+            Array.Resize(ref key, KeySizeByte);
+            Array.Resize(ref IV, BlockSizeByte);
             // Disposing the provider leaves the ICryptoTransform that was created usable; the
             // transformer owns it and disposes it.
             using (RijndaelManaged r = new RijndaelManaged())
@@ -397,6 +399,8 @@ namespace Valrador.Net.Ssh
                 throw new ArgumentOutOfRangeException();
             if (IV.Length < BlockSizeByte)
                 throw new ArgumentOutOfRangeException();
+            Array.Resize(ref key, KeySizeByte);
+            Array.Resize(ref IV, BlockSizeByte);
             using (TripleDESCryptoServiceProvider t = new TripleDESCryptoServiceProvider())
             {
                 t.KeySize = KeySizeByte * 8;

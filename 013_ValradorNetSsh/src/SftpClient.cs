@@ -747,14 +747,15 @@ namespace Valrador.Net.Ssh
 			}
 
 			if ((attrs.validattrib & SSH_FILEXFER_ATTR.SSH_FILEXFER_ATTR_EXTENDED) != 0)
+			{
 				BufferUtil.WriteUint32(buf, attrs.extendedcount);
 
-			attrs.extentions.Clear();
-			foreach (string key in attrs.extentions.Keys)
-			{
-				BufferUtil.WriteString(buf, key);
-				BufferUtil.WriteString(buf, attrs.extentions[key]);
+				foreach (string key in attrs.extentions.Keys)
+				{
+					BufferUtil.WriteString(buf, key);
+					BufferUtil.WriteString(buf, attrs.extentions[key]);
 
+				}
 			}
 		}
 

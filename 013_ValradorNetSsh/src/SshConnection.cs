@@ -32,6 +32,7 @@ namespace Valrador.Net.Ssh
 
 		int bytebufferpos = 0;
 		byte[] bytebuffer = new byte[65536];
+		byte[] pendingfirstblock = null;
 
 		List<byte[]> packetbuffer = new List<byte[]>();
 		List<SshChannel> Channels = new List<SshChannel>();
@@ -409,6 +410,10 @@ namespace Valrador.Net.Ssh
 				while (i < buf.Length)
 				{
 					int b = basestream.ReadByte();
+					if (b < 0)
+					{
+						throw new IOException();
+					}
 					if (b == 13)
 					{
 					}
@@ -555,7 +560,11 @@ namespace Valrador.Net.Ssh
 			int nowpos = ienc_s.BlockSize;
 			byte[] firstblock = new byte[ienc_s.BlockSize];
 			Array.Copy(bytebuffer, 0, firstblock, 0, ienc_s.BlockSize);
-			byte[] dpacket = ienc_s.Transform(firstblock);
+			if (pendingfirstblock == null)
+			{
+				pendingfirstblock = ienc_s.Transform(firstblock);
+			}
+			byte[] dpacket = pendingfirstblock;
 
 			int index = 0;
 			uint length = BufferUtil.ReadUint32(dpacket, ref index);
@@ -583,6 +592,7 @@ namespace Valrador.Net.Ssh
 				}
 				bytebufferpos += c;
 			}
+			pendingfirstblock = null;
 			firstblock = new byte[end - (int)imac_s.MacSizeByte - dpacket.Length];
 			Array.Copy(bytebuffer, nowpos, firstblock, 0, firstblock.Length);
 			nowpos += firstblock.Length;

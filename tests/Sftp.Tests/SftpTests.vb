@@ -45,6 +45,29 @@ Public Class SftpFsTests
         End Using
     End Function
 
+    ' A relay to the test server that hands on the server's bytes in pieces of 1000 with short
+    ' pauses, as a slow network does; the client's bytes go on unchanged.
+    Private Shared Function SlowRelay() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim relay As New Threading.Thread(
+            Sub()
+                Using c As Net.Sockets.TcpClient = l.AcceptTcpClient(), server As New Net.Sockets.TcpClient(Env("SFTP_HOST", "127.0.0.1"), CInt(Env("SFTP_PORT", "2222")))
+                    l.Stop()
+                    c.GetStream().CopyToAsync(server.GetStream())
+                    Dim buf(999) As Byte
+                    Dim n As Integer = server.GetStream().Read(buf, 0, buf.Length)
+                    Do While n > 0
+                        c.GetStream().Write(buf, 0, n)
+                        Threading.Thread.Sleep(2)
+                        n = server.GetStream().Read(buf, 0, buf.Length)
+                    Loop
+                End Using
+            End Sub) With {.IsBackground = True}
+        relay.Start()
+        Return DirectCast(l.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
     <Theory>
     <InlineData("curve25519-sha256", "ssh-ed25519", "aes256-ctr", "hmac-sha2-512")>
     <InlineData("diffie-hellman-group14-sha256", "rsa-sha2-256", "aes128-ctr", "hmac-sha2-256")>
@@ -154,5 +177,31 @@ Public Class SftpFsTests
         Assert.StartsWith("ssh-rsa ", r.HostKey)
         Assert.Null(r.SftpVersion)
         Assert.IsType(Of AuthenticationException)(r.ex)
+    End Sub
+    ' A packet whose first block has come while its rest has not is read whole once the rest comes.
+    <Fact> Public Sub DownloadsOverASlowNetwork()
+        Dim fs As FsBase = Nothing
+        Dim dir As ResourceId = NewFolder(fs)
+        Dim data(199999) As Byte
+        Call New Random(2).NextBytes(data)
+        Upload(fs, fs.OpenWrite(dir, "f", data.Length, Nothing), data)
+        Dim s As SftpConnectionSetting = Confirmed(Setting())
+        s.TargetUri = New UriBuilder(dir.Uri) With {.Port = SlowRelay()}.Uri
+        Dim slow As FsBase = s.GetClient()
+        Assert.Equal(data, Download(slow, New ResourceId(New Uri(s.TargetUri, "f"), slow), 0, -1))
+        fs.Delete(dir)
+    End Sub
+
+    ' A server that closes before sending its identification line ends the attempt with an error.
+    <Fact> Public Sub ServerClosingBeforeItsIdentificationFails()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        l.BeginAcceptTcpClient(Sub(ar) l.EndAcceptTcpClient(ar).Close(), Nothing)
+        Dim s As SftpConnectionSetting = Setting()
+        s.TargetUri = New Uri("sftp://" & Env("SFTP_HOST", "127.0.0.1") & ":" & DirectCast(l.LocalEndpoint, Net.IPEndPoint).Port & "/")
+        Dim check = Threading.Tasks.Task.Run(Function() DirectCast(s.GetClient(), SftpFs).CheckConnection(s.TargetUri))
+        Assert.True(check.Wait(10000))
+        Assert.IsType(Of IOException)(check.Result.ex)
+        l.Stop()
     End Sub
 End Class

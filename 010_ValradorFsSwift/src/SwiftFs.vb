@@ -779,7 +779,7 @@ Public Class SwiftFs
   Public Overrides Function OpenRead(id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
     If start < 0 AndAlso length < 0 Then Throw New ArgumentOutOfRangeException("start")
     If length = 0 Then Throw New ArgumentOutOfRangeException("length")
-    Dim wwww As ExtWebHeaderCollection
+    Dim rangeheaders As ExtWebHeaderCollection
     Dim res As HttpWebResponse = Nothing
     While True
       Dim req As HttpWebRequest = Me.CreateRequest(EscapeLocalPath(id.Uri))
@@ -787,22 +787,22 @@ Public Class SwiftFs
       req.Method = "GET"
       req.Accept = "*/*"
 
-      wwww = New ExtWebHeaderCollection
+      rangeheaders = New ExtWebHeaderCollection
 
       If start = 0 Then
-        If length >= 0 Then wwww.Add("Range", "bytes=0-" + (start + length - 1).ToString)
+        If length >= 0 Then rangeheaders.Add("Range", "bytes=0-" + (start + length - 1).ToString)
       ElseIf start < 0 Then
-        wwww.Add("Range", "bytes=-" + length.ToString)
+        rangeheaders.Add("Range", "bytes=-" + length.ToString)
       ElseIf length < 0 Then
-        wwww.Add("Range", "bytes=" + start.ToString + "-")
+        rangeheaders.Add("Range", "bytes=" + start.ToString + "-")
       Else
-        wwww.Add("Range", "bytes=" + start.ToString + "-" + (start + length - 1).ToString)
+        rangeheaders.Add("Range", "bytes=" + start.ToString + "-" + (start + length - 1).ToString)
       End If
 
-      If wwww.Count > 0 Then
+      If rangeheaders.Count > 0 Then
         Dim wh As NameValueCollection = DirectCast(WebHeader_InnerCollectionInfo.GetValue(req.Headers), NameValueCollection)
-        For Each key As String In wwww
-          wh.Add(key, wwww.Item(key))
+        For Each key As String In rangeheaders
+          wh.Add(key, rangeheaders.Item(key))
         Next
         req.Headers.Remove(HttpRequestHeader.AcceptEncoding)
       End If
@@ -860,7 +860,7 @@ Public Class SwiftFs
             length = res.ContentLength
           End If
         Else
-          If wwww.Count = 0 Then
+          If rangeheaders.Count = 0 Then
             Throw New InvalidServerResponseException("Unexpected Content-Range Header")
           End If
           FsBase.ParseContentRange(res.Headers.Item(HttpResponseHeader.ContentRange), start, length, True)

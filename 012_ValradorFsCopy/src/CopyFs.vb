@@ -1010,13 +1010,13 @@ Public Class CopyFs
             paramstring &= UriUtil.FormUrlEncode(params(pi).Substring(0, pos)) & "=" & UriUtil.FormUrlEncode(params(pi).Substring(pos + 1))
         Next
         Dim sturi As String = target.AbsoluteUri & "?" & paramstring
-        Dim stttt As New Uri(sturi)
+        Dim requesturi As New Uri(sturi)
         ' The last base string, parameters and URI are kept for inspection.
         lastsig = sigbase
         lastparam = params.ToArray
-        lasturi = stttt
+        lasturi = requesturi
 
-        Dim sp As ServicePoint = ServicePointManager.FindServicePoint(stttt, Proxy)
+        Dim sp As ServicePoint = ServicePointManager.FindServicePoint(requesturi, Proxy)
         ' Service point settings are applied only the first time a point is seen, so
         ' Expect100Continue follows the method of that first request to the host.
         If Not pServicePointList.Contains(sp) Then
@@ -1030,7 +1030,7 @@ Public Class CopyFs
             End Select
         End If
 
-        Dim request As HttpWebRequest = WebRequest.Create(stttt)
+        Dim request As HttpWebRequest = WebRequest.Create(requesturi)
         request.UserAgent = ClientName
         request.Method = method
         request.Proxy = Proxy

@@ -1429,7 +1429,7 @@ Public Class AsyncCopy
             dtask.GetDownloadFileName, dtask.Size, dtask.LastModifiedTime, True)
           Dim e As New CopyConflictedEventArgs(server, local, _
             [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialRead) > 0, _
-            CType(&H13FFFF, Valrador.Fs.FsAbility), userretrycount)
+            Valrador.Fs.FsAbility.All, userretrycount)
           RaiseEvent ConflictionOccurred(Me, e)
           cresult = e.Result.Action
         End If
@@ -1537,7 +1537,7 @@ Public Class AsyncCopy
             dtask.GetDownloadFileName, dtask.Size, dtask.LastModifiedTime, False)
           Dim e As New CopyConflictedEventArgs(ifserver, iflocal, _
             [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialRead) > 0, _
-            CType(&H13FFFF, Valrador.Fs.FsAbility), userretrycount)
+            Valrador.Fs.FsAbility.All, userretrycount)
           RaiseEvent ConflictionOccurred(Me, e)
           cresult = e.Result.Action
         End If
@@ -1958,10 +1958,10 @@ Public Class AsyncCopy
 
   Private Sub Worker_Upload_UploadFile(ByVal task1 As Task)
     Dim utask As UploadTask = CType(task1, UploadTask)
-    Dim localinfo As Valrador.Fs.ResourceInfo = Nothing
+    Dim remoteinfo As Valrador.Fs.ResourceInfo = Nothing
     Dim namecount As Integer = 0
     Dim userretrycount As Integer = 1
-    Dim h409count As Integer = 0
+    Dim h429count As Integer = 0
     Dim executionid As String = Nothing
 
     While True
@@ -1980,20 +1980,20 @@ Public Class AsyncCopy
         If resumecheck = False Then
 
           Try
-            localinfo = Me.pCache.GetInfo(Me.pFS, utask.ParentRemoteId, remoteuri, False)
+            remoteinfo = Me.pCache.GetInfo(Me.pFS, utask.ParentRemoteId, remoteuri, False)
           Catch ex As Valrador.Fs.RemoteResourceNotFoundException
-            localinfo = Nothing
+            remoteinfo = Nothing
           End Try
 
           Dim [ctype] As ConflictType
-          If localinfo Is Nothing Then
+          If remoteinfo Is Nothing Then
             [ctype] = ConflictType.NoConfliction
           Else
             If namecount > 0 Then
               namecount += 1
               Continue While
             Else
-              If localinfo.IsCollection = True Then
+              If remoteinfo.IsCollection = True Then
                 [ctype] = ConflictType.FileToFolder
               Else
                 [ctype] = ConflictType.FileToFile
@@ -2007,7 +2007,7 @@ Public Class AsyncCopy
           Else
             Dim ifLocal As New SimpleResourceInfo( _
               utask.LocalPath, utask.Size, utask.LastModifiedTime, True)
-            Dim ifServer As New SimpleResourceInfo(localinfo)
+            Dim ifServer As New SimpleResourceInfo(remoteinfo)
             Dim e As New CopyConflictedEventArgs(ifLocal, ifServer, _
               [ctype], (Me.pFS.Ability And Valrador.Fs.FsAbility.PartialWrite) > 0, _
               Me.pFS.Ability, userretrycount)
@@ -2030,8 +2030,8 @@ Public Class AsyncCopy
               utask.SkipTask()
               Exit While
             Case ConflictAction.DeleteTarget
-              Me.pCache.Delete(Me.pFS, localinfo.Id)
-              localinfo = Nothing
+              Me.pCache.Delete(Me.pFS, remoteinfo.Id)
+              remoteinfo = Nothing
             Case ConflictAction.ChangeName
               namecount += 1
               Continue While
@@ -2041,25 +2041,25 @@ Public Class AsyncCopy
               ' server 10:00:00.0 with local 10:00:00.9 is skipped, while local 10:00:01.1 is
               ' uploaded.
               Dim t As New TimeSpan(10000000L)
-              Dim servertime As DateTime = localinfo.LastModifiedTime.Add(t)
+              Dim servertime As DateTime = remoteinfo.LastModifiedTime.Add(t)
               Dim localtime As DateTime = IO.File.GetLastWriteTime(utask.LocalPath)
               If servertime >= localtime Then
                 utask.SkipTask()
                 Exit While
               End If
             Case ConflictAction.Resume
-              If localinfo.Size < 0L OrElse utask.Size < 0L Then
+              If remoteinfo.Size < 0L OrElse utask.Size < 0L Then
                 Throw New InvalidOperationException("Cannot Resume.")
               End If
 
-              If localinfo.Size >= utask.Size Then
+              If remoteinfo.Size >= utask.Size Then
                 utask.SkipTask()
                 Exit While
               End If
 
               ' The server copy's size becomes the offset. For example, local 1000 and server 300
               ' seek the source to 300 and send 700.
-              [resume] = localinfo.Size
+              [resume] = remoteinfo.Size
               If [resume] < 0L Then
                 [resume] = 0L
               End If
@@ -2070,8 +2070,8 @@ Public Class AsyncCopy
 
         End If
 
-        If localinfo Is Nothing = False Then
-          utask.RemoteId = localinfo.Id
+        If remoteinfo Is Nothing = False Then
+          utask.RemoteId = remoteinfo.Id
         End If
 
         Dim bytes(131072 - 1) As Byte '128kB buffer
@@ -2167,9 +2167,9 @@ Public Class AsyncCopy
               ' CloseWrite may return full info or only an id. Either one becomes the task's
               ' remote id, which later SetProperties calls use.
               Dim r As Valrador.Fs.ReturnedInfo = Me.pCache.CloseWrite(Me.pFS, targetstream)
-              localinfo = TryCast(r, Valrador.Fs.ResourceInfo)
-              If localinfo Is Nothing = False Then
-                utask.RemoteId = localinfo.Id
+              remoteinfo = TryCast(r, Valrador.Fs.ResourceInfo)
+              If remoteinfo Is Nothing = False Then
+                utask.RemoteId = remoteinfo.Id
                 Exit While
               End If
               utask.RemoteId = TryCast(r, Valrador.Fs.ResourceId)
@@ -2188,7 +2188,7 @@ Public Class AsyncCopy
 
             davfs.SendEmptyPUT = True
           Catch ex As Valrador.Fs.SimpleWebException When ex.StatusCode = 429
-            h409count = Me.WaitIncRetryCount(h409count)
+            h429count = Me.WaitIncRetryCount(h429count)
           End Try
         End While
 
@@ -2200,7 +2200,7 @@ Public Class AsyncCopy
               Me.pCache.SetProperties(Me.pFS, utask.RemoteId, p)
               Exit While
             Catch ex As Valrador.Fs.SimpleWebException When ex.StatusCode = 429
-              h409count = Me.WaitIncRetryCount(h409count)
+              h429count = Me.WaitIncRetryCount(h429count)
             End Try
           End While
         End If
@@ -2277,7 +2277,7 @@ Public Class AsyncCopy
   Private Sub Worker_Upload_SetFolderProperty(ByVal task1 As Task)
     Dim utask As UploadTask = CType(task1, UploadTask)
     Dim userretrycount As Integer = 1
-    Dim h409count As Integer = 0
+    Dim h429count As Integer = 0
     Me.pCurrentCost = -1L
     Me.pCurrentProgress = 0L
     Me.pCurrentState = DavCopyStateType.UploadProperty
@@ -2316,7 +2316,7 @@ Public Class AsyncCopy
         Exit While
 
       Catch ex As Valrador.Fs.SimpleWebException When ex.StatusCode = 429
-        h409count = Me.WaitIncRetryCount(h409count)
+        h429count = Me.WaitIncRetryCount(h429count)
 
       Catch ex As Exception
 

@@ -34,14 +34,14 @@ Partial Public Class ConflictPromptForm
         Select Case Conflict
             Case ConflictType.FileToFile
                 MessageTextBox.Text = "Same name file exists. Choose action."
-                OverwriteRadio.Enabled = CBool(pDestinationAbility And CType(512, FsAbility))
-                OverwriteNewerRadio.Enabled = CBool(pDestinationAbility And CType(512, FsAbility))
+                OverwriteRadio.Enabled = CBool(pDestinationAbility And FsAbility.OverWriteFile)
+                OverwriteNewerRadio.Enabled = CBool(pDestinationAbility And FsAbility.OverWriteFile)
                 ResumeRadio.Enabled = pEnableResume
                 IntegrateRadio.Enabled = False
                 DeleteRadio.Enabled = True
                 SkipRadio.Enabled = True
                 ChangeNameRadio.Enabled = True
-                ' Without ability 512 both overwrite choices stay disabled, and Delete and write
+                ' Without OverWriteFile both overwrite choices stay disabled, and Delete and write
                 ' becomes the default.
                 If OverwriteRadio.Enabled Then
                     OverwriteRadio.Checked = True
@@ -80,8 +80,8 @@ Partial Public Class ConflictPromptForm
                 IntegrateRadio.Checked = True
             Case ConflictType.Move
                 MessageTextBox.Text = "Same name resource exists. Choose action."
-                ' Move and Copy gate Overwrite on their own ability flags, 1024 and 2048.
-                OverwriteRadio.Enabled = CBool(pDestinationAbility And CType(1024, FsAbility))
+                ' Move and Copy gate Overwrite on their own ability flags, MoveOver and CopyOver.
+                OverwriteRadio.Enabled = CBool(pDestinationAbility And FsAbility.MoveOver)
                 OverwriteNewerRadio.Enabled = False
                 ResumeRadio.Enabled = False
                 IntegrateRadio.Enabled = False
@@ -91,7 +91,7 @@ Partial Public Class ConflictPromptForm
                 ChangeNameRadio.Checked = True
             Case ConflictType.Copy
                 MessageTextBox.Text = "Same name resource exists. Choose action."
-                OverwriteRadio.Enabled = CBool(pDestinationAbility And CType(2048, FsAbility))
+                OverwriteRadio.Enabled = CBool(pDestinationAbility And FsAbility.CopyOver)
                 OverwriteNewerRadio.Enabled = False
                 ResumeRadio.Enabled = False
                 IntegrateRadio.Enabled = False
@@ -101,7 +101,7 @@ Partial Public Class ConflictPromptForm
                 ChangeNameRadio.Checked = True
         End Select
 
-        If pRertyCount >= 2 Then
+        If pRetryCount >= 2 Then
             Me.Text = "Conflict Confirmation"
         Else
             Me.Text = "Conflict Confirmation"
@@ -162,7 +162,7 @@ Partial Public Class ConflictPromptForm
 
     Private pDestinationAbility As FsAbility
     Private pRetryMinutes As Integer
-    Private pRertyCount As Integer
+    Private pRetryCount As Integer
     Private pIdleStartTime As DateTime
     Private pCost As Long
     Private pProgress As Long
@@ -183,7 +183,7 @@ Partial Public Class ConflictPromptForm
             frm.pEnableResume = (source.Size > destination.Size AndAlso type = ConflictType.FileToFile AndAlso _
                 supportresume AndAlso source.Size >= 0 AndAlso destination.Size >= 0)
             frm.pDestinationAbility = destability
-            frm.pRertyCount = userretrycount
+            frm.pRetryCount = userretrycount
             frm.pRetryMinutes = Misc.CalcRandomizedRetryPeriod(userretrycount)
             frm.pIdleStartTime = DateTime.Now
             frm.pProgress = progress

@@ -51,7 +51,7 @@ Public Class ConnectionSettingListForm
         ' edit below keeps the two index-aligned. If several entries share LastConnectionSetting's
         ' name, the last match stays selected.
         For i = 0 To pSetting.ConnectionSettings.Count - 1
-            Dim d As ConnectionSettingBase = CType(pSetting.ConnectionSettings.Item(i), ConnectionSettingBase)
+            Dim d As ConnectionSettingBase = pSetting.ConnectionSettings.Item(i)
             Me.ConnectionSettingList.Items.Add(d)
 
             If Setting.LastConnectionSetting = d.Name Then

@@ -28,8 +28,8 @@ Public Class DAVServer
         InitializeComponent()
 
         'この呼び出しの後で初期化ぐを追加します。
-        Dim intemp = System.Reflection.Assembly.GetExecutingAssembly
-        Me.versionstring = intemp.GetName.Version.ToString(3)
+        Dim asm = System.Reflection.Assembly.GetExecutingAssembly
+        Me.versionstring = asm.GetName.Version.ToString(3)
     End Sub
 
     'コンポーネントは initialization 一覧をクリーンアップするために dispose をオーバライドします。
@@ -165,9 +165,9 @@ Public Class DAVServer
             address = System.Net.IPAddress.Parse(_ipaddress.Trim)
         End If
         listener.EndPoint = New IPEndPoint(address, _port)
-        Dim intemp = System.Reflection.Assembly.GetExecutingAssembly
-        Dim ProductName As String = CType(intemp.GetCustomAttributes(GetType(System.Reflection.AssemblyProductAttribute), False)(0), System.Reflection.AssemblyProductAttribute).Product
-        Dim version As String = intemp.GetName.Version.ToString(3)
+        Dim asm = System.Reflection.Assembly.GetExecutingAssembly
+        Dim ProductName As String = CType(asm.GetCustomAttributes(GetType(System.Reflection.AssemblyProductAttribute), False)(0), System.Reflection.AssemblyProductAttribute).Product
+        Dim version As String = asm.GetName.Version.ToString(3)
         listener.ServerName = ProductName & version
         listener.Start()
         serverthread = New Thread(AddressOf DavServerThreadMain)
@@ -388,9 +388,7 @@ GETINFOANDENTRIES:
                     RaiseEvent LogMessage(Me, New LogMessageEventArgs(ex.ToString))
                     LogWriter.WriteException(ex)
                     fs.ResetConnection()
-                    Dim intemp As DialogResult
-                    intemp = ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
-                    Select Case intemp
+                    Select Case ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
                         Case Windows.Forms.DialogResult.Ignore
                             fs.ConnectionSetting.CertErrorIgnores = ex.Errors
                             GoTo GETINFOANDENTRIES
@@ -498,9 +496,7 @@ GETINFOANDENTRIES2:
                 RaiseEvent LogMessage(Me, New LogMessageEventArgs(ex.ToString))
                 LogWriter.WriteException(ex)
                 fs.ResetConnection()
-                Dim intemp As DialogResult
-                intemp = ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
-                Select Case intemp
+                Select Case ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
                     Case Windows.Forms.DialogResult.Ignore
                         fs.ConnectionSetting.CertErrorIgnores = ex.Errors
                         GoTo GETINFOANDENTRIES2
@@ -702,11 +698,11 @@ ConnectionError:
                                     GoTo BadRequest
                                 End If
                             ElseIf nametoken = "urn:schemas-microsoft-com:Win32FileAttributes" Then
-                                Dim intemp As Integer
-                                If Not Integer.TryParse(targetnode.InnerText, Globalization.NumberStyles.HexNumber, Nothing, intemp) Then
+                                Dim attrValue As Integer
+                                If Not Integer.TryParse(targetnode.InnerText, Globalization.NumberStyles.HexNumber, Nothing, attrValue) Then
                                     GoTo BadRequest
                                 Else
-                                    tempattr = CType(intemp, System.IO.FileAttributes)
+                                    tempattr = CType(attrValue, System.IO.FileAttributes)
                                 End If
                             End If
                         Next
@@ -863,9 +859,7 @@ GETINFOANDENTRIES:
                 RaiseEvent LogMessage(Me, New LogMessageEventArgs(ex.ToString))
                 LogWriter.WriteException(ex)
                 fs.ResetConnection()
-                Dim intemp As DialogResult
-                intemp = ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
-                Select Case intemp
+                Select Case ServerCertErrorPromptForm.ShowDialog(Nothing, Nothing, ex.Errors, req.RequestUri.ToString)
                     Case Windows.Forms.DialogResult.Ignore
                         fs.ConnectionSetting.CertErrorIgnores = ex.Errors
                         GoTo GETINFOANDENTRIES

@@ -178,8 +178,8 @@ Partial Public Class FsTestForm
         For i = 1 To eris.Length - 1
             Dim outri2 = pFS.GetInfo(folderid, UriUtil.GetLastName(eris(i).Id.Uri))
             Dim eris5 = pFS.GetEntries(folderid)
-            ' A mismatch here only fails when the backend does not report ability bit &H2000000.
-            If Not RiEqual(outri2, eris(i)) AndAlso ((pFS.Ability And CType(&H2000000, FsAbility)) = 0) Then
+            ' A mismatch here only fails when the backend does not report ability bit IgnoreSameName.
+            If Not RiEqual(outri2, eris(i)) AndAlso ((pFS.Ability And FsAbility.IgnoreSameName) = 0) Then
                 Throw New Exception("GetInfoAndEntries Fail 9 " + folderid.ToString)
             End If
         Next

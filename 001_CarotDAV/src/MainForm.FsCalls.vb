@@ -871,11 +871,11 @@ LOOPSTART:
             Return
         End If
 
-        ' This local pSetting shadows the form's field. The existing settings are reached through
-        ' Me.pSetting below.
-        Dim pSetting As ConnectionSettingBase
+        ' The imported setting is kept in its own local, apart from the form's pSetting field. The
+        ' existing settings are reached through Me.pSetting below.
+        Dim imported As ConnectionSettingBase
         Try
-            pSetting = XmlSettingManager.ImportSetting(pDialog.FileName)
+            imported = XmlSettingManager.ImportSetting(pDialog.FileName)
         Catch ex As Exception
             ' The import error is neither logged nor shown in detail; the user sees only this
             ' message.
@@ -884,7 +884,7 @@ LOOPSTART:
         End Try
 
         Dim pCount As Integer = 0
-        Dim pOriginalName As String = pSetting.Name
+        Dim pOriginalName As String = imported.Name
 
 LOOPSTART:
 
@@ -892,18 +892,18 @@ LOOPSTART:
         ' (import 2)", and so on. The pCount > 0 guard matters because "#" formats 0 as an empty
         ' string.
         If pCount > 0 Then
-            pSetting.Name = pOriginalName & String.Format(System.Globalization.CultureInfo.InvariantCulture, " (import {0})", pCount.ToString("#", Globalization.CultureInfo.InvariantCulture))
+            imported.Name = pOriginalName & String.Format(System.Globalization.CultureInfo.InvariantCulture, " (import {0})", pCount.ToString("#", Globalization.CultureInfo.InvariantCulture))
         End If
 
         ' Restarts the full scan after each clash, the same way as the duplicate naming loop.
         For i As Integer = 0 To Me.pSetting.ConnectionSettings.Count - 1
-            If Me.pSetting.ConnectionSettings.Item(i).Name = pSetting.Name Then
+            If Me.pSetting.ConnectionSettings.Item(i).Name = imported.Name Then
                 pCount += 1
                 GoTo LOOPSTART
             End If
         Next
 
-        Me.ShowConnectionSettingForm(pSetting)
+        Me.ShowConnectionSettingForm(imported)
 
     End Sub
 

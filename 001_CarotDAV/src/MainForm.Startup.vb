@@ -293,7 +293,7 @@ Partial Public Class MainForm
         ResourceListView.Columns(3).TextAlign = HorizontalAlignment.Right
 
         'ソートなどして復元
-        Dim notCorrect As Boolean = False
+        Dim layoutValid As Boolean = False
 
         ResourceListView.View = View.Details
         If pSetting.ColumnIndexs.Length = ResourceListView.Columns.Count AndAlso pSetting.ColumnWidth.Length = ResourceListView.Columns.Count Then
@@ -303,15 +303,15 @@ Partial Public Class MainForm
                 list.Add(i)
             Next
 
-            ' notCorrect ends True only when the stored layout is usable: both arrays have one
+            ' layoutValid ends True only when the stored layout is usable: both arrays have one
             ' entry per column and ColumnIndexs is a permutation of 0 to n-1. For six columns
             ' {0,2,1,3,4,5} passes; {0,0,1,2,3,4} fails at the repeated 0.
-            notCorrect = True
+            layoutValid = True
             For i As Integer = 0 To ResourceListView.Columns.Count - 1
                 If (list.Contains(pSetting.ColumnIndexs(i))) Then
                     list.Remove(pSetting.ColumnIndexs(i))
                 Else
-                    notCorrect = False
+                    layoutValid = False
                     Exit For
                 End If
                 ' Negative stored widths are clamped to 0 before they are applied below.
@@ -324,7 +324,7 @@ Partial Public Class MainForm
 
         ' Any mismatch resets every column to its own position and width 50, so DisplayIndex below
         ' never gets a repeated or out-of-range value.
-        If Not notCorrect Then
+        If Not layoutValid Then
 
             ReDim pSetting.ColumnIndexs(ResourceListView.Columns.Count - 1)
             ReDim pSetting.ColumnWidth(ResourceListView.Columns.Count - 1)
@@ -592,15 +592,15 @@ Partial Public Class MainForm
         e.Cancel = False
         e.Result = res
 
-        Dim authority As Uri = cs.TargetUri
-        If authority Is Nothing Then Exit Sub
+        Dim targetUri As Uri = cs.TargetUri
+        If targetUri Is Nothing Then Exit Sub
         Dim targets As New List(Of Uri)
         ' favicon.ico is tried under the target URI first, then under the authority root; the
         ' second is skipped when both are the same URI.
-        targets.Add(UriUtil.CombineName(authority, "favicon.ico"))
-        Dim a2 = UriUtil.CombineName(New Uri(UriUtil.GetAuthority(authority)), "favicon.ico")
-        If targets.Contains(a2) = False Then
-            targets.Add(a2)
+        targets.Add(UriUtil.CombineName(targetUri, "favicon.ico"))
+        Dim rootFaviconUri = UriUtil.CombineName(New Uri(UriUtil.GetAuthority(targetUri)), "favicon.ico")
+        If targets.Contains(rootFaviconUri) = False Then
+            targets.Add(rootFaviconUri)
         End If
 
         ' VB array bounds are inclusive, so this buffer holds 4097 bytes.

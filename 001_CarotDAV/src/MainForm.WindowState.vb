@@ -742,7 +742,7 @@ Partial Public Class MainForm
 #Region "ToolStrip"
 
 	Private Sub SearchToolStripTextBox_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles SearchToolStripTextBox.KeyPress
-		If CType(e.KeyChar, String) = ControlChars.Cr Then
+		If e.KeyChar = ControlChars.Cr Then
 			' Enter moves focus to the list, and the key is marked handled only if focus moved.
 			' Space runs ValidateChildren but is still typed into the box.
 			e.Handled = ResourceListView.Focus()

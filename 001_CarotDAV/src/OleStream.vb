@@ -208,16 +208,16 @@ Public Class OleStream
 	End Sub
 
 	''' <summary>
-	''' Flag 0 copies the name and flag 1 omits it. Any other flag, including NOOPEN, throws
-	''' STG_E_INVALIDFLAG.
+	''' STATFLAG_DEFAULT copies the name and STATFLAG_NONAME omits it. Any other flag, including
+	''' STATFLAG_NOOPEN, throws STG_E_INVALIDFLAG.
 	''' </summary>
 	Public Sub Stat(ByRef statstg As ComTypes.STATSTG, grfStatFlag As Integer) Implements IStream.Stat
 		Select Case grfStatFlag
-			Case 0
+			Case STATFLAG.STATFLAG_DEFAULT
 				statstg.pwcsName = pStatstg.pwcsName
-			Case 1
+			Case STATFLAG.STATFLAG_NONAME
 				' only non-name members are set
-			Case 2
+			Case STATFLAG.STATFLAG_NOOPEN
 				Marshal.ThrowExceptionForHR(STG_E_INVALIDFLAG)
 			Case Else
 				Marshal.ThrowExceptionForHR(STG_E_INVALIDFLAG)
@@ -344,9 +344,9 @@ Retry:
 							Marshal.ThrowExceptionForHR(STG_E_TERMINATED)
 						Case ErrorAction.Ignore
 							' Ignore disposes this stream and its clones, then throws with
-							' HRESULT 1, the S_FALSE value.
+							' HRESULT S_FALSE (1).
 							Me.Dispose()
-							Throw New COMException("", 1)
+							Throw New COMException("", S_FALSE)
 						Case Else
 							Throw
 					End Select
@@ -399,7 +399,7 @@ Retry:
 							Marshal.ThrowExceptionForHR(STG_E_TERMINATED)
 						Case ErrorAction.Ignore
 							Me.Dispose()
-							Throw New COMException("", 1)
+							Throw New COMException("", S_FALSE)
 						Case Else
 							Throw
 					End Select
@@ -450,7 +450,7 @@ Retry:
 								Marshal.ThrowExceptionForHR(STG_E_TERMINATED)
 							Case ErrorAction.Ignore
 								Me.Dispose()
-								Throw New COMException("", 1)
+								Throw New COMException("", S_FALSE)
 							Case Else
 								Throw New Exception
 						End Select

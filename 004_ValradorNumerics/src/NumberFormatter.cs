@@ -32,8 +32,8 @@ namespace Valrador.Numerics {
             private Boolean _groupseparator;
             private Int32 _upperdigit;
             private Int32 _lowerdigit;
-            private Int32 _minzeropos;
-            private Int32 _maxzeropos;
+            private Int32 _lastzeropos;
+            private Int32 _firstzeropos;
             /// <summary>
             /// Scans the section once to count integer and fraction placeholders, percent signs and
             /// scaling commas, and to find the first and last '0' placeholder, skipping escaped and
@@ -53,8 +53,8 @@ namespace Valrador.Numerics {
                 _isexponential = false;
                 // Start as "no zero placeholder seen"; each '0' narrows them to the span of zero
                 // placeholders, which decides where padding zeros are forced.
-                _maxzeropos = _format.Length;
-                _minzeropos = -1;
+                _firstzeropos = _format.Length;
+                _lastzeropos = -1;
                 for (int i = 0; i < _format.Length; i++) {
                     Char ch = _format[i];
                     switch (ch) {
@@ -117,11 +117,11 @@ namespace Valrador.Numerics {
                         case '#':    // fallthrough
                         case '0':
                             if (ch == '0') {
-                                if (_maxzeropos > i) {
-                                    _maxzeropos = i;
+                                if (_firstzeropos > i) {
+                                    _firstzeropos = i;
                                 }
-                                if (_minzeropos < i) {
-                                    _minzeropos = i;
+                                if (_lastzeropos < i) {
+                                    _lastzeropos = i;
                                 }
                             }
                             if (!separation) {
@@ -158,7 +158,7 @@ namespace Valrador.Numerics {
                     if (commacount_preserve > 0) {
                         _commacount = commacount_preserve;
                     }
-                    _minzeropos = _format.Length;
+                    _lastzeropos = _format.Length;
                     separation = true;
                 }
             }
@@ -288,7 +288,7 @@ namespace Valrador.Numerics {
                                     // The separator is left out when no digits remain, unless a
                                     // zero placeholder still follows it.
                                     if (upperused >= number.Length) {
-                                        if (index <= _minzeropos) {
+                                        if (index <= _lastzeropos) {
                                             sb.Append(info.NumberDecimalSeparator);
                                         }
                                     } else {
@@ -311,7 +311,7 @@ namespace Valrador.Numerics {
                                         }
                                     }
                                     if (upperused >= number.Length) {
-                                        if (index <= _minzeropos) {
+                                        if (index <= _lastzeropos) {
                                             sb.Append(info.NumberDecimalSeparator);
                                         }
                                     } else {
@@ -337,7 +337,7 @@ namespace Valrador.Numerics {
                                     }
                                 } else {
                                     if (upperused >= number.Length) {
-                                        if (index <= _minzeropos) {
+                                        if (index <= _lastzeropos) {
                                             sb.Append('0');
                                         }
                                     } else {
@@ -359,7 +359,7 @@ namespace Valrador.Numerics {
                                     // earlier '#' empty.
                                     if ((_upperdigit - lowerused) > (decimalposition - upperused)) {
                                         lowerused++;
-                                        if (index >= _maxzeropos) {
+                                        if (index >= _firstzeropos) {
                                             sb.Append('0');
                                             if (_groupseparator && NeedSeparator(_upperdigit - lowerused, info.NumberGroupSizes)) {
                                                 sb.Append(info.NumberGroupSeparator);
@@ -377,7 +377,7 @@ namespace Valrador.Numerics {
                                     // Fraction placeholders print available digits; once they run
                                     // out, only placeholders up to the last '0' print zeros.
                                     if (upperused >= number.Length) {
-                                        if (index <= _minzeropos) {
+                                        if (index <= _lastzeropos) {
                                             sb.Append('0');
                                         }
                                     } else {

@@ -641,9 +641,9 @@ namespace Valrador.Numerics
         /// </summary>
         public static UBigInteger DivRem(UBigInteger dividend, UBigInteger divisor, out UBigInteger remainder)
         {
-            if ((int)divisor._length <= 0) throw new DivideByZeroException();
-            if ((int)dividend._length < (int)divisor._length) { remainder = dividend; return Zero; }
-            if ((int)divisor._length == 1) { uint rem; var quotient = DivRem(dividend, divisor._values[0], out rem); remainder = new UBigInteger(rem); return quotient; }
+            if (divisor._length <= 0) throw new DivideByZeroException();
+            if (dividend._length < divisor._length) { remainder = dividend; return Zero; }
+            if (divisor._length == 1) { uint rem; var quotient = DivRem(dividend, divisor._values[0], out rem); remainder = new UBigInteger(rem); return quotient; }
 
             uint shift = 0;
 
@@ -1116,7 +1116,7 @@ namespace Valrador.Numerics
             {
                 // Each step keeps the invariant q0 == q_divided * q + q0_old.
                 q_divided = DivRem(q0, q, out q0_old); // q0 == q_divided * q + q0_old
-                if ((int)q0_old._length == 0) return Zero;
+                if (q0_old._length == 0) return Zero;
 
                 // Computes a - a_old * q mod m without negatives by adding m before subtracting
                 // the reduced product.
@@ -1276,19 +1276,18 @@ namespace Valrador.Numerics
                 // Sift-up. The new item's 1-based position is the list count, and its parent is at
                 // index / 2.
                 int index = _list.Count;
-                int parentIndex = index;
-                int indexGuess = parentIndex / 2;
+                int parentIndex = index / 2;
 
                 // Moves the new item up while it is shorter than its parent. Index stays 1-based,
                 // so the list is read at index - 1.
-                while(index > 1 && _list[index - 1]._length < _list[indexGuess - 1]._length)
+                while(index > 1 && _list[index - 1]._length < _list[parentIndex - 1]._length)
                 {
                     var temp = _list[index - 1];
-                    _list[index - 1] = _list[indexGuess -1];
-                    _list[indexGuess - 1] = temp;
+                    _list[index - 1] = _list[parentIndex -1];
+                    _list[parentIndex - 1] = temp;
 
-                    index = indexGuess;
-                    indexGuess = index / 2;
+                    index = parentIndex;
+                    parentIndex = index / 2;
                 }                
             }
 
@@ -1882,7 +1881,7 @@ namespace Valrador.Numerics
             arr_len = 2 << power;
 
             double[] real1 = new double[arr_len];
-            double[] zero = new double[arr_len];
+            double[] product = new double[arr_len];
             double[] real2 = new double[arr_len];
 
             int me = a_index;
@@ -1915,7 +1914,7 @@ namespace Valrador.Numerics
             // Pointwise complex product in the packed real-transform layout. Index 0 and index
             // arr_len/2 are purely real. Every other frequency keeps its real part at me and its
             // imaginary part at arr_len - me, so one loop covers each conjugate pair once.
-            zero[0] = real1[0] * real2[0];
+            product[0] = real1[0] * real2[0];
             me = 1;
 
             // i walks down from the top of the array while me walks up, so together they visit
@@ -1924,8 +1923,8 @@ namespace Valrador.Numerics
 
             while (me < arr_len >> 1)
             {
-                zero[me] = real1[me] * real2[me] - real1[i] * real2[i];
-                zero[i] = real1[me] * real2[i] + real1[i] * real2[me];
+                product[me] = real1[me] * real2[me] - real1[i] * real2[i];
+                product[i] = real1[me] * real2[i] + real1[i] * real2[me];
 
                 ++me;
                 --i;
@@ -1933,13 +1932,13 @@ namespace Valrador.Numerics
 
             // When me reaches arr_len/2 it is the Nyquist term, which is purely real and has no
             // partner.
-            zero[me] = real1[me] * real2[me];
+            product[me] = real1[me] * real2[me];
 
-            // The inverse transform output is scrambled back, so zero then holds the convolution
+            // The inverse transform output is scrambled back, so product then holds the convolution
             // in natural order, one value per 16-bit position.
-            FFT_IRFFT(zero);
+            FFT_IRFFT(product);
 
-            FFT_Scramble(zero);
+            FFT_Scramble(product);
 
             ulong rpos = 0;
             me = 0;
@@ -1952,13 +1951,13 @@ namespace Valrador.Numerics
                 // first, because this routine adds into c rather than overwriting it.
                 rpos += c[c_index + me];
 
-                rpos += (ulong)Math.Round(zero[index++]);
+                rpos += (ulong)Math.Round(product[index++]);
                 // Masks to 16 bits for the low half of word me. The rest of rpos carries into the
                 // upper half.
                 c[c_index + me] = (uint)rpos & ushort.MaxValue;
                 rpos >>= 16;
 
-                rpos += (ulong)Math.Round(zero[index++]);
+                rpos += (ulong)Math.Round(product[index++]);
                 c[c_index + me] |= ((uint)rpos & ushort.MaxValue) << 16;
                 rpos >>= 16;
 
@@ -1979,7 +1978,7 @@ namespace Valrador.Numerics
             arr_len = 4 << power;
 
             double[] real1 = new double[arr_len];
-            double[] zero = new double[arr_len];
+            double[] product = new double[arr_len];
             double[] real2 = new double[arr_len];
 
             int me = 0;
@@ -2031,25 +2030,25 @@ namespace Valrador.Numerics
             FFT_RFFT(real1);
             FFT_RFFT(real2);
 
-            zero[0] = real1[0] * real2[0];
+            product[0] = real1[0] * real2[0];
             me = 1;
 
             int i = arr_len - me;
 
             while (me < arr_len >> 1)
             {
-                zero[me] = real1[me] * real2[me] - real1[i] * real2[i];
-                zero[i] = real1[me] * real2[i] + real1[i] * real2[me];
+                product[me] = real1[me] * real2[me] - real1[i] * real2[i];
+                product[i] = real1[me] * real2[i] + real1[i] * real2[me];
 
                 ++me;
                 --i;
             }
 
-            zero[me] = real1[me] * real2[me];
+            product[me] = real1[me] * real2[me];
 
-            FFT_IRFFT(zero);
+            FFT_IRFFT(product);
 
-            FFT_Scramble(zero);
+            FFT_Scramble(product);
 
             ulong rpos = 0;
             me = 0;
@@ -2061,19 +2060,19 @@ namespace Valrador.Numerics
             {
                 rpos += c[me + c_index];
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] = (uint)rpos & byte.MaxValue;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 8;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 16;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 24;
                 rpos >>= 8;
             
@@ -2146,7 +2145,7 @@ namespace Valrador.Numerics
             arr_len = 2 << power;
 
             double[] real = new double[arr_len];
-            double[] zero = new double[arr_len];
+            double[] product = new double[arr_len];
 
             int me = a_index;
             int index = 0;
@@ -2163,25 +2162,25 @@ namespace Valrador.Numerics
 
             // Squares each frequency in the packed layout. The imaginary part comes out as 2 * re
             // * im.
-            zero[0] = real[0] * real[0];
+            product[0] = real[0] * real[0];
             me = 1;
 
             int i = arr_len - me;
 
             while (me < arr_len >> 1)
             {
-                zero[me] = real[me] * real[me] - real[i] * real[i];
-                zero[i] = 2.0 * real[me] * real[i];
+                product[me] = real[me] * real[me] - real[i] * real[i];
+                product[i] = 2.0 * real[me] * real[i];
 
                 ++me;
                 --i;
             }
 
-            zero[me] = real[me] * real[me];
+            product[me] = real[me] * real[me];
 
-            FFT_IRFFT(zero);
+            FFT_IRFFT(product);
 
-            FFT_Scramble(zero);
+            FFT_Scramble(product);
 
             ulong rpos = 0;
             me = 0;
@@ -2191,12 +2190,12 @@ namespace Valrador.Numerics
             {
                 rpos += c[c_index + me];
 
-                rpos += (ulong)Math.Round(zero[index++]);
+                rpos += (ulong)Math.Round(product[index++]);
                 // The same 16-bit carry split as the multiply, written into c.
                 c[c_index + me] = (uint)(rpos & ushort.MaxValue);
                 rpos >>= 16;
 
-                rpos += (ulong)Math.Round(zero[index++]);
+                rpos += (ulong)Math.Round(product[index++]);
                 c[c_index + me] |= (uint)(((rpos & ushort.MaxValue) << 16));
                 rpos >>= 16;
 
@@ -2212,7 +2211,7 @@ namespace Valrador.Numerics
             arr_len = 4 << power;
 
             double[] real = new double[arr_len];
-            double[] zero = new double[arr_len];
+            double[] product = new double[arr_len];
 
             int me;
 
@@ -2242,7 +2241,7 @@ namespace Valrador.Numerics
             FFT_Scramble(real);
             FFT_RFFT(real);
 
-            zero[0] = real[0] * real[0];
+            product[0] = real[0] * real[0];
 
             me = 1;
 
@@ -2250,18 +2249,18 @@ namespace Valrador.Numerics
 
             while (me < arr_len >> 1)
             {
-                zero[me] = real[me] * real[me] - real[i] * real[i];
-                zero[i] = 2.0 * real[me] * real[i];
+                product[me] = real[me] * real[me] - real[i] * real[i];
+                product[i] = 2.0 * real[me] * real[i];
 
                 ++me;
                 --i;
             }
 
-            zero[me] = real[me] * real[me];
+            product[me] = real[me] * real[me];
 
-            FFT_IRFFT(zero);
+            FFT_IRFFT(product);
 
-            FFT_Scramble(zero);
+            FFT_Scramble(product);
 
             ulong rpos = 0;
             me = 0;
@@ -2272,19 +2271,19 @@ namespace Valrador.Numerics
                 rpos += c[me + c_index];
 
                 // The same 8-bit carry split as the multiply, packed low to high into each word.
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] = (uint)rpos & byte.MaxValue;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 8;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 16;
                 rpos >>= 8;
 
-                rpos += (ulong)Math.Round(zero[i++]);
+                rpos += (ulong)Math.Round(product[i++]);
                 c[me + c_index] |= ((uint)rpos & byte.MaxValue) << 24;
                 rpos >>= 8;
 
@@ -4557,13 +4556,13 @@ namespace Valrador.Numerics
 
                 // When both residues match, the coefficient is that value and needs no combining.
                 if (x2[i] == x1[i])
-                    temp = (ulong)x2[i];
+                    temp = x2[i];
                 else
                 {
                     // The difference of the two residues is formed without going negative. In the
                     // else branch PQ48 is added first.
                     if (x1[i] > x2[i])
-                        temp = (ulong)(x1[i] - x2[i]);
+                        temp = x1[i] - x2[i];
                     else
                         temp = PQ48 + x1[i] - x2[i];
 
@@ -4635,11 +4634,11 @@ namespace Valrador.Numerics
                 
                 // When both residues match, the coefficient is that value and needs no combining.
                 if (x2[i] == x1[i])
-                    temp = (ulong)x2[i];
+                    temp = x2[i];
                 else if (x1[i] > x2[i])
                 {
                     // x1[i] is the larger residue, so the difference is non-negative.
-                    temp = (ulong)(x1[i] - x2[i]);
+                    temp = x1[i] - x2[i];
 
                     // Combines the two residues into one coefficient, reduced modulo QP.
                     temp = Mod(temp * InvPModQ_Mul_P + x2[i], QP);

@@ -124,16 +124,14 @@ namespace Valrador.Net.Ssh
                 Exponent = BufferUtil.GetBytes(e),
             };
 
-            RSACryptoServiceProvider dsa = new RSACryptoServiceProvider();
-            dsa.ImportParameters(p);
+            RSACryptoServiceProvider rsa = new RSACryptoServiceProvider();
+            rsa.ImportParameters(p);
 
-            RSAPKCS1SignatureDeformatter dsaDef = new RSAPKCS1SignatureDeformatter(dsa);
-            dsaDef.SetHashAlgorithm("SHA1");
+            RSAPKCS1SignatureDeformatter rsaDef = new RSAPKCS1SignatureDeformatter(rsa);
+            rsaDef.SetHashAlgorithm("SHA1");
             SHA1Managed sha1 = new SHA1Managed();
             var hash = sha1.ComputeHash(r.ExchangeHash);
-            bool ret = dsaDef.VerifySignature(hash, sign);
-
-            return ret;
+            return rsaDef.VerifySignature(hash, sign);
         }
 
         /// <summary>
@@ -192,16 +190,14 @@ namespace Valrador.Net.Ssh
                 Exponent = BufferUtil.GetBytes(e),
             };
 
-            RSACryptoServiceProvider dsa = new RSACryptoServiceProvider();
-            dsa.ImportParameters(p);
+            RSACryptoServiceProvider rsa = new RSACryptoServiceProvider();
+            rsa.ImportParameters(p);
 
-            RSAPKCS1SignatureDeformatter dsaDef = new RSAPKCS1SignatureDeformatter(dsa);
-            dsaDef.SetHashAlgorithm("SHA256");
+            RSAPKCS1SignatureDeformatter rsaDef = new RSAPKCS1SignatureDeformatter(rsa);
+            rsaDef.SetHashAlgorithm("SHA256");
             SHA256Managed sha256 = new SHA256Managed();
             var hash = sha256.ComputeHash(r.ExchangeHash);
-            bool ret = dsaDef.VerifySignature(hash, sign);
-
-            return ret;
+            return rsaDef.VerifySignature(hash, sign);
         }
 
         public string GetFingerPrint(byte[] keyblob)
@@ -254,16 +250,14 @@ namespace Valrador.Net.Ssh
                 Exponent = BufferUtil.GetBytes(e),
             };
 
-            RSACryptoServiceProvider dsa = new RSACryptoServiceProvider();
-            dsa.ImportParameters(p);
+            RSACryptoServiceProvider rsa = new RSACryptoServiceProvider();
+            rsa.ImportParameters(p);
 
-            RSAPKCS1SignatureDeformatter dsaDef = new RSAPKCS1SignatureDeformatter(dsa);
-            dsaDef.SetHashAlgorithm("SHA512");
+            RSAPKCS1SignatureDeformatter rsaDef = new RSAPKCS1SignatureDeformatter(rsa);
+            rsaDef.SetHashAlgorithm("SHA512");
             SHA512Managed sha512 = new SHA512Managed();
             var hash = sha512.ComputeHash(r.ExchangeHash);
-            bool ret = dsaDef.VerifySignature(hash, sign);
-
-            return ret;
+            return rsaDef.VerifySignature(hash, sign);
         }
 
         public string GetFingerPrint(byte[] keyblob)

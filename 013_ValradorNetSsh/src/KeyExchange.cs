@@ -95,13 +95,13 @@ namespace Valrador.Net.Ssh
 
 			// サーバに送信する
 			var buffer=new List<byte>();
-			BufferUtil.WriteByte(buffer, 30);
+			BufferUtil.WriteByte(buffer, (byte)SSH_MSG.SSH_MSG_KEXDH_INIT);
 			BufferUtil.WriteMpint(buffer, g_x);
 			con.SendPacket(buffer.ToArray());
 
 			// 応答を受信する
 			var packet=con.ReceivePacket_Layer1(true);
-			if (packet[0]!=31){throw new Exception();}
+			if (packet[0]!=(byte)SSH_MSG.SSH_MSG_KEXDH_REPLY){throw new Exception();}
 			int p=1;
 			var K_S=BufferUtil.ReadBytes(packet, ref p);
 			var g_y=BufferUtil.ReadMpint(packet, ref p);
@@ -311,7 +311,7 @@ namespace Valrador.Net.Ssh
 			uint n=2048;
 			uint max=8192;
 			buffer.Clear();
-			BufferUtil.WriteByte(buffer, 34);
+			BufferUtil.WriteByte(buffer, (byte)SSH_MSG.SSH_MSG_KEX_DH_GEX_REQUEST);
 			BufferUtil.WriteUint32(buffer, min);
 			BufferUtil.WriteUint32(buffer, n);
 			BufferUtil.WriteUint32(buffer, max);
@@ -319,7 +319,7 @@ namespace Valrador.Net.Ssh
 
 			// 応答を受信する
 			var packet=con.ReceivePacket_Layer1(true);
-			if (packet[0]!=31){throw new Exception();}
+			if (packet[0]!=(byte)SSH_MSG.SSH_MSG_KEX_DH_GEX_GROUP){throw new Exception();}
 			int p=1;
 			UBigInteger modP=BufferUtil.ReadMpint(packet, ref p);
 			UBigInteger g=BufferUtil.ReadMpint(packet, ref p);
@@ -338,13 +338,13 @@ namespace Valrador.Net.Ssh
 			} while (x<=1 || x>=(modP-1)/2);
 			var g_x=UBigInteger.ModPow(g, x, modP);
 			buffer.Clear();
-			BufferUtil.WriteByte(buffer, 32);
+			BufferUtil.WriteByte(buffer, (byte)SSH_MSG.SSH_MSG_KEX_DH_GEX_INIT);
 			BufferUtil.WriteMpint(buffer, g_x);
 			con.SendPacket(buffer.ToArray());
 
 			// 応答を受信する
 			packet=con.ReceivePacket_Layer1(true);
-			if (packet[0]!=33) { throw new Exception(); }
+			if (packet[0]!=(byte)SSH_MSG.SSH_MSG_KEX_DH_GEX_REPLY) { throw new Exception(); }
 			p=1;
 			var K_S=BufferUtil.ReadBytes(packet, ref p);
 			var g_y=BufferUtil.ReadMpint(packet, ref p);

@@ -120,7 +120,7 @@ namespace Valrador.Net.Ssh
             byte[] versionpacket = Receive();
             // The first reply to the init packet must be a version packet. Any other reply type
             // ends the session setup with an exception.
-            if(versionpacket[0] != 2) // SSH_FXP_VERSION
+            if(versionpacket[0] != (byte)SSH_FXP.SSH_FXP_VERSION)
                 throw new Exception();
 
             // The value stored here is the version the server returned. ReceiveName accepts only
@@ -158,12 +158,12 @@ namespace Valrador.Net.Ssh
             SendOpenDir(0, path);
             ReturnStatus retstatus;
             byte[] returnpacket = Receive();
-            if (returnpacket[0] == 101) // SSH_FXP_STATUS
+            if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
             {
                 retstatus = ReceiveStatus(returnpacket);
                 throw new Exception();
             }
-            if (returnpacket[0] != 102) // SSH_FXP_HANDLE
+            if (returnpacket[0] != (byte)SSH_FXP.SSH_FXP_HANDLE)
                 throw new Exception();
 
             SftpHandle handle = ReceiveHandle(returnpacket);
@@ -177,13 +177,13 @@ namespace Valrador.Net.Ssh
                 // entries.
                 SendReadDir(0, handle);
                 returnpacket = Receive();
-                if (returnpacket[0] != 104) // SSH_FXP_NAME
+                if (returnpacket[0] != (byte)SSH_FXP.SSH_FXP_NAME)
                     break;
                 ReceiveName(returnpacket, files);
             }
             // An EOF status is the normal end of the listing. Any other status is thrown as an
             // SftpException, and a packet of any other type throws.
-            if(returnpacket[0] == 101) // SSH_FXP_STATUS
+            if(returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
             {
                 retstatus = ReceiveStatus(returnpacket);
                 if (retstatus.ErrorCode != SSH_FX.SSH_FX_EOF)
@@ -198,7 +198,7 @@ namespace Valrador.Net.Ssh
             SendCloseHandle(0, handle);
             // The directory handle is closed only after the listing has ended with EOF.
             returnpacket = Receive();
-            if (returnpacket[0] == 101) // SSH_FXP_STATUS
+            if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
             {
                 retstatus = ReceiveStatus(returnpacket);
                 if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -225,11 +225,11 @@ namespace Valrador.Net.Ssh
 			byte[] returnpacket = Receive();
 			// An ATTRS reply holds the attributes. A STATUS reply here always means failure, so it
 			// is thrown whatever its code.
-			if (returnpacket[0] == 105) // SSH_FXP_ATTRS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_ATTRS)
 			{
 				return ReceiveAttrs(returnpacket);
 			}
-			else if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			else if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				throw new SftpException(retstatus.ErrorCode, retstatus.Message);
@@ -251,11 +251,11 @@ namespace Valrador.Net.Ssh
 			byte[] returnpacket = Receive();
 			// This is the same reply handling as the path overload, but the request names an open
 			// handle (FSTAT) instead.
-			if (returnpacket[0] == 105) // SSH_FXP_ATTRS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_ATTRS)
 			{
 				return ReceiveAttrs(returnpacket);
 			}
-			else if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			else if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				throw new SftpException(retstatus.ErrorCode, retstatus.Message);
@@ -277,7 +277,7 @@ namespace Valrador.Net.Ssh
 			SendSetStat(0, path, attrs);
 			byte[] returnpacket = Receive();
 			// SETSTAT replies only with a status. OK is success and any other code throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -302,7 +302,7 @@ namespace Valrador.Net.Ssh
 			SendSetStat(0, handle, attrs);
 			byte[] returnpacket = Receive();
 			// FSETSTAT replies only with a status. OK is success and any other code throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -329,11 +329,11 @@ namespace Valrador.Net.Ssh
 			SendOpen(0, path, flags, attrs);
 			byte[] returnpacket = Receive();
 			// The returned handle stays open on the server until CloseFile is called with it.
-			if (returnpacket[0] == 102) // SSH_FXP_HANDLE
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_HANDLE)
 			{
 				return ReceiveHandle(returnpacket);
 			}
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				throw new SftpException(retstatus.ErrorCode, retstatus.Message);
@@ -353,7 +353,7 @@ namespace Valrador.Net.Ssh
 			SendCloseHandle(0, handle);
 			byte[] returnpacket = Receive();
 			// A status of OK is the only success. Other codes throw with the server's message.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -381,11 +381,11 @@ namespace Valrador.Net.Ssh
 			// than requested, so callers must use its actual length.
 			SendRead(0, handle, offset, length);
 			byte[] returnpacket = Receive();
-			if (returnpacket[0] == 103) //SSH_FXP_DATA
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_DATA)
 			{
 				return ReceiveData(returnpacket);
 			}
-			else if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			else if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 
 			{
 				ReturnStatus retstatus = ReceiveStatus(returnpacket);
@@ -436,7 +436,7 @@ namespace Valrador.Net.Ssh
 				// Each piece waits for its own OK status before the next one is sent, so a failure
 				// stops the write at that piece.
 				byte[] returnpacket = Receive();
-				if (returnpacket[0] == 101) // SSH_FXP_STATUS
+				if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 				{
 					retstatus = ReceiveStatus(returnpacket);
 					if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -468,7 +468,7 @@ namespace Valrador.Net.Ssh
 			ReturnStatus retstatus;
 			byte[] returnpacket = Receive();
 			// MKDIR replies only with a status, and any code other than OK throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -493,7 +493,7 @@ namespace Valrador.Net.Ssh
 			ReturnStatus retstatus;
 			byte[] returnpacket = Receive();
 			// RMDIR replies only with a status, and any code other than OK throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -517,7 +517,7 @@ namespace Valrador.Net.Ssh
 			ReturnStatus retstatus;
 			byte[] returnpacket = Receive();
 			// REMOVE replies only with a status, and any code other than OK throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -542,7 +542,7 @@ namespace Valrador.Net.Ssh
 			ReturnStatus retstatus;
 			byte[] returnpacket = Receive();
 			// RENAME replies only with a status, and any code other than OK throws.
-			if (returnpacket[0] == 101) // SSH_FXP_STATUS
+			if (returnpacket[0] == (byte)SSH_FXP.SSH_FXP_STATUS)
 			{
 				retstatus = ReceiveStatus(returnpacket);
 				if (retstatus.ErrorCode != SSH_FX.SSH_FX_OK)
@@ -589,9 +589,9 @@ namespace Valrador.Net.Ssh
 		void SendInit(uint version)
 		{
             List<byte> buf = new List<byte>();
-            // The init packet is type 1 followed straight by the version. Unlike other requests it
-            // has no request id, which is why it does not go through Send.
-            BufferUtil.WriteByte(buf, 1);
+            // The init packet is type SSH_FXP_INIT followed straight by the version. Unlike other
+            // requests it has no request id, which is why it does not go through Send.
+            BufferUtil.WriteByte(buf, (byte)SSH_FXP.SSH_FXP_INIT);
             BufferUtil.WriteUint32(buf, version);
 
             byte[] packet = new byte[buf.Count + 4];
@@ -893,8 +893,7 @@ namespace Valrador.Net.Ssh
 			if (idx >= packet.Length)
 				return true;
 			
-			bool eof = BufferUtil.ReadBoolean(packet, ref idx);
-			return eof;
+			return BufferUtil.ReadBoolean(packet, ref idx);
 		}
 		/// <summary>
 		/// Receives the data.
@@ -907,8 +906,7 @@ namespace Valrador.Net.Ssh
 			// byte string.
 			int idx = 1;
 			uint reqID = BufferUtil.ReadUint32(packet, ref idx);
-			byte[] data = BufferUtil.ReadBytes(packet, ref idx);
-			return data;
+			return BufferUtil.ReadBytes(packet, ref idx);
 		}
 		/// <summary>
 		/// Receives the file attributes.
@@ -920,8 +918,7 @@ namespace Valrador.Net.Ssh
 			int idx = 1;
 			// Index 1 skips the type byte. The attribute block follows the request id.
 			uint reqID = BufferUtil.ReadUint32(packet, ref idx); // メッセージID
-			SftpFileAttrs attrs = ReadAttrs(packet, ref idx);
-			return attrs;
+			return ReadAttrs(packet, ref idx);
 		}
 		#region IDisposable Support
 

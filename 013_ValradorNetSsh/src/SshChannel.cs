@@ -445,9 +445,9 @@ namespace Valrador.Net.Ssh
                     return;
                 if (this.clientwindow < data.Length)
                 {
-                    var exceeding = new byte[this.clientwindow];
-                    Array.Copy(data, 0, exceeding, 0, this.clientwindow);
-                    this.receivedatabuffer.Add(exceeding);
+                    var fitting = new byte[this.clientwindow];
+                    Array.Copy(data, 0, fitting, 0, this.clientwindow);
+                    this.receivedatabuffer.Add(fitting);
                     this.clientwindow = 0;
                 }
                 else
@@ -471,13 +471,13 @@ namespace Valrador.Net.Ssh
                     return;
                 if (this.clientwindow < data.Length)
                 {
-                    var exceeding = new byte[this.clientwindow];
-                    Array.Copy(data, 0, exceeding, 0, this.clientwindow);
+                    var fitting = new byte[this.clientwindow];
+                    Array.Copy(data, 0, fitting, 0, this.clientwindow);
 
                     if (!this.receiveextdatabuffer.ContainsKey(type))
                         this.receiveextdatabuffer.Add(type, new List<byte[]>());
 
-                    this.receiveextdatabuffer[type].Add(exceeding);
+                    this.receiveextdatabuffer[type].Add(fitting);
                     this.clientwindow = 0;
                 }
                 else

@@ -593,7 +593,7 @@ namespace Valrador.Net.Ssh
 				bytebufferpos += c;
 			}
 			pendingfirstblock = null;
-			firstblock = new byte[end - (int)imac_s.MacSizeByte - dpacket.Length];
+			firstblock = new byte[end - imac_s.MacSizeByte - dpacket.Length];
 			Array.Copy(bytebuffer, nowpos, firstblock, 0, firstblock.Length);
 			nowpos += firstblock.Length;
 			byte[] p = ienc_s.Transform(firstblock);
@@ -622,12 +622,12 @@ namespace Valrador.Net.Ssh
 				}
 			}
 			index = 4;
-			byte paramlength = BufferUtil.ReadByte(tmpdppacket, ref index);
-			if ((long)paramlength + 1L >= length)
+			byte paddinglength = BufferUtil.ReadByte(tmpdppacket, ref index);
+			if ((long)paddinglength + 1L >= length)
 			{
-				throw new Exception("invalid padding length:" + paramlength);
+				throw new Exception("invalid padding length:" + paddinglength);
 			}
-			int datalength = (int)length - paramlength - 1;
+			int datalength = (int)length - paddinglength - 1;
 			byte[] packetdata = new byte[datalength];
 			Array.Copy(tmpdppacket, 5, packetdata, 0, datalength);
 
@@ -707,7 +707,7 @@ namespace Valrador.Net.Ssh
 			IEncryptionAlgorithm enc_s = null;
 			IMacAlgorightm mac_c = null;
 			IMacAlgorightm mac_s = null;
-			bool guerr = false;
+			bool guessright = false;
 
 			int i, j, k, m, n, l;
 			for (i = 0; i < _KeyExchangeAlgorithms.Length; i++)
@@ -756,7 +756,7 @@ namespace Valrador.Net.Ssh
 				}
 				if (j < kexinfo.KexAlgorithms.Length)
 				{
-					guerr = (j == 0);
+					guessright = (j == 0);
 					break;
 				}
 			}
@@ -889,7 +889,7 @@ namespace Valrador.Net.Ssh
 			kexinfos.LanguagesClientToServer = "";
 			kexinfos.LanguagesServerToClient = "";
 
-			if (!guerr)
+			if (!guessright)
 			{
 				if (firsts_guess)
 				{
@@ -1252,7 +1252,7 @@ namespace Valrador.Net.Ssh
 				SendUnimplemented();
 				return new byte[0];
 			}
-			if (packet[0] >= 93 && packet[0] <= 100)
+			if (packet[0] >= SSH_MSG_CHANNEL_WINDOW_ADJUST && packet[0] <= SSH_MSG_CHANNEL_FAILURE)
 			{
 				int index = 1;
 				uint chid = BufferUtil.ReadUint32(packet, ref index);//SELF-ChannelId

@@ -96,10 +96,8 @@ Imports System.Net.Sockets
     Public ReadOnly Property IsPending() As Boolean
         Get
             SyncLock Me.m_syncobject
-                Dim pending As Boolean
                 ' AndAlso skips Pending when not listening, giving False.
-                pending = (Not Me.m_listener Is Nothing AndAlso Me.m_listener.Pending)
-                Return pending
+                Return (Not Me.m_listener Is Nothing AndAlso Me.m_listener.Pending)
             End SyncLock
         End Get
     End Property
@@ -140,17 +138,17 @@ Imports System.Net.Sockets
     End Function
 
     Private Sub OnGetConnection(ByVal asyncresult As IAsyncResult)
-        ' This local shadows the field; it always takes the listener stored in Tag, never the
-        ' current field.
-        Dim m_listener As TcpListener
+        ' This local always takes the listener stored in Tag, never the current m_listener
+        ' field.
+        Dim listener As TcpListener
         Dim ar As MyAsyncResult = CType(asyncresult.AsyncState, MyAsyncResult)
         ' SetAsync runs only when the accept finished on another thread.
         If Not asyncresult.CompletedSynchronously Then
             ar.SetAsync()
         End If
-        m_listener = CType(ar.Tag, TcpListener)
+        listener = CType(ar.Tag, TcpListener)
         Try
-            Dim socket As Socket = m_listener.EndAcceptSocket(asyncresult)
+            Dim socket As Socket = listener.EndAcceptSocket(asyncresult)
             'Maybe We Need Let Server Disconnect Client by force
             socket.SendTimeout = 1000
             socket.ReceiveTimeout = 1000
@@ -168,11 +166,11 @@ Imports System.Net.Sockets
 
     Public Function EndGetConnection(ByVal ar As IAsyncResult) As MyHttpServerConnection
         ' Only results from BeginGetConnection can be cast here.
-        Dim m_asyncResult As MyAsyncResult = CType(ar, MyAsyncResult)
+        Dim asyncResult As MyAsyncResult = CType(ar, MyAsyncResult)
 
-        m_asyncResult.AsyncEnd()
+        asyncResult.AsyncEnd()
 
-        Return CType(m_asyncResult.ReturnValue, MyHttpServerConnection)
+        Return CType(asyncResult.ReturnValue, MyHttpServerConnection)
     End Function
 #End Region
 

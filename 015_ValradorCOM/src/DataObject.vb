@@ -161,7 +161,7 @@ Public Class DataObject
         End If
         Dim index As Integer = IndexOf(format)
         ' A found index becomes S_OK, while a negative result is already the HRESULT to return.
-        If index >= 0 Then Return 0
+        If index >= 0 Then Return S_OK
         Return index
     End Function
 
@@ -356,7 +356,7 @@ Public Class DataObject
         Get
             ' OleIsCurrentClipboard returns S_OK only when this object is the one currently on the
             ' clipboard.
-            Return OleIsCurrentClipboard(Me) = 0
+            Return OleIsCurrentClipboard(Me) = S_OK
         End Get
     End Property
 

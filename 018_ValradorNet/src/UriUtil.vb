@@ -39,7 +39,7 @@ Public Class UriUtil
     Public Shared Function GetParent(ByVal target As Uri) As Uri
         ' Relative URIs have no components to read.
         If Not target.IsAbsoluteUri Then Throw New NotSupportedException
-        Dim path As String = target.GetComponents(UriComponents.Scheme Or UriComponents.UserInfo Or UriComponents.Host Or UriComponents.Port, UriFormat.UriEscaped)
+        Dim authority As String = target.GetComponents(UriComponents.Scheme Or UriComponents.UserInfo Or UriComponents.Host Or UriComponents.Port, UriFormat.UriEscaped)
         Dim ap As String = target.GetComponents(UriComponents.Path, UriFormat.UriEscaped)
         ' Mono keeps the leading slash of a path with no host (swift:/container/obj).
         If ap.StartsWith("/") Then ap = ap.Substring(1)
@@ -53,10 +53,10 @@ Public Class UriUtil
                 Return target
             End If
             p(p.Length - 2) = ""
-            parentstr = path & "/" & String.Join("/", p, 0, p.Length - 1)
+            parentstr = authority & "/" & String.Join("/", p, 0, p.Length - 1)
         Else
             p(p.Length - 1) = ""
-            parentstr = path & "/" & String.Join("/", p, 0, p.Length)
+            parentstr = authority & "/" & String.Join("/", p, 0, p.Length)
         End If
 
         Return New Uri(parentstr)
@@ -190,7 +190,7 @@ Public Class UriUtil
         ' This is a reference comparison, so equal encodings from separate instances still go
         ' through the conversion.
         If sourceencoding Is destinationencoding Then Return target
-        Dim path As String = target.GetComponents(UriComponents.Scheme Or UriComponents.UserInfo Or UriComponents.Host Or UriComponents.Port, UriFormat.UriEscaped)
+        Dim authority As String = target.GetComponents(UriComponents.Scheme Or UriComponents.UserInfo Or UriComponents.Host Or UriComponents.Port, UriFormat.UriEscaped)
         Dim segmentstr As String = target.GetComponents(UriComponents.Path, UriFormat.UriEscaped)
         Dim fragmentstr As String
         Dim querystr As String
@@ -206,7 +206,7 @@ Public Class UriUtil
         fragmentstr = target.GetComponents(UriComponents.Fragment, UriFormat.UriEscaped)
         ' クエリ文字列、フラグメントもUriEncodeの後に除外すべき文字がある
         If fragmentstr.Length > 0 Then fragmentstr = UriEncodeConvertHelper(fragmentstr, sourceencoding, destinationencoding, True)
-        Dim resultstr As String = path & "/" & String.Join("/", p)
+        Dim resultstr As String = authority & "/" & String.Join("/", p)
         If querystr.Length > 0 Then resultstr = resultstr & "?" & querystr
         If fragmentstr.Length > 0 Then resultstr = resultstr & "#" & fragmentstr
         Return New Uri(resultstr)

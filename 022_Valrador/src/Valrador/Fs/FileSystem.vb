@@ -337,9 +337,9 @@ Public MustInherit Class FsBase
     Public MustOverride Function OpenRead(ByVal id As ResourceId, ByRef start As Long, ByRef length As Long) As System.IO.Stream
     ''' <summary>本文読み込み</summary>
     Public Overridable Function OpenRead(targeturi As Uri) As System.IO.Stream
-        Dim id As ResourceInfo = GetInfo(targeturi)
+        Dim info As ResourceInfo = GetInfo(targeturi)
         ' Start 0 and length -1 ask for the whole body from its first byte.
-        Return OpenRead(id.Id, 0, -1)
+        Return OpenRead(info.Id, 0, -1)
     End Function
     Public MustOverride Function OpenWrite(ByVal parentid As ResourceId, ByVal name As String, ByVal length As Long, prop As ResourceProperties) As System.IO.Stream
     Public MustOverride Function OpenWriteOver(ByVal id As ResourceId, ByVal length As Long) As System.IO.Stream

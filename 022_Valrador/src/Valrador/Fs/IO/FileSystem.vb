@@ -156,9 +156,9 @@ Public Module FileSystem
     ''' </summary>
     Private Sub RaiseError(ByVal path As String, ByVal code As Integer)
         Select Case code
-            Case &H2
+            Case Win32Native.ERROR_FILE_NOT_FOUND
                 Throw New FileNotFoundException()
-            Case &H3
+            Case Win32Native.ERROR_PATH_NOT_FOUND
                 Throw New DirectoryNotFoundException()
             Case &H5
                 Throw New UnauthorizedAccessException()

@@ -44,7 +44,7 @@ Public Class ChmodForm
         targets = ts.ToArray()
         MyBase.Text = "Chmode to " & targets.Length.ToString() & " file(s)"
 
-        Dim sendAndStay As Integer = 0
+        Dim sameBits As Integer = 0
         Dim allBit As Integer = 0
         Dim targetEx As String = ""
         For Each target As ResourceInfo In targets
@@ -55,7 +55,7 @@ Public Class ChmodForm
             ' that it is Not (p1 Xor p2 ...). A bit that has already differed stays 0, because
             ' allBit is then 1 for that bit. Example: 0755 and 0644 differ in 0111, the three
             ' execute bits.
-            sendAndStay = ((sendAndStay And Not (allBit Xor permission)) Or (Not sendAndStay And Not allBit))
+            sameBits = ((sameBits And Not (allBit Xor permission)) Or (Not sameBits And Not allBit))
 
             allBit = permission Or allBit
         Next
@@ -68,66 +68,66 @@ Public Class ChmodForm
         ' The bit counts as Unchecked when no file has it. If the files differ on it, the next
         ' line overrides that with Indeterminate.
         If ((allBit And &H100) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H100) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H100) = &H0) Then st = CheckState.Indeterminate
         CheckBox1.CheckState = st
 
 
         st = CheckState.Checked
         If ((allBit And &H80) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H80) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H80) = &H0) Then st = CheckState.Indeterminate
         CheckBox2.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H40) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H40) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H40) = &H0) Then st = CheckState.Indeterminate
         CheckBox3.CheckState = st
 
         st = CheckState.Checked
 
         If ((allBit And &H20) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H20) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H20) = &H0) Then st = CheckState.Indeterminate
         CheckBox5.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H10) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H10) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H10) = &H0) Then st = CheckState.Indeterminate
         CheckBox6.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H8) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H8) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H8) = &H0) Then st = CheckState.Indeterminate
         CheckBox7.CheckState = st
 
 
         st = CheckState.Checked
         If ((allBit And &H4) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H4) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H4) = &H0) Then st = CheckState.Indeterminate
         CheckBox9.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H2) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H2) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H2) = &H0) Then st = CheckState.Indeterminate
         CheckBox10.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H1) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H1) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H1) = &H0) Then st = CheckState.Indeterminate
         CheckBox11.CheckState = st
 
 
         st = CheckState.Checked
         If ((allBit And &H800) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H800) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H800) = &H0) Then st = CheckState.Indeterminate
         CheckBox4.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H400) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H400) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H400) = &H0) Then st = CheckState.Indeterminate
         CheckBox8.CheckState = st
 
         st = CheckState.Checked
         If ((allBit And &H200) = &H0) Then st = CheckState.Unchecked
-        If ((sendAndStay And &H200) = &H0) Then st = CheckState.Indeterminate
+        If ((sameBits And &H200) = &H0) Then st = CheckState.Indeterminate
         CheckBox12.CheckState = st
 
         ' A single file can't have mixed bits. Turning off ThreeState stops the user from cycling
@@ -158,7 +158,7 @@ Public Class ChmodForm
         Dim vs As Integer() = Calc()
 
         Dim enabled As Integer = vs(0)
-        Dim disabled As Integer = vs(1)
+        Dim decided As Integer = vs(1)
 
         Dim permission As Integer
 
@@ -168,7 +168,7 @@ Public Class ChmodForm
             ' Bits whose box is decided take the dialog's value. Indeterminate bits keep each
             ' file's own value. Example: decided 0444, enabled 0400, file 0755 gives 0311 Or 0400
             ' = 0711.
-            permission = (disabled And enabled) Or (Not disabled And permission)
+            permission = (decided And enabled) Or (Not decided And permission)
 
             ' Retry repeats Chmod on the same file. Ignore reaches the Exit While below and moves
             ' on. Abort closes without an OK result, and files already changed stay changed.
@@ -208,11 +208,11 @@ Public Class ChmodForm
 
     ''' <summary>
     ''' Returns {enabled bits, decided bits}. The second value is set for every box that is not
-    ''' Indeterminate, whatever its name says. An Indeterminate box adds to neither value.
+    ''' Indeterminate. An Indeterminate box adds to neither value.
     ''' </summary>
     Private Function Calc() As Integer()
         Dim enableC As Integer = 0
-        Dim disableC As Integer = 0
+        Dim decidedC As Integer = 0
 
         enableC += If(CheckBox1.CheckState = Windows.Forms.CheckState.Checked, &H100, &H0)
         enableC += If(CheckBox2.CheckState = Windows.Forms.CheckState.Checked, &H80, &H0)
@@ -229,23 +229,23 @@ Public Class ChmodForm
         enableC += If(CheckBox8.CheckState = Windows.Forms.CheckState.Checked, &H400, &H0)
         enableC += If(CheckBox12.CheckState = Windows.Forms.CheckState.Checked, &H200, &H0)
 
-        disableC += If(CheckBox1.CheckState <> Windows.Forms.CheckState.Indeterminate, &H100, &H0)
-        disableC += If(CheckBox2.CheckState <> Windows.Forms.CheckState.Indeterminate, &H80, &H0)
-        disableC += If(CheckBox3.CheckState <> Windows.Forms.CheckState.Indeterminate, &H40, &H0)
-        disableC += If(CheckBox5.CheckState <> Windows.Forms.CheckState.Indeterminate, &H20, &H0)
-        disableC += If(CheckBox6.CheckState <> Windows.Forms.CheckState.Indeterminate, &H10, &H0)
-        disableC += If(CheckBox7.CheckState <> Windows.Forms.CheckState.Indeterminate, &H8, &H0)
-        disableC += If(CheckBox9.CheckState <> Windows.Forms.CheckState.Indeterminate, &H4, &H0)
-        disableC += If(CheckBox10.CheckState <> Windows.Forms.CheckState.Indeterminate, &H2, &H0)
-        disableC += If(CheckBox11.CheckState <> Windows.Forms.CheckState.Indeterminate, &H1, &H0)
+        decidedC += If(CheckBox1.CheckState <> Windows.Forms.CheckState.Indeterminate, &H100, &H0)
+        decidedC += If(CheckBox2.CheckState <> Windows.Forms.CheckState.Indeterminate, &H80, &H0)
+        decidedC += If(CheckBox3.CheckState <> Windows.Forms.CheckState.Indeterminate, &H40, &H0)
+        decidedC += If(CheckBox5.CheckState <> Windows.Forms.CheckState.Indeterminate, &H20, &H0)
+        decidedC += If(CheckBox6.CheckState <> Windows.Forms.CheckState.Indeterminate, &H10, &H0)
+        decidedC += If(CheckBox7.CheckState <> Windows.Forms.CheckState.Indeterminate, &H8, &H0)
+        decidedC += If(CheckBox9.CheckState <> Windows.Forms.CheckState.Indeterminate, &H4, &H0)
+        decidedC += If(CheckBox10.CheckState <> Windows.Forms.CheckState.Indeterminate, &H2, &H0)
+        decidedC += If(CheckBox11.CheckState <> Windows.Forms.CheckState.Indeterminate, &H1, &H0)
 
 
-        disableC += If(CheckBox4.CheckState <> Windows.Forms.CheckState.Indeterminate, &H800, &H0)
-        disableC += If(CheckBox8.CheckState <> Windows.Forms.CheckState.Indeterminate, &H400, &H0)
-        disableC += If(CheckBox12.CheckState <> Windows.Forms.CheckState.Indeterminate, &H200, &H0)
+        decidedC += If(CheckBox4.CheckState <> Windows.Forms.CheckState.Indeterminate, &H800, &H0)
+        decidedC += If(CheckBox8.CheckState <> Windows.Forms.CheckState.Indeterminate, &H400, &H0)
+        decidedC += If(CheckBox12.CheckState <> Windows.Forms.CheckState.Indeterminate, &H200, &H0)
 
         ' Shown in octal. Example: only owner Read and Write checked gives &H180, shown as "600".
         TextBox2.Text = Convert.ToString(enableC, 8)
-        Return New Integer() {enableC, disableC}
+        Return New Integer() {enableC, decidedC}
     End Function
 End Class

@@ -306,8 +306,6 @@ Public Class FtpFs
         Public Overloads Overrides Function GetBytes(ByVal s As String) As Byte()
             SyncLock Me
                 Try
-                    Dim result As Byte()
-
                     Dim param As String
                     Dim parav As String
 
@@ -413,8 +411,7 @@ Public Class FtpFs
                             Me.makesendbuf(senddata, param, parav, False)
                     End Select
 
-                    result = senddata.ToArray()
-                    Return result
+                    Return senddata.ToArray()
                 Catch ex As Exception
                     Throw ex
                 End Try
@@ -784,7 +781,7 @@ Public Class FtpFs
         { _
             XSITECHMOD, _
             2 Or 4, _
-            4, _
+            CInt(FtpMethodFlags.TakesParameter), _
             Nothing _
         })
         rNewKnownMethods.Add(newSiteCHmod)
@@ -1493,7 +1490,7 @@ redoDowebrequest:
     ''' </summary>
     Private Function CreateRequest(ByVal target As Uri) As FtpWebRequest
         Const WhereAmI As String = "FtpFs.CreateRequest :: "
-        Dim httpsPortion As Boolean = False
+        Dim useSsl As Boolean = False
 
         Dim rsp As ServicePoint = ServicePointManager.FindServicePoint(target)
         If Not Me.pServicePointList.Contains(rsp) Then
@@ -1507,7 +1504,7 @@ redoDowebrequest:
         ' accepted by WebRequest.Create for FtpWebRequest.
         If ubuilder.Scheme = FtpsUriParser.Scheme Then
             ubuilder.Scheme = Uri.UriSchemeFtp
-            httpsPortion = True
+            useSsl = True
         End If
 
         Dim request As FtpWebRequest = CType(WebRequest.Create(ubuilder.Uri), FtpWebRequest)
@@ -1547,7 +1544,7 @@ redoDowebrequest:
         request.Timeout = Me.ConnectTimeout
         request.UseBinary = True
         request.UsePassive = Me.UsePassive
-        request.EnableSsl = httpsPortion
+        request.EnableSsl = useSsl
         Me.pLastUri = target
         ' The certificate error is cleared for each request, so LastCertError and
         ' LastSecureType describe only the latest request.
@@ -1613,8 +1610,7 @@ redoDowebrequest:
         ' The negotiation results are copied here after every response. InnerGetEntries and
         ' InnerOpenRead read pModeZEnabled next to decide on zlib, so this must run before
         ' they check it.
-        Dim injectionO As Object = request.Credentials
-        Dim inj As InjectionCredential = TryCast(injectionO, InjectionCredential)
+        Dim inj As InjectionCredential = TryCast(request.Credentials, InjectionCredential)
         If inj IsNot Nothing Then
             Me.pLastFEAT = inj.FeatResponse
             Me.pUtf8Negotiated = inj.Utf8Negotiated

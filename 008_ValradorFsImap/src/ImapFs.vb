@@ -50,7 +50,7 @@ Public Class ImapFs
             Try
                 c.Close()
             Catch ex As SocketException
-                Throw New SimpleWebException("Timeout", DirectCast(ex, Exception), WebExceptionStatus.Timeout, Nothing)
+                Throw New SimpleWebException("Timeout", ex, WebExceptionStatus.Timeout, Nothing)
             End Try
             Throw New SimpleWebException("Timeout", WebExceptionStatus.Timeout)
         End If
@@ -74,16 +74,16 @@ Public Class ImapFs
         For i = 0 To r.Length - 1
             If (r(i).Tag = "*") Then
                 If (r(i).Code = ImapServerResponse.List) Then
-                    Dim cmds() As String = Nothing
-                    Dim root As String = Nothing
+                    Dim flags() As String = Nothing
+                    Dim delimiter As String = Nothing
                     Dim name As String = Nothing
-                    If (Not r(i).TryReadAtomList(cmds)) Then
+                    If (Not r(i).TryReadAtomList(flags)) Then
                         Throw New InvalidServerResponseException("Invalid Server Response")
                     End If
                     If (Not r(i).TryReadSP) Then
                         Throw New InvalidServerResponseException("Invalid Server Response")
                     End If
-                    If (Not r(i).TryReadNil AndAlso Not r(i).TryReadQuoted(root)) Then
+                    If (Not r(i).TryReadNil AndAlso Not r(i).TryReadQuoted(delimiter)) Then
                         Throw New InvalidServerResponseException("Invalid Server Response")
                     End If
                     If (Not r(i).TryReadSP) Then
@@ -99,7 +99,7 @@ Public Class ImapFs
                     info.CanMove = False
                     info.CanRename = False
                     info.CanSetInfo = False
-                    info.Properties.Add("flags", String.Join(" ", cmds), Nothing, False)
+                    info.Properties.Add("flags", String.Join(" ", flags), Nothing, False)
                     ret.Add(info)
                 End If
             End If
@@ -664,9 +664,9 @@ Public Class ImapConnection
     End Function
 
     Public Function ReadResponse() As ImapCommand
-        Dim asa As String = ""
+        Dim lineText As String = ""
         Dim asrep As String = ""
-        Dim his As New List(Of Byte())
+        Dim literals As New List(Of Byte())
         Dim lengthstring As String
         Dim bracepos As Integer
         Dim bin() As Byte
@@ -677,7 +677,7 @@ Public Class ImapConnection
                 Throw New SimpleWebException(WebExceptionStatus.ConnectionClosed)
             End If
             If (Not asrep.EndsWith("}")) Then
-                asa += asrep
+                lineText += asrep
                 Exit While
             End If
 
@@ -685,7 +685,7 @@ Public Class ImapConnection
             lengthstring = asrep.Substring(bracepos + 1, asrep.Length - bracepos - 2)
             Dim totallen As Integer = Integer.Parse(lengthstring)
 
-            asa &= asrep.Substring(0, bracepos) & "{}"
+            lineText &= asrep.Substring(0, bracepos) & "{}"
 
             Using ms As New MemoryStream()
                 Dim chunk(8191) As Byte
@@ -700,11 +700,11 @@ Public Class ImapConnection
                 End While
                 bin = ms.ToArray()
             End Using
-            his.Add(bin)
+            literals.Add(bin)
         End While
 
         RaiseEvent LogMessage(Me, New LogMessageEventArgs("<" & asrep))
-        Dim res As ImapCommand = New ImapCommand(asa, his)
+        Dim res As ImapCommand = New ImapCommand(lineText, literals)
         If (res.Tag = "*") Then
             Select Case res.Code
                 Case ImapServerResponse.Bye

@@ -143,19 +143,19 @@ Public Class SwiftFs
       ElseIf Me.AuthType = AuthType.KeyStoneV3 Then
         req = CreateRequest_Auth(New Uri(Me.AuthEndpoint, "/v3/auth/tokens"))
         req.Method = "POST"
-        Dim usr As String = ""
-        Dim dom As String = ""
+        Dim project As String = ""
+        Dim user As String = ""
         Dim cpos As Integer = Me.UserName.IndexOf(":")
         If cpos >= 0 Then
-          usr = Me.UserName.Substring(0, cpos)
+          project = Me.UserName.Substring(0, cpos)
           If Me.UserName.Length >= cpos + 1 Then
-            dom = Me.UserName.Substring(cpos + 1, Me.UserName.Length - cpos - 1)
+            user = Me.UserName.Substring(cpos + 1, Me.UserName.Length - cpos - 1)
           End If
         Else
-          usr = Me.UserName
-          dom = ""
+          project = Me.UserName
+          user = ""
         End If
-        body = "{ ""auth"": { ""identity"": { ""methods"": [ ""password"" ], ""password"": { ""user"": { ""domain"": { ""id"": ""default"" },""name"": " + JsonObject.EscapeString(dom) + ", ""password"": " + JsonObject.EscapeString(Me.Password) + " } } }, ""scope"": { ""project"": { ""domain"": { ""id"": ""default"" }, ""name"": " + JsonObject.EscapeString(usr) + "} } } }"
+        body = "{ ""auth"": { ""identity"": { ""methods"": [ ""password"" ], ""password"": { ""user"": { ""domain"": { ""id"": ""default"" },""name"": " + JsonObject.EscapeString(user) + ", ""password"": " + JsonObject.EscapeString(Me.Password) + " } } }, ""scope"": { ""project"": { ""domain"": { ""id"": ""default"" }, ""name"": " + JsonObject.EscapeString(project) + "} } } }"
         req.Accept = "application/json"
       Else
         'Not Supported
@@ -278,7 +278,7 @@ Public Class SwiftFs
       Return fi
     End If
 
-    Dim result As Boolean = True
+    Dim canRefresh As Boolean = True
     While True
       Dim req As HttpWebRequest = Me.CreateRequest(EscapeLocalPath(targeturi))
       req.Method = "HEAD"
@@ -296,8 +296,8 @@ Public Class SwiftFs
             Throw
           End If
         ElseIf ex.StatusCode = 401 Then
-          If result Then
-            result = False
+          If canRefresh Then
+            canRefresh = False
             Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
@@ -362,7 +362,7 @@ Public Class SwiftFs
       path = "/" + bucket + "?prefix=" + path + "/&delimiter=/"
     End If
 
-    Dim result As Boolean = True
+    Dim canRefresh As Boolean = True
     Dim body As String
     While True
       Dim req As HttpWebRequest = Me.CreateRequest(path)
@@ -383,8 +383,8 @@ Public Class SwiftFs
             Throw
           End If
         ElseIf ex.StatusCode = 401 Then
-          If result Then
-            result = False
+          If canRefresh Then
+            canRefresh = False
             Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
@@ -603,7 +603,7 @@ Public Class SwiftFs
   End Function
 
   Public Overrides Function CreateCollection(parentid As ResourceId, name As String) As ReturnedInfo
-    Dim result As Boolean = True
+    Dim canRefresh As Boolean = True
     Dim retrycount As Integer = 0
     While True
       Dim req As HttpWebRequest = Me.CreateRequest(EscapeLocalPath(UriUtil.CombineName(parentid.Uri, name)))
@@ -632,8 +632,8 @@ Public Class SwiftFs
           End If
           Throw
         ElseIf ex.StatusCode = 401 Then
-          If result Then
-            result = False
+          If canRefresh Then
+            canRefresh = False
             Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
@@ -654,7 +654,7 @@ Public Class SwiftFs
         Me.Delete(child.Id)
       Next
     End If
-    Dim result As Boolean = True
+    Dim canRefresh As Boolean = True
     While True
       Dim req As HttpWebRequest
       If DeleteSegmentsInSlo AndAlso id.Tag = "SLO" Then
@@ -679,8 +679,8 @@ Public Class SwiftFs
             Throw
           End If
         ElseIf ex.StatusCode = 401 Then
-          If result Then
-            result = False
+          If canRefresh Then
+            canRefresh = False
             Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
@@ -696,7 +696,7 @@ Public Class SwiftFs
 
   Public Overrides Function Copy(id As ResourceId, newparentid As ResourceId, newname As String, overwrite As Boolean) As ReturnedInfo
 
-    Dim result As Boolean = True
+    Dim canRefresh As Boolean = True
     Dim retrycount As Integer = 0
 
     If newname Is Nothing Then newname = UriUtil.GetLastName(id.Uri)
@@ -738,8 +738,8 @@ Public Class SwiftFs
           End If
           Throw
         ElseIf ex.StatusCode = 401 Then
-          If result Then
-            result = False
+          If canRefresh Then
+            canRefresh = False
             Me.RefreshFileApiCredential()
           Else
             Throw New UnauthorizedException(ex, True)
@@ -890,8 +890,7 @@ Public Class SwiftFs
         End If
         length = -1
       End If
-      Dim pstr As Stream = New PartialStream(Str, length)
-      Return pstr
+      Return New PartialStream(Str, length)
     Catch
       If Str IsNot Nothing Then Str.Close()
       Throw
@@ -1394,7 +1393,7 @@ Public Class SwiftFs
         'Retry
         Throw New WebException("Timeout 4", Nothing, WebExceptionStatus.Timeout, Nothing)
       End If
-      result = DirectCast(request.EndGetRequestStream(ar), Stream)
+      result = request.EndGetRequestStream(ar)
     Catch ex As WebException
       Dim res As WebResponse = ex.Response
       Try
@@ -1662,7 +1661,7 @@ Public Class SwiftFs
       Dim i As Integer
       For i = 0 To MyBase.Count - 1
         serializationInfo.AddValue(i.ToString(NumberFormatInfo.InvariantInfo), MyBase.GetKey(i))
-        serializationInfo.AddValue((CInt(i + MyBase.Count)).ToString(NumberFormatInfo.InvariantInfo), MyBase.Get(i))
+        serializationInfo.AddValue((i + MyBase.Count).ToString(NumberFormatInfo.InvariantInfo), MyBase.Get(i))
       Next
     End Sub
 

@@ -106,13 +106,13 @@ Public Class HubicFs
 
     ''' <summary>GET on the API with the access token; on 401 the token is refreshed once.</summary>
     Private Function CallApi(path As String) As JsonObject
-        Dim result As Boolean = True
+        Dim canRefresh As Boolean = True
         Do
             Try
                 Return CallJson(New Uri(My.Settings.ApiUri & path), Nothing)
             Catch ex As SimpleWebException When ex.StatusCode = 401
-                If Not result Then Throw New UnauthorizedException(ex, True)
-                result = False
+                If Not canRefresh Then Throw New UnauthorizedException(ex, True)
+                canRefresh = False
                 ConnectionSetting.RefreshAccessToken()
             End Try
         Loop

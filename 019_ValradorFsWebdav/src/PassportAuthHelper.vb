@@ -61,8 +61,8 @@ Public Class PassportAuthHelper
                 Dim sa() As String = preres.Headers("PassportURLs").Split(","c)
                 For i As Integer = 0 To sa.Length - 1
                     If (sa(i).Contains("DALogin")) Then
-                        Dim pos As String = sa(i).Substring(sa(i).IndexOf("=") + 1)
-                        _LoginUri = New Uri("https://" & pos)
+                        Dim loginHost As String = sa(i).Substring(sa(i).IndexOf("=") + 1)
+                        _LoginUri = New Uri("https://" & loginHost)
                         Return _LoginUri
                     End If
                 Next
@@ -112,8 +112,8 @@ Public Class PassportAuthHelper
 
             Throw New UnauthorizedException("Passport login failure", Nothing, True)
         Catch webex As WebException
-            Using ex As WebResponse = webex.Response
-                Using st As New StreamReader(ex.GetResponseStream)
+            Using errorResponse As WebResponse = webex.Response
+                Using st As New StreamReader(errorResponse.GetResponseStream)
                 End Using
             End Using
 

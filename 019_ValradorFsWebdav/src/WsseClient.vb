@@ -70,12 +70,12 @@ Public Class WsseClient
 
 	Public Shared Function GetAuthString(ByVal credential As NetworkCredential, ByVal [encoding] As Encoding) As String
 		Dim nonce() As Byte = CreateNonce()
-		Dim Password As String
+		Dim passwordDigest As String
 		Dim created As String
 
 
 		Dim sha1 As SHA1
-		Dim ascii() As Byte
+		Dim digestInput() As Byte
 
 		' The sortable pattern has no zone suffix, so Z is appended to mark UTC. The same string
 		' is hashed and sent, so the two must stay identical.
@@ -83,15 +83,15 @@ Public Class WsseClient
 			DateTimeFormatInfo.InvariantInfo.SortableDateTimePattern) & "Z"
 		' The digest input is the raw nonce bytes, then the encoded created time and password.
 		' SHA-1 gives 20 bytes, which is 28 Base64 characters.
-		ascii = New Byte(nonce.Length + [encoding].GetByteCount(created & credential.Password) - 1) {}
-		nonce.CopyTo(ascii, 0)
-		[encoding].GetBytes(created & credential.Password).CopyTo(ascii, nonce.Length)
+		digestInput = New Byte(nonce.Length + [encoding].GetByteCount(created & credential.Password) - 1) {}
+		nonce.CopyTo(digestInput, 0)
+		[encoding].GetBytes(created & credential.Password).CopyTo(digestInput, nonce.Length)
 		sha1 = SHA1.Create()
-		Password = Convert.ToBase64String(sha1.ComputeHash(ascii))
+		passwordDigest = Convert.ToBase64String(sha1.ComputeHash(digestInput))
 		Return String.Join("", New String() { _
 			"UsernameToken ", _
 			"Username=""", credential.UserName, """, ", _
-			"PasswordDigest=""", Password, """, ", _
+			"PasswordDigest=""", passwordDigest, """, ", _
 			"Nonce=""", Convert.ToBase64String(nonce), """, ", _
 			"Created=""", created, """"})
 	End Function

@@ -50,18 +50,18 @@ Public Class GoogledriveConnectionSetting
     ''' Each call builds a new client from the current settings, so callers never share an instance.
     ''' </summary>
     Friend Function InnerGetClient() As GoogledriveFs
-        Dim Config As New GoogledriveFs(Me)
-        Config.CustomClientID = CustomClientID
-        Config.CustomClientSecret = CustomClientSecret
-        Config.DontUseTrashBox = DontUseTrashBox
-        Config.UseProperty = UseProperty
-        Config.DontCheckHash = DontCheckHash
-        Config.DontRequestGzip = DontRequestGzip
-        Config.DontRequestDeflate = DontRequestDeflate
-        Config.DontRequestBrotli = DontRequestBrotli
+        Dim client As New GoogledriveFs(Me)
+        client.CustomClientID = CustomClientID
+        client.CustomClientSecret = CustomClientSecret
+        client.DontUseTrashBox = DontUseTrashBox
+        client.UseProperty = UseProperty
+        client.DontCheckHash = DontCheckHash
+        client.DontRequestGzip = DontRequestGzip
+        client.DontRequestDeflate = DontRequestDeflate
+        client.DontRequestBrotli = DontRequestBrotli
         ' Any proxy type other than Default or Specify means no proxy.
         If Proxy = ProxyType.Default Then
-            Config.Proxy = WebRequest.GetSystemWebProxy
+            client.Proxy = WebRequest.GetSystemWebProxy
         ElseIf Proxy = ProxyType.Specify Then
             Dim pos As Integer = Me.ProxyUserName.IndexOf("\")
             Dim cred As NetworkCredential
@@ -72,14 +72,14 @@ Public Class GoogledriveConnectionSetting
                 cred = New NetworkCredential(ProxyUserName, ProxyPassword)
             End If
 
-            Config.Proxy = New WebProxy(ProxyUri, ProxyByPassLocal, ProxyByPassList, cred)
+            client.Proxy = New WebProxy(ProxyUri, ProxyByPassLocal, ProxyByPassList, cred)
         Else
-            Config.Proxy = Nothing
+            client.Proxy = Nothing
         End If
-        Config.ConnectTimeout = ConnectTimeout
-        Config.ReadWriteTimeout = ReadWriteTimeout
+        client.ConnectTimeout = ConnectTimeout
+        client.ReadWriteTimeout = ReadWriteTimeout
 
-        Return Config
+        Return client
     End Function
 
     Public Overrides Function GetSettingForm() As Form

@@ -199,25 +199,25 @@ Public Class SugarSyncConnectionSettingForm
 
         '----------------------------
 
-        Dim async As New SugarSyncConnectionSetting
+        Dim newSetting As New SugarSyncConnectionSetting
         '(general)
-        async.Name = SettingNameTextBox.Text()
-        async.TargetUri = uri
-        async.DontSave = DontSaveCheckBox.Checked()
+        newSetting.Name = SettingNameTextBox.Text()
+        newSetting.TargetUri = uri
+        newSetting.DontSave = DontSaveCheckBox.Checked()
         ' With DontSave on, an empty token is stored even if the box still shows one.
-        If async.DontSave Then
-            async.SetUserPass("", "")
+        If newSetting.DontSave Then
+            newSetting.SetUserPass("", "")
         Else
-            async.SetUserPass("", PasswordTextBox.Text())
+            newSetting.SetUserPass("", PasswordTextBox.Text())
         End If
-        async.PersistAuthInfo()
+        newSetting.PersistAuthInfo()
         'encoding
-        async.DownloadFilenameNormalization = CType([Enum].Parse(GetType(UCSNormalization), DownloadFilenameNormalization2ComboBox.SelectedItem.ToString()), UCSNormalization)
-        async.UploadFilenameNormalization = CType([Enum].Parse(GetType(UCSNormalization), UploadFilenameNormalization2ComboBox.SelectedItem.ToString()), UCSNormalization)
+        newSetting.DownloadFilenameNormalization = CType([Enum].Parse(GetType(UCSNormalization), DownloadFilenameNormalization2ComboBox.SelectedItem.ToString()), UCSNormalization)
+        newSetting.UploadFilenameNormalization = CType([Enum].Parse(GetType(UCSNormalization), UploadFilenameNormalization2ComboBox.SelectedItem.ToString()), UCSNormalization)
 
-        async.DontRequestGzip = Not CheckBoxZip.Checked
-        async.DontRequestDeflate = Not CheckBoxDeflate.Checked
-        async.DontRequestBrotli = Not CheckBoxBrotli.Checked
+        newSetting.DontRequestGzip = Not CheckBoxZip.Checked
+        newSetting.DontRequestDeflate = Not CheckBoxDeflate.Checked
+        newSetting.DontRequestBrotli = Not CheckBoxBrotli.Checked
 
         '(proxy)
         Dim puri As System.Uri = Nothing
@@ -281,7 +281,7 @@ Public Class SugarSyncConnectionSettingForm
                         nc = New NetworkCredential(ProxyUsernameTextBox.Text, ProxyPasswordTextBox.Text)
                     End If
 
-                    wp.Credentials = CType(nc, ICredentials)
+                    wp.Credentials = nc
                 Catch ex As Exception
                     ep = ex
                     MessageBox.Show("Enter valid Proxy username and password.")
@@ -294,31 +294,31 @@ Public Class SugarSyncConnectionSettingForm
         ' Proxy details are copied only for Specify. For Default and None, the new instance keeps
         ' its own defaults for those fields.
         If DefaultProxyRadio.Checked Then
-            async.Proxy = ProxyType.Default
+            newSetting.Proxy = ProxyType.Default
         ElseIf SpecifyProxyRadio.Checked Then
-            async.Proxy = ProxyType.Specify
-            async.ProxyUri = puri
-            async.ProxyByPassList = pa
-            async.ProxyByPassLocal = ProxyBypassLocalCheckBox.Checked
-            async.ProxyUseDefaultCredential = ProxyUseDefaultCredential.Checked
-            async.ProxyUserName = ProxyUsernameTextBox.Text
-            async.ProxyPassword = ProxyPasswordTextBox.Text
+            newSetting.Proxy = ProxyType.Specify
+            newSetting.ProxyUri = puri
+            newSetting.ProxyByPassList = pa
+            newSetting.ProxyByPassLocal = ProxyBypassLocalCheckBox.Checked
+            newSetting.ProxyUseDefaultCredential = ProxyUseDefaultCredential.Checked
+            newSetting.ProxyUserName = ProxyUsernameTextBox.Text
+            newSetting.ProxyPassword = ProxyPasswordTextBox.Text
         Else
-            async.Proxy = ProxyType.NoProxy
+            newSetting.Proxy = ProxyType.NoProxy
         End If
         '(timeout)
-        async.ConnectTimeout = CInt(Integer.Parse(ConnectionTimeoutComboBox.Text) * 1000)
-        async.ReadWriteTimeout = CInt(Integer.Parse(StreamTimeoutComboBox.Text) * 1000)
+        newSetting.ConnectTimeout = Integer.Parse(ConnectionTimeoutComboBox.Text) * 1000
+        newSetting.ReadWriteTimeout = Integer.Parse(StreamTimeoutComboBox.Text) * 1000
         '(special)
-        async.UseEncryption = EncryptionCheck.Checked
-        async.EncryptionKey = EncryptKeyTextBox.Text
-        async.AutoSplit = AutoSplitCheckBox.Checked
-        async.SplitSizeMB = Integer.Parse(SplitSizeComboBox.Text)
-        async.EscapeString = ComboBoxEscapeString.Text
-        async.HideUnencryptedFile = HideUnencFileCheckBox.Checked
-        async.HideUnencryptedDirectory = HideUnencDirCheckBox.Checked
+        newSetting.UseEncryption = EncryptionCheck.Checked
+        newSetting.EncryptionKey = EncryptKeyTextBox.Text
+        newSetting.AutoSplit = AutoSplitCheckBox.Checked
+        newSetting.SplitSizeMB = Integer.Parse(SplitSizeComboBox.Text)
+        newSetting.EscapeString = ComboBoxEscapeString.Text
+        newSetting.HideUnencryptedFile = HideUnencFileCheckBox.Checked
+        newSetting.HideUnencryptedDirectory = HideUnencDirCheckBox.Checked
 
-        Return async
+        Return newSetting
     End Function
 
     ''' <summary>

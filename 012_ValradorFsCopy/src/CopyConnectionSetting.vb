@@ -45,10 +45,10 @@ Public Class CopyConnectionSetting
         ElseIf Me.Proxy = ProxyType.Specify Then
             ' Only the first backslash splits "dom\name" into domain "dom" and user "name";
             ' without one, no domain is passed.
-            Dim Dag As Integer = Me.ProxyUserName.IndexOf("\")
+            Dim slashpos As Integer = Me.ProxyUserName.IndexOf("\")
             Dim nc As System.Net.NetworkCredential
-            If Dag >= 0 Then
-                nc = New System.Net.NetworkCredential(Me.ProxyUserName.Substring(Dag + 1), Me.ProxyPassword, Me.ProxyUserName.Substring(0, Dag))
+            If slashpos >= 0 Then
+                nc = New System.Net.NetworkCredential(Me.ProxyUserName.Substring(slashpos + 1), Me.ProxyPassword, Me.ProxyUserName.Substring(0, slashpos))
             Else
                 nc = New System.Net.NetworkCredential(Me.ProxyUserName, Me.ProxyPassword)
             End If

@@ -992,9 +992,8 @@ Public Class CopyFs
         ' Names and values are encoded before sorting, so the order is that of the encoded
         ' strings.
         parambase.Sort()
-        Dim pt As String = target.AbsoluteUri
         ' Base string: METHOD&enc(URL without query)&enc(sorted parameters joined by "&").
-        sigbase = method & "&" & UriUtil.OAuthEncode(pt) & "&" & UriUtil.OAuthEncode(String.Join("&", parambase.ToArray))
+        sigbase = method & "&" & UriUtil.OAuthEncode(target.AbsoluteUri) & "&" & UriUtil.OAuthEncode(String.Join("&", parambase.ToArray))
         Dim signature As String = Convert.ToBase64String(hmacsha1.ComputeHash(Encoding.ASCII.GetBytes(sigbase)))
 
         ' The signature is added after the base is built, so it is never part of what it signs.

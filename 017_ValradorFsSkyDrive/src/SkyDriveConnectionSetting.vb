@@ -181,12 +181,12 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
     End Function
 
     Private Sub CreateSharingLinkEvent(ByVal sender As Object, ByVal e As Valrador.Fs.ResourceInfoEventArgs)
-        Dim fs As SkyDriveFs = CType(CObj(e.Fs), SkyDriveFs)
+        Dim fs As SkyDriveFs = DirectCast(e.Fs, SkyDriveFs)
         Dim ris As ResourceInfo() = e.ResourceInfos
 
         Dim list As New List(Of String)
         ' True selects edit links. Any tag other than "edit" falls to view links.
-        Dim type As Boolean = False
+        Dim editable As Boolean = False
 
         Select Case TryCast(e.Tag, String)
             Case "edit"
@@ -194,13 +194,13 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                 If MessageBox.Show("Edit Links of selected resources will be created.", "Create Link Confirm", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.OK Then
                     Return
                 Else
-                    type = True
+                    editable = True
                 End If
             Case Else
                 If MessageBox.Show("View Links of selected resources will be created.", "Create Link Confirm", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.OK Then
                     Return
                 Else
-                    type = False
+                    editable = False
                 End If
         End Select
 
@@ -210,7 +210,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
             Dim str As String = "error" & vbTab
 
             Try
-                Dim link As SkyDriveFs.SharingLink = fs.CreateSharingLink(ris(i).Id, type)
+                Dim link As SkyDriveFs.SharingLink = fs.CreateSharingLink(ris(i).Id, editable)
                 str = link.state & vbTab & link.link.AbsoluteUri
             Catch ex As Exception
 
@@ -229,24 +229,24 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
     End Sub
 
     Private Sub DeleteSharingLinkEvent(ByVal sender As Object, ByVal e As Valrador.Fs.ResourceInfoEventArgs)
-        Dim fs As SkyDriveFs = CType(CObj(e.Fs), SkyDriveFs)
+        Dim fs As SkyDriveFs = DirectCast(e.Fs, SkyDriveFs)
         Dim ris As ResourceInfo() = e.ResourceInfos
 
         Dim list As New List(Of String)
-        Dim type As Boolean = False
+        Dim editable As Boolean = False
 
         Select Case TryCast(e.Tag, String)
             Case "edit"
                 If MessageBox.Show("Edit Links of selected resources will be deleted.", "Delete Link Confirm", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.OK Then
                     Return
                 Else
-                    type = True
+                    editable = True
                 End If
             Case Else
                 If MessageBox.Show("View Links of selected resources will be deleted.", "Delete Link Confirm", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.OK Then
                     Return
                 Else
-                    type = False
+                    editable = False
                 End If
         End Select
 
@@ -263,7 +263,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                 For j As Integer = 0 To links.Length - 1
                     ' Only links whose editable flag matches the chosen kind are revoked. True
                     ' means edit links and False means view links.
-                    If links(j).editable = type Then
+                    If links(j).editable = editable Then
                         fs.DeleteSharingLink(ris(i).Id, links(j).id)
                         ' success counts revoked links, not resources. A resource with no
                         ' matching links adds to neither counter.

@@ -262,13 +262,13 @@ Public Class BoxConnectionSetting
             res.Add(ris(i).Id.Uri.LocalPath & vbTab & mes & vbTab & url)
         Next
         ' If the sender is not a Form, the list window is shown without an owner.
-        Dim frk = TryCast(sender, System.Windows.Forms.Form)
+        Dim owner = TryCast(sender, System.Windows.Forms.Form)
         Dim frm = New LinkListForm
         frm.Data = res.ToArray
         frm.Icon = GetDefaultFavicon()
         frm.Text = "Shared Links"
         ' The list window is shown modeless, so this method returns before it is closed.
-        frm.Show(frk)
+        frm.Show(owner)
     End Sub
 
     Private Sub DeleteSharedLinkEvent(sender As Object, e As ResourceInfoEventArgs)

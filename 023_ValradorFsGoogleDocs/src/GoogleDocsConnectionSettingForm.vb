@@ -11,8 +11,8 @@ Public Class GoogleDocsConnectionSettingForm
     Private Sub ConnectionSettingForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         ' The items are enum names. The SelectedItem assignments in Load and Enum.Parse in
         ' MakeSetting both depend on the items being these exact strings.
-        DownloadFilenameNormalization2ComboBox.Items.AddRange(DirectCast(System.Enum.GetNames(GetType(UCSNormalization)), Object()))
-        UploadFilenameNormalization2ComboBox.Items.AddRange(DirectCast(System.Enum.GetNames(GetType(UCSNormalization)), Object()))
+        DownloadFilenameNormalization2ComboBox.Items.AddRange(System.Enum.GetNames(GetType(UCSNormalization)))
+        UploadFilenameNormalization2ComboBox.Items.AddRange(System.Enum.GetNames(GetType(UCSNormalization)))
 
         Dim TimeoutCandidateStrings As String() = New String() {"1", "2", "5", "10", "20", "30", "60", "120", "300", "600", "1800"}
         Me.ConnectionTimeoutComboBox.Items.AddRange(CType(TimeoutCandidateStrings.Clone, String()))

@@ -65,9 +65,7 @@ namespace Valrador.Net.Ssh
             dsaDef.SetHashAlgorithm("SHA1");
             SHA1Managed sha1 = new SHA1Managed();
             var hash = sha1.ComputeHash(r.ExchangeHash);
-            bool ret = dsaDef.VerifySignature(hash, sign);
-
-            return ret;
+            return dsaDef.VerifySignature(hash, sign);
         }
 
         /// <summary>

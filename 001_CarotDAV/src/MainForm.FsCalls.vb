@@ -871,8 +871,6 @@ LOOPSTART:
             Return
         End If
 
-        ' The imported setting is kept in its own local, apart from the form's pSetting field. The
-        ' existing settings are reached through Me.pSetting below.
         Dim imported As ConnectionSettingBase
         Try
             imported = XmlSettingManager.ImportSetting(pDialog.FileName)

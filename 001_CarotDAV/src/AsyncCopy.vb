@@ -549,7 +549,7 @@ Public Class AsyncCopy
           " ", _
           "(", _
           namecount.ToString(Globalization.CultureInfo.InvariantCulture), _
-          ").", _
+          ")", _
           System.IO.Path.GetExtension(filename))
       End If
       If normalization <> Valrador.Fs.UCSNormalization.None Then
@@ -745,7 +745,7 @@ Public Class AsyncCopy
           " ", _
           "(", _
           namecount.ToString(Globalization.CultureInfo.InvariantCulture), _
-          ").", _
+          ")", _
           System.IO.Path.GetExtension(filename))
       End If
       If normalization <> Valrador.Fs.UCSNormalization.None Then
@@ -961,6 +961,9 @@ Public Class AsyncCopy
     End SyncLock
 
     If pFS Is Nothing Then
+      SyncLock pLock
+        Me.pWorkerState = 0
+      End SyncLock
       Throw New InvalidOperationException
     End If
 
@@ -1600,9 +1603,12 @@ Public Class AsyncCopy
         Me.pCurrentProgress = 0L
         Me.pCurrentState = DavCopyStateType.DownloadFile
 
-        ' File.OpenWrite does not truncate an existing file, and Resume depends on this. The bytes
-        ' already on disk stay in place and writing continues after the seek.
+        ' File.OpenWrite does not truncate an existing file. Resume keeps the bytes already on disk
+        ' and writes after the seek; any other start empties the file first.
         Using targetstream As IO.Stream = IO.File.OpenWrite(dtask.LocalPath)
+          If [resume] = 0L Then
+            targetstream.SetLength(0L)
+          End If
           Dim sourcestream As IO.Stream = pCache.OpenRead(Me.pFS, dtask.RemoteId, [resume], -1L)
           Dim readsize As Integer = -1
 
@@ -2042,7 +2048,8 @@ Public Class AsyncCopy
               ' uploaded.
               Dim t As New TimeSpan(10000000L)
               Dim servertime As DateTime = remoteinfo.LastModifiedTime.Add(t)
-              Dim localtime As DateTime = IO.File.GetLastWriteTime(utask.LocalPath)
+              Dim localtime As DateTime = If(utask.IsVirtualFile, utask.LastModifiedTime, _
+                IO.File.GetLastWriteTime(utask.LocalPath))
               If servertime >= localtime Then
                 utask.SkipTask()
                 Exit While
@@ -2104,9 +2111,16 @@ Public Class AsyncCopy
             Me.pCurrentProgress = 0L
             Me.pCurrentState = DavCopyStateType.UploadFile
 
-            Using sourcestream As Stream = _
-              If(utask.IsVirtualFile, utask.VirtualFileInfo.ManageStream, _
+            Using filesource As Stream = _
+              If(utask.IsVirtualFile, Nothing, _
                 System.IO.File.OpenRead(utask.LocalPath))
+              ' The managed stream of a virtual file stays open for another pass and is released
+              ' when the task ends.
+              Dim sourcestream As Stream = _
+                If(utask.IsVirtualFile, utask.VirtualFileInfo.ManageStream, filesource)
+              If utask.IsVirtualFile AndAlso sourcestream.CanSeek Then
+                sourcestream.Seek(0L, SeekOrigin.Begin)
+              End If
               Dim targetstream As IO.Stream
               If [resume] = 0 Then
                 ' Once a remote id is set (existing target kept for overwrite), it is written

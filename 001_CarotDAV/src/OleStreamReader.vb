@@ -35,11 +35,15 @@ Public Class OleStreamReader
     End Function
 
     ''' <summary>
-    ''' Only forward moves from the current position are possible; the bytes between are read and
-    ''' dropped.
+    ''' Forward moves read and drop the bytes between. A move back to the start makes a new IStream
+    ''' on the next read, so an upload can be sent again; other moves back are not possible.
     ''' </summary>
     Public Overrides Function Seek(ByVal offset As Long, ByVal origin As System.IO.SeekOrigin) As Long
         Dim target As Long = If(origin = System.IO.SeekOrigin.Begin, offset, If(origin = System.IO.SeekOrigin.Current, pPosition + offset, pLength + offset))
+        If target = 0 AndAlso pPosition > 0 Then
+            Dispose(True)
+            pPosition = 0
+        End If
         If target < pPosition Then Throw New NotSupportedException()
         Dim buf(65535) As Byte
         While pPosition < target
@@ -56,7 +60,7 @@ Public Class OleStreamReader
 
     Public Overrides ReadOnly Property CanSeek As Boolean
         Get
-            Return False
+            Return True
         End Get
     End Property
 

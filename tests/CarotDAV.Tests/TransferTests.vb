@@ -108,6 +108,24 @@ Public Class TransferTests
         Assert.Equal(stamp, System.IO.File.GetLastWriteTime(Path.Combine(dl, "d.bin")))
     End Sub
 
+    <Fact> Public Sub Download_OverwriteReplacesALongerLocalFile()
+        System.IO.File.Move(Local("o.bin", 1000), Path.Combine(remoteDir, "o.bin"))
+        Dim dl As String = Path.Combine(root, "dl")
+        Directory.CreateDirectory(dl)
+        System.IO.File.WriteAllBytes(Path.Combine(dl, "o.bin"), New Byte(2999) {})
+        Run(Sub(ac) ac.Download(New ResourceId() {Info("o.bin").Id}, dl), ConflictAction.Overwrite)
+        Assert.Equal(System.IO.File.ReadAllBytes(Path.Combine(remoteDir, "o.bin")), System.IO.File.ReadAllBytes(Path.Combine(dl, "o.bin")))
+    End Sub
+
+    <Fact> Public Sub ChangeName_NumbersTheNameBeforeTheExtension()
+        Dim a As String = Local("n.txt", 10)
+        System.IO.File.Copy(a, Path.Combine(remoteDir, "n.txt"))
+        Run(Sub(ac) ac.Upload(New String() {a}, rootId, Nothing, System.Windows.Forms.DragDropEffects.None), ConflictAction.ChangeName)
+        Assert.Equal(New String() {"n (1).txt", "n.txt"}, Names(rootId))
+        Run(Sub(ac) ac.Download(New ResourceId() {Info("n.txt").Id}, localDir), ConflictAction.ChangeName)
+        Assert.True(System.IO.File.Exists(Path.Combine(localDir, "n (1).txt")))
+    End Sub
+
     <Fact> Public Sub Rename_UpdatesCachedListing()
         System.IO.File.WriteAllText(Path.Combine(remoteDir, "old.txt"), "x")
         Assert.Equal(New String() {"old.txt"}, Names(rootId))

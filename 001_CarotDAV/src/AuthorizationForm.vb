@@ -69,6 +69,7 @@ Public Class AuthorizationForm
     Private Sub AuthorizationForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         UserNameTextBox.Text = UserName
         PasswordTextBox.Text = Password
+        RememberCheckBox.Checked = Remember
         RememberCheckBox.Enabled = EnableRememberCheckBox
         ' TargetUri must be set to a non-null Uri, through Initialize or the property, before the
         ' form loads, or ToString here throws.

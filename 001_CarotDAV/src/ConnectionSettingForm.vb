@@ -65,7 +65,7 @@ Public Class ConnectionSettingForm
             Case ConnectionSetting.ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = Setting.ProxyUri.ToString
-                Me.ProxyBypassListTextBox.Text = String.Join("; ", Setting.ProxyByPassList)
+                Me.ProxyBypassListTextBox.Text = String.Join(" ", Setting.ProxyByPassList)
                 Me.ProxyBypassLocalCheckBox.Checked = Setting.ProxyByPassLocal
                 Me.ProxyUseDefaultCredential.Checked = Setting.ProxyUseDefaultCredential
                 Me.ProxyUsernameTextBox.Text = Setting.ProxyUserName

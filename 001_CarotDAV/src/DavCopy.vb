@@ -213,9 +213,11 @@ Partial Public Class DavCopy
     Public Sub AddServicePoint(ByVal target As Uri)
         ' Authorities are kept without duplicates so each host's connections are reset once at
         ' completion.
-        If Not pUsedServicePoint.Contains(UriUtil.GetAuthority(target)) Then
-            pUsedServicePoint.Add(UriUtil.GetAuthority(target))
-        End If
+        SyncLock pLock
+            If Not pUsedServicePoint.Contains(UriUtil.GetAuthority(target)) Then
+                pUsedServicePoint.Add(UriUtil.GetAuthority(target))
+            End If
+        End SyncLock
     End Sub
 
     '''<summary>内部でスタックしているタスクリストを全て破棄します。</summary>
@@ -305,10 +307,12 @@ Partial Public Class DavCopy
 
         ' Connections to every authority used by this run are reset through Client, which
         ' therefore must be set by now. The list is then emptied for the next run.
-        For Each Authority As String In pUsedServicePoint
-            Client.ResetConnection(New Uri(Authority))
-        Next
-        pUsedServicePoint.Clear()
+        SyncLock pLock
+            For Each Authority As String In pUsedServicePoint
+                Client.ResetConnection(New Uri(Authority))
+            Next
+            pUsedServicePoint.Clear()
+        End SyncLock
 
         RaiseEvent DavCopyCompleted(Nothing, e)
     End Sub

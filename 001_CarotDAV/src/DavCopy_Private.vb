@@ -335,6 +335,7 @@ UploadCheckCollection:  'Upload時 コレクションであればサーバー上
                                         PropagateList.AddLast(ChildTask)
                                     Next
                                 End While
+                                MKCOLED.Remove(CurrentTask)
                                 Continue Do
                             ' The existing resource is deleted, whether it is a file or a
                             ' collection, and then the collection is created.
@@ -380,6 +381,7 @@ UploadCheckCollection:  'Upload時 コレクションであればサーバー上
                                 PropagateList.AddLast(ChildTask)
                             Next
                         End While
+                        MKCOLED.Remove(CurrentTask)
                         Continue Do
                     End Try
                 End While
@@ -701,6 +703,7 @@ DownloadConfirmFolder:  'Download時 ダウンロードする場所の存在確�
                                         PropagateList.AddLast(ChildTask)
                                     Next
                                 End While
+                                MKDIRED.Remove(CurrentTask)
                                 Continue Do
                             Case ConflictAction.DeleteTarget
                                 System.IO.File.Delete(CurrentTask.LocalPath)
@@ -755,6 +758,7 @@ DownloadConfirmFolder:  'Download時 ダウンロードする場所の存在確�
                                 PropagateList.AddLast(ChildTask)
                             Next
                         End While
+                        MKDIRED.Remove(CurrentTask)
                         Continue Do
                     End Try
                 End While
@@ -831,7 +835,7 @@ DownloadFile:   'Download時 ファイルの時はダウンロードを開始す
                                 CurrentTask.Skipped = True
                                 Exit While
                             Case ConflictAction.DeleteTarget
-                                System.IO.Directory.Delete(CurrentTask.LocalPath)
+                                System.IO.Directory.Delete(CurrentTask.LocalPath, True)
                             Case ConflictAction.Overwrite
                             Case ConflictAction.OverwriteNewer
                                 ' There is no slack here: the local file is replaced only when it

@@ -22,8 +22,8 @@ Partial Public Class FsTestForm
         Try
             Call Log("Listing Files")
             Dim rilist As New List(Of ResourceInfo)
-            ' add all entries
-            rilist.AddRange(pFS.GetInfoAndEntries(targeturi))
+            ' add the target entry
+            rilist.Add(pFS.GetInfo(targeturi))
             ' Reads at most 100 files in one run. Each pass scans the queue breadth-first:
             ' collections are expanded by appending their children and dropped, and the scan stops
             ' at the first file under 100 MiB (104,857,600 bytes).
@@ -147,7 +147,7 @@ Partial Public Class FsTestForm
         Next
 
         Call Log("GetInfoAndEntries(ByVal targeturi As Uri) As ResourceInfo()")
-        Dim eris2 = pFS.GetInfoAndEntries(folderid)
+        Dim eris2 = pFS.GetInfoAndEntries(folderid.Uri)
         SortRis(eris2, True)
         If eris.Length <> eris2.Length Then
             Throw New Exception("GetInfoAndEntries Fail 6-1 " + folderid.ToString)

@@ -994,6 +994,13 @@ Partial Public Class FsTestForm
 
         Dim resultList As New List(Of String)()
 
+        If baselist1.Count = 0 Then
+            baselist1.Add("")
+        End If
+        If baselist2.Count = 0 Then
+            baselist2.Add("")
+        End If
+
         Dim len As Integer = baselist1.Count
         If len < baselist2.Count Then
             len = baselist2.Count
@@ -1003,9 +1010,9 @@ Partial Public Class FsTestForm
 
         ' The loop runs to the longer of the two lists and wraps the shorter one with Mod, so
         ' every selected name and every selected extension is used at least once. For example, 3
-        ' names and 2 extensions give n0+e0, n1+e1 and n2+e0. If one group has no boxes checked
-        ' while the other has some, i Mod 0 throws DivideByZeroException. If both groups are
-        ' empty, the loop does not run and the result is empty.
+        ' names and 2 extensions give n0+e0, n1+e1 and n2+e0. A group with no boxes checked
+        ' counts as one empty string, so the other group's entries are used alone. If both
+        ' groups are empty, the only candidate is empty and the result is empty.
         For i As Integer = 0 To len - 1
             Dim builder As New StringBuilder()
             Dim filename As String = _

@@ -84,7 +84,7 @@ RETRY_AUTH:
 
             Catch ex2 As Exception
 
-                Dim errresult As ErrorPromptFormResult = ErrorPromptForm.ShowDialog(Me, "Error occurred during authorizing.", tmpuri.ToString, ex, ErrorPromptType.RetryCancel, pAuthAttempts, 0, 0)
+                Dim errresult As ErrorPromptFormResult = ErrorPromptForm.ShowDialog(Me, "Error occurred during authorizing.", tmpuri.ToString, ex2, ErrorPromptType.RetryCancel, pAuthAttempts, 0, 0)
 
                 Select Case errresult.Action
                     Case ErrorAction.Retry
@@ -150,6 +150,7 @@ RETRY_AUTH:
 RETRY:
 
         Try
+            EnterWaitState()
             pCache.CreateCollection(pFs, parentid, name)
 
             LeaveWaitState()

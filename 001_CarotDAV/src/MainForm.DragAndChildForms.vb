@@ -22,6 +22,7 @@ Partial Public Class MainForm
                 ElseIf e.Effect = DragDropEffects.Move AndAlso pDraggingDataObject.CanMoveInternally Then
                     If DropPointItem Is Nothing OrElse DropPointItem.Selected OrElse Not CType(DropPointItem.Tag, ResourceInfo).IsCollection Then
                         e.Effect = DragDropEffects.None
+                        DropPointItem = Nothing
                     End If
                 Else
                     e.Effect = DragDropEffects.None

@@ -393,11 +393,12 @@ Public NotInheritable Class NetDriveManager
         psi.WindowStyle = ProcessWindowStyle.Hidden
 
         Try
-            Dim p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+            Using p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
 
-            ' This blocks the caller until reg.exe exits. A declined elevation prompt surfaces as
-            ' Win32Exception and is swallowed, leaving the old limit in place.
-            p.WaitForExit()
+                ' This blocks the caller until reg.exe exits. A declined elevation prompt surfaces as
+                ' Win32Exception and is swallowed, leaving the old limit in place.
+                p.WaitForExit()
+            End Using
         Catch ex As System.ComponentModel.Win32Exception
         End Try
     End Sub
@@ -416,9 +417,10 @@ Public NotInheritable Class NetDriveManager
         psi.Arguments = "/c net stop webclient & net stop mrxdav & net start mrxdav & net start webclient & pause"
 
         Try
-            Dim p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+            Using p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
 
-            p.WaitForExit()
+                p.WaitForExit()
+            End Using
         Catch ex As System.ComponentModel.Win32Exception
         End Try
     End Sub

@@ -29,7 +29,7 @@ Public Class OleWebDAVStream
 #End Region
 
 #Region "Fields"
-    Private Const E_NOTIMPL As Integer = &H80000001
+    Private Const E_NOTIMPL As Integer = &H80004001
     Private Const STG_E_INVALIDPOINTER As Integer = -2147287031
     Private Const STG_E_ACCESSDENIED As Integer = -2147287035
     Private Const S_OK As Integer = 0
@@ -39,7 +39,7 @@ Public Class OleWebDAVStream
     Private pName As String
     Private pResourceInfo As DavResourceInfo
 
-    Private pSeekPointer As Integer
+    Private pSeekPointer As Long
     Private pCloseForcibly As Boolean
     Private pFinished As Boolean
     Private pStatstg As STATSTG
@@ -192,7 +192,7 @@ Public Class OleWebDAVStream
 
                     pCloseForcibly = True
                     pStream = Nothing
-                    Marshal.ThrowExceptionForHR(S_FALSE)
+                    Marshal.ThrowExceptionForHR(STG_E_ACCESSDENIED)
 
                     Exit Sub
                 End Try
@@ -215,7 +215,7 @@ Public Class OleWebDAVStream
 
                     pCloseForcibly = True
                     pStream = Nothing
-                    Marshal.ThrowExceptionForHR(S_FALSE)
+                    Marshal.ThrowExceptionForHR(STG_E_ACCESSDENIED)
 
                     Exit Sub
                 End Try

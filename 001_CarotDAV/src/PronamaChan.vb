@@ -152,7 +152,7 @@ Public Class PronamaChan
         Dim hDC As IntPtr = gs.GetHdc
         Dim hdcDest As IntPtr = gd.GetHdc
 
-        bmpHanle = SrcBmp.GetHbitmap(Color.Black)
+        bmpHanle = SrcBmp.GetHbitmap(Color.FromArgb(0))
         bmpHanleOLD = SelectObject(hdcDest, bmpHanle)
 
         Dim blend As New BLENDFUNCTION

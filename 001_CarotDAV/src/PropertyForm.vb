@@ -357,6 +357,7 @@ Public Class PropertyForm
         ' Setting the checkboxes in RefreshProperty fires CheckedChanged, which sets pDirty. It is
         ' cleared again so a fresh load does not enable Apply.
         pDirty = False
+        UpdateWindow()
     End Sub
 
     Public Sub RefreshProperty()

@@ -80,7 +80,7 @@ Public NotInheritable Class SettingSupport
                 Dim value1col As System.Collections.ICollection = DirectCast(value1, System.Collections.ICollection)
                 Dim value2col As System.Collections.ICollection = DirectCast(value2, System.Collections.ICollection)
 
-                If value1col.Count <> value2col.Count Then
+                If value2col Is Nothing OrElse value1col.Count <> value2col.Count Then
                     Return False
                 End If
 

@@ -102,7 +102,7 @@ NEXT_LOOP:
         UpdateEnabled()
     End Sub
 
-    Private Sub TextBox_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ServerPortTextBox.Validated
+    Private Sub TextBox_Validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ServerPortTextBox.Validated, ServerIPTextBox.Validated
         UpdateEnabled()
     End Sub
 
@@ -135,12 +135,13 @@ NEXT_LOOP:
     End Sub
 
     Private Sub SetMasterPasswordButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SetMasterPasswordButton.Click
-        Dim form As New MasterPasswordChangeForm
-        form.MasterPassword = Me.MasterPasswordTextBox.Text
-        Dim ret As System.Windows.Forms.DialogResult = form.ShowDialog()
-        If ret = Windows.Forms.DialogResult.OK Then
-            Me.MasterPasswordTextBox.Text = form.NewMasterPassword
-        End If
+        Using form As New MasterPasswordChangeForm
+            form.MasterPassword = Me.MasterPasswordTextBox.Text
+            Dim ret As System.Windows.Forms.DialogResult = form.ShowDialog()
+            If ret = Windows.Forms.DialogResult.OK Then
+                Me.MasterPasswordTextBox.Text = form.NewMasterPassword
+            End If
+        End Using
     End Sub
 
     Private Sub ClearJumpListButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearJumpListButton.Click

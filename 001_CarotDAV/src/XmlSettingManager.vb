@@ -285,15 +285,18 @@ Public NotInheritable Class XmlSettingManager
 		End Try
 	End Function
 
+	Private Shared copySerializer As XmlSerializer = Nothing
 	Public Shared Function CopyConnectionSetting(ByVal cs As ConnectionSettingBase) As ConnectionSettingBase
-		Dim serializer As XmlSerializer = New XmlSerializer(GetType(ConnectionSettingBase), FsManager.FsTypes)
+		If copySerializer Is Nothing Then
+			copySerializer = New XmlSerializer(GetType(ConnectionSettingBase), FsManager.FsTypes)
+		End If
 		Dim sb As StringBuilder = New StringBuilder()
 		Using w As StringWriter = New StringWriter(sb, System.Globalization.CultureInfo.InvariantCulture)
-			serializer.Serialize(w, cs)
+			copySerializer.Serialize(w, cs)
 		End Using
 		Dim result As ConnectionSettingBase
 		Using r As StringReader = New StringReader(sb.ToString())
-			result = CType(serializer.Deserialize(r), ConnectionSettingBase)
+			result = CType(copySerializer.Deserialize(r), ConnectionSettingBase)
 		End Using
 		Return result
 	End Function

@@ -177,21 +177,15 @@ Public Class AmazonCloudDriveConnectionSettingForm
         End If
 
         Dim i As Integer
-        If (Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, i) = False) Then
+        If (Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, i) = False OrElse i < 0 OrElse i > Integer.MaxValue \ 1000) Then
             MessageBox.Show("Enter valid number.")
             Me.ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
 
-        If (Integer.TryParse(Me.StreamTimeoutComboBox.Text, i) = False) Then
+        If (Integer.TryParse(Me.StreamTimeoutComboBox.Text, i) = False OrElse i < 0 OrElse i > Integer.MaxValue \ 1000) Then
             MessageBox.Show("Enter valid number.")
             Me.StreamTimeoutComboBox.Focus()
-            Return Nothing
-        End If
-
-        If (Integer.TryParse(Me.SplitSizeComboBox.Text, i) = False) Then
-            MessageBox.Show("Enter valid number.")
-            Me.SplitSizeComboBox.Focus()
             Return Nothing
         End If
 

@@ -95,7 +95,7 @@ Public Class FtpConnectionSettingForm
                 ' Only Specify needs ProxyUri. MakeSetting always assigns a validated one on that
                 ' path.
                 Me.ProxyURITextBox.Text = setting.ProxyUri.ToString()
-                ProxyBypassListTextBox.Text = String.Join("; ", setting.ProxyByPassList)
+                ProxyBypassListTextBox.Text = String.Join(", ", setting.ProxyByPassList)
                 ProxyBypassLocalCheckBox.Checked = setting.ProxyByPassLocal
                 ProxyUseDefaultCredential.Checked = setting.ProxyUseDefaultCredential
                 ProxyUsernameTextBox.Text = setting.ProxyUserName

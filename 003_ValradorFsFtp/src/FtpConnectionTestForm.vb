@@ -119,6 +119,9 @@ Public Class FtpConnectionTestForm
             End Try
         Catch ex As Exception
             Me.DetailTextBox.Text = ex.Message & vbNewLine & ex.StackTrace
+            If client Is Nothing = False Then
+                client.ResetConnection()
+            End If
             Exit Sub
         End Try
 

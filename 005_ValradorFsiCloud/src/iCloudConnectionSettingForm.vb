@@ -53,7 +53,7 @@ Public Class iCloudConnectionSettingForm
             Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = s.ProxyUri.ToString()
-                Me.ProxyBypassListTextBox.Text = String.Join("; ", s.ProxyByPassList)
+                Me.ProxyBypassListTextBox.Text = String.Join(", ", s.ProxyByPassList)
                 Me.ProxyBypassLocalCheckBox.Checked = s.ProxyByPassLocal
                 Me.ProxyUseDefaultCredential.Checked = s.ProxyUseDefaultCredential
                 Me.ProxyUsernameTextBox.Text = s.ProxyUserName
@@ -96,9 +96,10 @@ Public Class iCloudConnectionSettingForm
             Return
         End If
 
-        Dim TestForm = New iCloudConnectionTestForm()
-        TestForm.Setting = s
-        TestForm.ShowDialog()
+        Using TestForm = New iCloudConnectionTestForm()
+            TestForm.Setting = s
+            TestForm.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click
@@ -157,11 +158,6 @@ Public Class iCloudConnectionSettingForm
         If Not Integer.TryParse(StreamTimeoutComboBox.Text, i) Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
-            Return Nothing
-        End If
-        If Not Integer.TryParse(SplitSizeComboBox.Text, i) Then
-            MessageBox.Show("Enter valid number.")
-            SplitSizeComboBox.Focus()
             Return Nothing
         End If
         If Not Integer.TryParse(SplitSizeComboBox.Text, i) Then

@@ -31,8 +31,8 @@ Public Class iCloudConnectionTestForm
 
             Catch ex As UnauthorizedException
 
-                ' With no auth info the exception is not rethrown, and the check goes on to the
-                ' account section.
+                ' With no auth info the exception is rethrown, and the outer handler shows the
+                ' message.
                 If Setting.AppleAuthInfo Is Nothing = False Then
                     Me.CheckBox1.Checked = True
                     Me.TextBoxLocked.Text = Setting.AppleAuthInfo.authtype
@@ -108,6 +108,9 @@ LabelRetryHSA2:
 
                     ' Logs in again after verification so CloudLoginInfo is filled.
                     fs.DoAuth()
+
+                Else
+                    Throw
 
                 End If
             End Try

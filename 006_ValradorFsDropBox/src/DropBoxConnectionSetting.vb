@@ -98,8 +98,8 @@ Public Class DropBoxConnectionSetting
                 f.Remember = True
             End If
 
-' Any exception while exchanging the code reopens the dialog. Only closing it without OK leaves
-' the method, and that returns False.
+' Any exception while exchanging the code is shown, and the dialog opens again. Only closing it
+' without OK leaves the method, and that returns False.
 retryDialog:
             If f.ShowDialog(mainform) = DialogResult.OK Then
                 Dim token() As String
@@ -108,6 +108,7 @@ retryDialog:
                     cc.GroupName = "Auth"
                     token = cc.GetAccessToken(f.Code)
                 Catch ex As Exception
+                    MessageBox.Show(mainform, ex.Message)
                     GoTo retryDialog
                 End Try
                 ' The two parts of the returned token are stored as the user name and password
@@ -208,19 +209,20 @@ retryDialog:
     End Sub
 
     Private Sub SaveUrlEvent(ByVal sender As Object, ByVal e As ResourceInfoEventArgs)
-        Dim f As New URLUploadForm
-        If f.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
-        Dim fs As DropBoxFs = DirectCast(e.Fs, DropBoxFs)
-        Dim name As String = f.TargetPath.Trim
-        ' A blank target name falls back to the last name in the source URL.
-        If name = "" Then name = UriUtil.GetLastName(f.TargetUri)
-        Try
-            ' The file is created inside the folder in element 0 under the chosen name.
-            fs.SaveUrl(UriUtil.CombineName(e.ResourceInfos(0).Id.Uri, name), f.TargetUri)
-            MessageBox.Show("URL are saved.")
-        Catch ex As Exception
-            MessageBox.Show(ex.Message)
-        End Try
+        Using f As New URLUploadForm
+            If f.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
+            Dim fs As DropBoxFs = DirectCast(e.Fs, DropBoxFs)
+            Dim name As String = f.TargetPath.Trim
+            ' A blank target name falls back to the last name in the source URL.
+            If name = "" Then name = UriUtil.GetLastName(f.TargetUri)
+            Try
+                ' The file is created inside the folder in element 0 under the chosen name.
+                fs.SaveUrl(UriUtil.CombineName(e.ResourceInfos(0).Id.Uri, name), f.TargetUri)
+                MessageBox.Show("URL are saved.")
+            Catch ex As Exception
+                MessageBox.Show(ex.Message)
+            End Try
+        End Using
     End Sub
 
 End Class

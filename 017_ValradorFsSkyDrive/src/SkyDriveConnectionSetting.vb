@@ -102,8 +102,8 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                 dialog.Remember = False
             End If
 
-            ' A failed token exchange shows the dialog again. The method returns False only
-            ' when the user leaves the dialog without OK.
+            ' A failed token exchange shows its message and then the dialog again. The method
+            ' returns False only when the user leaves the dialog without OK.
             While dialog.ShowDialog(mainform) = DialogResult.OK
                 Dim result As String()
                 Try

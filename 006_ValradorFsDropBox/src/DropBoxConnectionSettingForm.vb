@@ -159,19 +159,14 @@ Public Class DropBoxConnectionSettingForm
         ' checks having passed.
         Dim Number As Integer
 
-        If Integer.TryParse(ConnectionTimeoutComboBox.Text, Number) = False Then
+        If Integer.TryParse(ConnectionTimeoutComboBox.Text, Number) = False OrElse Number > Integer.MaxValue \ 1000 OrElse Number < 0 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Integer.TryParse(StreamTimeoutComboBox.Text, Number) = False Then
+        If Integer.TryParse(StreamTimeoutComboBox.Text, Number) = False OrElse Number > Integer.MaxValue \ 1000 OrElse Number < 0 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
-            Return Nothing
-        End If
-        If Integer.TryParse(SplitSizeComboBox.Text, Number) = False Then
-            MessageBox.Show("Enter valid number.")
-            SplitSizeComboBox.Focus()
             Return Nothing
         End If
         If Integer.TryParse(SplitSizeComboBox.Text, Number) = False Then
@@ -240,10 +235,10 @@ Public Class DropBoxConnectionSettingForm
             End Try
 
             Try
-                ' Entries are split on spaces and commas, and empty ones are dropped, so "a.local,
+                ' Entries are split on spaces, commas and semicolons, and empty ones are dropped, so "a.local,
                 ' b.local" gives two entries. Setting BypassList throws when an entry is not a
                 ' valid regular expression.
-                ProxyByPassList = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                ProxyByPassList = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                 Cred.BypassList = ProxyByPassList
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy Bypass list.")
@@ -287,8 +282,8 @@ Public Class DropBoxConnectionSettingForm
         End If
 
 
-        ' Seconds become milliseconds, so 30 gives 30000. Any input above 2147483 overflows
-        ' Integer and throws here.
+        ' Seconds become milliseconds, so 30 gives 30000. Inputs that would overflow Integer
+        ' are refused by the checks above.
         Setting.ConnectTimeout = Integer.Parse(ConnectionTimeoutComboBox.Text) * 1000
         Setting.ReadWriteTimeout = Integer.Parse(StreamTimeoutComboBox.Text) * 1000
 

@@ -95,7 +95,7 @@ Public Class GoogledriveConnectionSetting
 
                 Dim r(31) As Byte
                 form.Random.GetBytes(r)
-                codeVerifier = Convert.ToBase64String(r)
+                codeVerifier = Convert.ToBase64String(r).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
                 Dim hash = sha256.ComputeHash(Text.Encoding.ASCII.GetBytes(codeVerifier))
                 ' The code challenge is the SHA-256 of the verifier's ASCII bytes, encoded as
                 ' base64url without padding. The same verifier string must be sent at the token

@@ -58,7 +58,7 @@ Public Class ImapConnectionSettingForm
             SpecifyProxyRadio.Checked = True
             ' A SpecificProxy setting is expected to carry a non-null ProxyUri.
             ProxyURITextBox.Text = c.ProxyUri.ToString
-            ProxyBypassListTextBox.Text = String.Join("; ", c.ProxyByPassList)
+            ProxyBypassListTextBox.Text = String.Join(", ", c.ProxyByPassList)
             ProxyBypassLocalCheckBox.Checked = c.ProxyByPassLocal
             ProxyUseDefaultCredential.Checked = c.ProxyUseDefaultCredential
             ProxyUsernameTextBox.Text = c.ProxyUserName
@@ -97,15 +97,16 @@ Public Class ImapConnectionSettingForm
             Return
         End If
 
-        Dim d As New ImapConnectionTestForm()
+        Using d As New ImapConnectionTestForm()
 
-        d.TargetUri = URITextBox.Text
-        d.Username = UserNameTextBox.Text
-        d.Password = PasswordTextBox.Text
+            d.TargetUri = URITextBox.Text
+            d.Username = UserNameTextBox.Text
+            d.Password = PasswordTextBox.Text
 
-        d.Setting = newSetting
+            d.Setting = newSetting
 
-        d.ShowDialog()
+            d.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click
@@ -169,7 +170,7 @@ Public Class ImapConnectionSettingForm
         ret.TargetUri = parsedUri
 
 
-        If ret.DontSave = True Then
+        If DontSaveCheckBox.Checked = True Then
         Else
             Try
                 ' username
@@ -251,7 +252,7 @@ Public Class ImapConnectionSettingForm
                 Return Nothing
             End Try
 
-            If ProxyUseDefaultCredential.Checked = True Then
+            If ProxyUseDefaultCredential.Checked = False Then
                 Try
                     ' username
                     i = ProxyUsernameTextBox.Text.IndexOf("\")
@@ -264,7 +265,7 @@ Public Class ImapConnectionSettingForm
                     prx.Credentials = ncc
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If
@@ -348,6 +349,7 @@ Public Class ImapConnectionSettingForm
             End If
             TestButton.Enabled = True
         Else
+            OKButton.Enabled = False
             TestButton.Enabled = False
         End If
     End Sub

@@ -105,6 +105,9 @@ Public Class ImapConnectionTestForm
             End Try
         Catch ex As Exception
             Me.DetailTextBox.Text = ex.Message
+            If client IsNot Nothing Then
+                client.ResetConnection()
+            End If
             Return
         End Try
 

@@ -126,7 +126,7 @@ Public Class LineReadableSocketStream
         Array.Copy(_receive_buf, bufread, _receive_buf, 0, _receive_bufcount)
         Dim ar As New MyAsyncResult(callback, asyncstate)
         ar.ReturnValue = bufread
-        If count = bufread Then
+        If count = bufread OrElse bufread > 0 Then
             ar.Complete()
         Else
             _soc.BeginReceive(buffer, offset + bufread, count - bufread, SocketFlags.None, AddressOf OnReceive, ar)

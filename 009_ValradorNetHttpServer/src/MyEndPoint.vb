@@ -21,7 +21,9 @@ Public Class MyEndPoint
     Public IPEndPoint As IPEndPoint
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return Me.IPEndPoint.Equals(TryCast(obj, MyEndPoint).IPEndPoint)
+        Dim other As MyEndPoint = TryCast(obj, MyEndPoint)
+        If other Is Nothing Then Return False
+        Return Me.IPEndPoint.Equals(other.IPEndPoint)
     End Function
 
     Public Overrides Function GetHashCode() As Integer

@@ -83,7 +83,7 @@ Public Class SwiftConnectionSettingForm
                     SpecifyProxyRadio.Checked = True
                     ' When Proxy is Specific, ProxyUri must be non-null.
                     ProxyURITextBox.Text = .ProxyUri.ToString()
-                    ProxyBypassListTextBox.Text = String.Join("; ", .ProxyByPassList)
+                    ProxyBypassListTextBox.Text = String.Join(", ", .ProxyByPassList)
                     ProxyBypassLocalCheckBox.Checked = .ProxyByPassLocal
                     ProxyUseDefaultCredential.Checked = .ProxyUseDefaultCredential
                     ProxyUsernameTextBox.Text = .ProxyUserName
@@ -218,7 +218,7 @@ Public Class SwiftConnectionSettingForm
         If Not String.IsNullOrEmpty(TextBoxOverrideSwiftAddress.Text.Trim()) Then
             ' Only checks that host[:port] forms a valid authority, by wrapping it in a throwaway
             ' http URL. The trimmed text is what gets stored.
-            Dim overrideHostStr As String = "http://" & TextBoxOverrideSwiftAddress.Text & "/aaa"
+            Dim overrideHostStr As String = "http://" & TextBoxOverrideSwiftAddress.Text.Trim() & "/aaa"
             Dim overrideHost As Uri = Nothing
             If Uri.TryCreate(overrideHostStr, UriKind.Absolute, overrideHost) = False Then
                 MessageBox.Show("Enter valid override host")

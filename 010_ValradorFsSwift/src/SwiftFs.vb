@@ -104,7 +104,7 @@ Public Class SwiftFs
   Public ReadOnly Property AuthEndpoint As Uri
     Get
       Dim ub As New UriBuilder(Me.BaseUri)
-      ub.Scheme = "http"
+      If Not String.Equals(ub.Scheme, Uri.UriSchemeHttps, StringComparison.OrdinalIgnoreCase) Then ub.Scheme = "http"
       Return ub.Uri
     End Get
   End Property

@@ -257,7 +257,7 @@ Public Class SugarSyncConnectionSettingForm
             End Try
 
             Try
-                pa = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                pa = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                 ' WebProxy rejects bypass entries it cannot use as patterns by throwing, and that
                 ' is reported as an invalid list.
                 wp.BypassList = pa

@@ -21,7 +21,7 @@ Public Class DataObject
     Protected Const S_FALSE As Integer = 1
 
     ''' <summary> HRESULT E_NOTIMPL </summary>
-    Protected Const E_NOTIMPL As Integer = &H80000001
+    Protected Const E_NOTIMPL As Integer = &H80004001
 
     ''' <summary> HRESULT E_INVALIDARG </summary>
     Protected Const E_INVALIDARG As Integer = &H80000003
@@ -374,12 +374,9 @@ Public Class DataObject
             ' entry is already gone.
             copy.tymed = medium.tymed
             copy.unionmember = DuplicateData(medium, format)
-            copy.pUnkForRelease = medium.pUnkForRelease
+            copy.pUnkForRelease = Nothing
 
-            ' The copy shares the caller's pUnkForRelease, so it takes its own reference to it.
-            If medium.pUnkForRelease IsNot Nothing Then
-                Marshal.AddRef(CType(medium.pUnkForRelease, IntPtr))
-            End If
+            ' The copy owns its duplicated handle, so ReleaseStgMedium frees it directly.
 
             pData.Add(New ObjectEntry(format, copy))
         End If
@@ -460,7 +457,7 @@ Public Class DataObject
         End Function
 
         Public Function Skip(ByVal celt As Integer) As Integer Implements IEnumFORMATETC.Skip
-            If pindex + celt >= powner.Data.Count Then
+            If pindex + celt > powner.Data.Count Then
                 Return S_FALSE
             End If
 
@@ -721,7 +718,7 @@ Public Class DataObject
         ' HGLOBAL.
         Dim pDropFile As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(dropfile) + pathdata.Length)
         Marshal.StructureToPtr(dropfile, pDropFile, False)
-        Marshal.Copy(pathdata, 0, New IntPtr(pDropFile.ToInt32() + Marshal.SizeOf(dropfile)), pathdata.Length)
+        Marshal.Copy(pathdata, 0, New IntPtr(pDropFile.ToInt64() + Marshal.SizeOf(dropfile)), pathdata.Length)
 
         format.lindex = -1
         format.dwAspect = DVASPECT.DVASPECT_CONTENT
@@ -766,7 +763,7 @@ Public Class DataObject
 
         For i As Integer = 0 To pFileDescriptors.Count - 1
             Dim fdo As Object = pFileDescriptors(i)
-            Marshal.StructureToPtr(fdo, New IntPtr(pFiles.ToInt32() + Marshal.SizeOf(fd) * i + 4), False)
+            Marshal.StructureToPtr(fdo, New IntPtr(pFiles.ToInt64() + Marshal.SizeOf(fd) * i + 4), False)
         Next
 
         ' lindex -1 makes SetData replace the previous group descriptor, so each call leaves one
@@ -837,7 +834,6 @@ Public Class DataObject
                 GetData(format, medium)
                 If medium.unionmember <> IntPtr.Zero Then
                     result = Marshal.ReadInt32(medium.unionmember, 0)
-                    If result > 4 Then result = Marshal.ReadInt32(New IntPtr(result), 0)
                 Else
                     result = 0
                 End If
@@ -863,13 +859,13 @@ Public Class DataObject
                 GetData(format, medium)
                 If medium.unionmember <> IntPtr.Zero Then
                     Dim i As Integer = GlobalSize(medium.unionmember)
-                    ' Read layout: a 32-bit type at byte 0, message bytes 4 to 263, insert bytes
-                    ' 264 to 523.
-                    Dim buf(523) As Byte
+                    ' Read layout: a 32-bit type at byte 0, message bytes 4 to 523, insert bytes
+                    ' 524 to 1043.
+                    Dim buf(1043) As Byte
                     Marshal.Copy(medium.unionmember, buf, 0, buf.Length)
                     result.type = BitConverter.ToInt32(buf, 0)
-                    result.szMessage = Encoding.Unicode.GetString(buf, 4, 260)
-                    result.szInsert = Encoding.Unicode.GetString(buf, 264, 260)
+                    result.szMessage = Encoding.Unicode.GetString(buf, 4, 520)
+                    result.szInsert = Encoding.Unicode.GetString(buf, 524, 520)
                     ReleaseStgMedium(medium)
                 Else
                     ' A zero handle returns the default structure, with empty fields.

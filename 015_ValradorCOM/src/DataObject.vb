@@ -36,7 +36,7 @@ Public Class DataObject
     ''' </summary>
     Public Const E_FAIL As Int32 = &H80004005
     Public Const E_UNEXPECTED As Int32 = &H8000FFFF
-    Public Const E_NOTIMPL As Int32 = &H80000001
+    Public Const E_NOTIMPL As Int32 = &H80004001
     Public Const E_INVALIDARG As Int32 = &H80000003
     Public Const OLE_E_ADVISENOTSUPPORTED As Int32 = &H80040003
     Private Const DV_E_LINDEX As Int32 = &H80040068
@@ -199,7 +199,12 @@ Public Class DataObject
                 medium.unionmember = Runtime.InteropServices.Marshal.AllocHGlobal(entry.hglobal.Length)
                 Runtime.InteropServices.Marshal.Copy(entry.hglobal, 0, medium.unionmember, entry.hglobal.Length)
             Case Runtime.InteropServices.ComTypes.TYMED.TYMED_ISTREAM
-                Dim istm As Runtime.InteropServices.ComTypes.IStream = entry.istreamcreator.Create()
+                Dim istm As Runtime.InteropServices.ComTypes.IStream = Nothing
+                If entry.istreamcreator IsNot Nothing Then
+                    istm = entry.istreamcreator.Create()
+                Else
+                    entry.receivedistream.Clone(istm)
+                End If
                 medium.unionmember = Runtime.InteropServices.Marshal.GetIUnknownForObject(istm)
         End Select
 
@@ -229,7 +234,12 @@ Public Class DataObject
                 ' The caller's block must be at least as large as the stored bytes. In a larger
                 ' block the bytes past the copied data keep their old values.
                 If bs < entry.hglobal.Length Then Runtime.InteropServices.Marshal.ThrowExceptionForHR(STG_E_MEDIUMFULL)
-                Runtime.InteropServices.Marshal.Copy(entry.hglobal, 0, medium.unionmember, entry.hglobal.Length)
+                Dim hp As IntPtr = GlobalLock(medium.unionmember)
+                Try
+                    Runtime.InteropServices.Marshal.Copy(entry.hglobal, 0, hp, entry.hglobal.Length)
+                Finally
+                    GlobalUnlock(medium.unionmember)
+                End Try
             Case Runtime.InteropServices.ComTypes.TYMED.TYMED_ISTREAM
                 Runtime.InteropServices.Marshal.ThrowExceptionForHR(Me.E_NOTIMPL)
         End Select
@@ -511,7 +521,7 @@ Public Class DataObject
     Public Function GetDropDesctiption() As DropDesctiption
         Dim [global] As Byte() = GetHGlobal(ShellClipboardFormats.DropDescription)
         If [global] Is Nothing Then Return Nothing
-        Return New DropDesctiption() With {.type = BitConverter.ToInt32([global], 0), .szMessage = System.Text.Encoding.Unicode.GetString([global], 4, 260), .szInsert = System.Text.Encoding.Unicode.GetString([global], 264, 260)}
+        Return New DropDesctiption() With {.type = BitConverter.ToInt32([global], 0), .szMessage = System.Text.Encoding.Unicode.GetString([global], 4, 520), .szInsert = System.Text.Encoding.Unicode.GetString([global], 524, 520)}
     End Function
 
     Private Sub SetObjectEntry(ByVal e As ObjectEntry)
@@ -701,6 +711,8 @@ Public Class DataObject
         fcap.tymed = Runtime.InteropServices.ComTypes.TYMED.TYMED_HGLOBAL
         fcap.cfFormat = MakecfFormat(System.Windows.Forms.DataFormats.UnicodeText)
         Remove(fcap)
+        fcap.cfFormat = MakecfFormat(System.Windows.Forms.DataFormats.Text)
+        Remove(fcap)
     End Sub
 
     Public Sub RemoveUris()
@@ -710,18 +722,18 @@ Public Class DataObject
         fcap.tymed = Runtime.InteropServices.ComTypes.TYMED.TYMED_HGLOBAL
         fcap.cfFormat = MakecfFormat(ShellClipboardFormats.UniformResourceLocatorW)
         Remove(fcap)
+        fcap.cfFormat = MakecfFormat(ShellClipboardFormats.UniformResourceLocator)
+        Remove(fcap)
     End Sub
 
     Public Sub RemoveVirtualFiles()
         Dim fcap As Runtime.InteropServices.ComTypes.FORMATETC
         fcap.cfFormat = MakecfFormat(ShellClipboardFormats.FileContents)
         fcap.dwAspect = Runtime.InteropServices.ComTypes.DVASPECT.DVASPECT_CONTENT
-        fcap.tymed = Runtime.InteropServices.ComTypes.TYMED.TYMED_ISTREAM
-        fcap.lindex = 0
-        ' Walks lindex upward from 0 and stops at the first index with no entry.
-        While Remove(fcap)
-            fcap.lindex += 1
-        End While
+        ' Removes every FileContents entry, whatever its lindex.
+        For i As Integer = Data.Count - 1 To 0 Step -1
+            If Data(i).Format.cfFormat = fcap.cfFormat AndAlso Data(i).Format.dwAspect = fcap.dwAspect Then RemoveAt(i)
+        Next
         fcap.cfFormat = MakecfFormat(ShellClipboardFormats.FileGroupDescriptorW)
         fcap.dwAspect = Runtime.InteropServices.ComTypes.DVASPECT.DVASPECT_CONTENT
         fcap.tymed = Runtime.InteropServices.ComTypes.TYMED.TYMED_HGLOBAL
@@ -901,9 +913,9 @@ Public Class DataObject
         End Function
 
         Public Function Skip(ByVal celt As Int32) As Int32 Implements Runtime.InteropServices.ComTypes.IEnumFORMATETC.Skip
-            ' The position moves only if it stays inside the array; otherwise the result is
-            ' S_FALSE and the index is unchanged.
-            If pindex + celt >= pFormats.Length Then Return S_FALSE
+            ' The position moves only if it does not pass the end of the array; otherwise the
+            ' result is S_FALSE and the index is unchanged.
+            If pindex + celt > pFormats.Length Then Return S_FALSE
             pindex += celt
             Return S_OK
         End Function

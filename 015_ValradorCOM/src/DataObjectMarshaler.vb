@@ -41,6 +41,9 @@ Public Class DataObjectMarshaler
    End Sub
 
    Public Sub CleanUpNativeData(ByVal pNativeData As System.IntPtr) Implements System.Runtime.InteropServices.ICustomMarshaler.CleanUpNativeData
+      If pNativeData <> IntPtr.Zero Then
+         Marshal.Release(pNativeData)
+      End If
    End Sub
 
    Public Function GetNativeDataSize() As Integer Implements System.Runtime.InteropServices.ICustomMarshaler.GetNativeDataSize

@@ -1,10 +1,11 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' Both strings marshal as pointers to UTF-16 text, not inline buffers.
+''' Both strings marshal as inline UTF-16 buffers of MAX_PATH characters.
 ''' </summary>
+<StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
 Public Structure DropDesctiption
    Public type As Integer
-   <MarshalAs(UnmanagedType.LPWStr)> Public szMessage As String
-   <MarshalAs(UnmanagedType.LPWStr)> Public szInsert As String
+   <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> Public szMessage As String
+   <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> Public szInsert As String
 End Structure

@@ -129,7 +129,7 @@ Public Class SftpConnectionSettingForm
             Case ProxyType.Specify
                 Me.SpecifyProxyRadio.Checked = True
                 Me.ProxyURITextBox.Text = cn.ProxyUri.ToString()
-                Me.ProxyBypassListTextBox.Text = String.Join("; ", cn.ProxyByPassList)
+                Me.ProxyBypassListTextBox.Text = String.Join(", ", cn.ProxyByPassList)
                 Me.ProxyBypassLocalCheckBox.Checked = cn.ProxyByPassLocal
                 Me.ProxyUseDefaultCredential.Checked = cn.ProxyUseDefaultCredential
                 Me.ProxyUsernameTextBox.Text = cn.ProxyUserName
@@ -239,12 +239,6 @@ Public Class SftpConnectionSettingForm
             Me.StreamTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(Me.SplitSizeComboBox.Text, num) Then
-            MessageBox.Show("Enter valid number.")
-            Me.SplitSizeComboBox.Focus()
-            Return Nothing
-        End If
-
         If Not Integer.TryParse(Me.SplitSizeComboBox.Text, num) Then
             If Me.AutoSplitCheckBox.Checked Then
                 MessageBox.Show("Enter valid number.")
@@ -372,7 +366,7 @@ Public Class SftpConnectionSettingForm
                     proxy.Credentials = Credential
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    Me.ProxyBypassListTextBox.Focus()
+                    Me.ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If
@@ -499,13 +493,17 @@ Public Class SftpConnectionSettingForm
 
         Dim result As SftpFs.ConnectionCheckResult
         ' Repeats until the server's host key is confirmed or the user picks Cancel. An exception
-        ' from the client is swallowed and treated the same as an unconfirmed key.
+        ' from the client is shown with its own message and the same Retry and Cancel choice.
         Do While True
             result = Nothing
             Try
                 Dim client As SftpFs = cn.InnerGetClient()
                 result = client.CheckConnection(cn.TargetUri)
             Catch ex As Exception
+                If MessageBox.Show(ex.Message, "Connection Error", MessageBoxButtons.RetryCancel, MessageBoxIcon.Error) <> System.Windows.Forms.DialogResult.Retry Then
+                    Return
+                End If
+                Continue Do
             End Try
             If result IsNot Nothing AndAlso result.HostKeyConfirmed = True Then
                 Exit Do

@@ -228,11 +228,6 @@ Public Class SkDriveFs
             End Using
 
             Using rs As HttpWebResponse = DirectCast(rq.GetResponse(), HttpWebResponse)
-                ' Redirection support
-                redirectcount += 1
-                If redirectcount > 2 Then
-                    Throw New WebException("Too many redirection", Nothing, WebExceptionStatus.ProtocolError, rs)
-                End If
                 ' Check if the response is passport authentication challenge.
                 If PassportAuthHelper.CheckPassportAuth(rs) Then
                     ' If true, reproduce authentication header.
@@ -243,6 +238,11 @@ Public Class SkDriveFs
                 End If
                 ' Normal response - possibly redirection
                 If rs.StatusCode >= 300 AndAlso rs.StatusCode < 400 Then
+                    ' Redirection support
+                    redirectcount += 1
+                    If redirectcount > 2 Then
+                        Throw New WebException("Too many redirection", Nothing, WebExceptionStatus.ProtocolError, rs)
+                    End If
                     requri = New Uri(rs.Headers(HttpResponseHeader.Location))
                     Continue While
                 End If
@@ -415,10 +415,7 @@ Public Class SkDriveFs
                         Catch ex2 As Exception
 
                         End Try
-                        Try
-                            basefs.Move(davuri, New Uri(trashbox, UriUtil.GetLastname(davuri)), True)
-                        Catch ex3 As Exception
-                        End Try
+                        basefs.Move(davuri, New Uri(trashbox, UriUtil.GetLastname(davuri)), True)
                         ' throwEx is cleared only when this delete returns. Otherwise the
                         ' original SimpleWebException is rethrown with its stack intact.
                         basefs.Delete(trashbox)

@@ -267,9 +267,9 @@ Public Class SkyDriveConnectionSettingForm
             End Try
 
             Try
-                ' Entries are separated by spaces or commas. BypassList treats each entry as a
+                ' Entries are separated by spaces, commas or semicolons. BypassList treats each entry as a
                 ' regular expression and throws on an invalid one, which the Catch reports.
-                proxybypasslist = Me.ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                proxybypasslist = Me.ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                 proxy.BypassList = proxybypasslist
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy Bypass list.")

@@ -119,6 +119,19 @@ Public Class UriUtil
     Private Shared Function UriEncodeConvertHelper(ByVal str As String, ByVal sourceencoding As Encoding, ByVal destinationencoding As Encoding, ByVal queryorfragment As Boolean) As String
         ' Rejects %uXXXX escapes with an ArgumentException before the byte parsing below.
         If str.Contains("%u") OrElse str.Contains("%U") Then Throw New ArgumentException("cannot use %u encoding uri")
+        ' Literal "&", "=" and "+" in a query or fragment are kept as they are, and each
+        ' part between them is converted on its own.
+        If queryorfragment Then
+            For Each delimiter As Char In "&=+"
+                If str.Contains(CStr(delimiter)) Then
+                    Dim parts() As String = str.Split(delimiter)
+                    For i As Integer = 0 To parts.Length - 1
+                        parts(i) = UriEncodeConvertHelper(parts(i), sourceencoding, destinationencoding, True)
+                    Next
+                    Return String.Join(CStr(delimiter), parts)
+                End If
+            Next
+        End If
         Dim buffer(), currentbytes() As Byte
         Dim index As Integer
         Dim bytelist As New List(Of Byte)
@@ -151,7 +164,8 @@ Public Class UriUtil
         End If
         For index = 0 To str.Length - 1
             ' Uriに含まれる文字セットに含まれているかを調べる
-            If target.Contains(CStr(str.Chars(index))) Then
+            ' Here "&", "=" and "+" can only come from escapes, so they are escaped again.
+            If target.Contains(CStr(str.Chars(index))) AndAlso Not (queryorfragment AndAlso "&=+".Contains(CStr(str.Chars(index)))) Then
                 sb.Append(str.Chars(index))
             Else
                 currentbytes = destinationencoding.GetBytes(CStr(str.Chars(index)))

@@ -172,14 +172,15 @@ Public Class ConnectionSettingForm
         Dim t As ConnectionSettingBase = MakeSetting()
         If t Is Nothing Then Return
 
-        Dim f As New ConnectionTestForm
-        ' The setting holds empty credentials when DontSave or default credentials is on, so the
-        ' typed username and password are passed separately for the test.
-        f.TargetUri = URITextBox.Text
-        f.Username = UserNameTextBox.Text
-        f.Password = PasswordTextBox.Text
-        f.Setting = t
-        f.ShowDialog()
+        Using f As New ConnectionTestForm
+            ' The setting holds empty credentials when DontSave or default credentials is on, so the
+            ' typed username and password are passed separately for the test.
+            f.TargetUri = URITextBox.Text
+            f.Username = UserNameTextBox.Text
+            f.Password = PasswordTextBox.Text
+            f.Setting = t
+            f.ShowDialog()
+        End Using
 
     End Sub
 
@@ -421,8 +422,8 @@ Public Class ConnectionSettingForm
                 Return Nothing
             End Try
             Try
-                ' Entries are split on spaces and commas, and empty entries are dropped.
-                bypasslist = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                ' Entries are split on spaces, commas and semicolons, and empty entries are dropped.
+                bypasslist = ProxyBypassListTextBox.Text.Split(New Char() {" "c, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
                 webproxy.BypassList = bypasslist
             Catch ex As Exception
                 MessageBox.Show("Enter valid Proxy Bypass list.")
@@ -441,7 +442,7 @@ Public Class ConnectionSettingForm
                     webproxy.Credentials = cred
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

@@ -16,19 +16,21 @@ Public Class DavResourceOptions
 
         ' The negotiated secure protocol is read through private members of HttpWebResponse:
         ' connect stream, connection, network stream, worker, then SslProtocol. Any member not
-        ' found ends the constructor early.
+        ' found, or holding nothing, ends the constructor early.
         Dim fldConStream As Reflection.FieldInfo = GetType(HttpWebResponse).GetField( _
             "m_ConnectStream", _
             Reflection.BindingFlags.Instance Or _
             Reflection.BindingFlags.NonPublic)
         If (fldConStream Is Nothing) Then Return
         Dim stream As Object = fldConStream.GetValue(response)
+        If (stream Is Nothing) Then Return
         Dim fldConn As Reflection.FieldInfo = stream.GetType.GetField( _
             "m_Connection", _
             Reflection.BindingFlags.Instance Or _
             Reflection.BindingFlags.NonPublic)
         If (fldConn Is Nothing) Then Return
         Dim conn As Object = fldConn.GetValue(stream)
+        If (conn Is Nothing) Then Return
         ' GetField with NonPublic does not return private fields declared on a base type, so
         ' m_NetworkStream is looked up on the connection's BaseType.
         Dim fldNs As Reflection.FieldInfo = conn.GetType.BaseType.GetField( _
@@ -37,12 +39,14 @@ Public Class DavResourceOptions
             Reflection.BindingFlags.NonPublic)
         If (fldNs Is Nothing) Then Return
         Dim ns As Object = fldNs.GetValue(conn)
+        If (ns Is Nothing) Then Return
         Dim fldWrk As Reflection.FieldInfo = ns.GetType.GetField( _
             "m_Worker", _
             Reflection.BindingFlags.Instance Or _
             Reflection.BindingFlags.NonPublic)
         If (fldWrk Is Nothing) Then Return
         Dim wrk As Object = fldWrk.GetValue(ns)
+        If (wrk Is Nothing) Then Return
         Dim prpSx As Reflection.PropertyInfo = wrk.GetType.GetProperty( _
             "SslProtocol", _
             Reflection.BindingFlags.Instance Or _

@@ -66,7 +66,8 @@ Namespace Valrador.Fs
         <XmlElement("TargetUri")> _
         Public Property TargetUri_ForSerialization() As String
             Get
-                Return TargetUri.ToString()
+                If pTargetUri Is Nothing Then Return String.Empty
+                Return pTargetUri.ToString()
             End Get
             Set(ByVal value As String)
                 If value Is Nothing OrElse value.Length = 0 Then
@@ -221,9 +222,9 @@ Namespace Valrador.Fs
         Public ProxyUseDefaultCredential As Boolean = False
 
         Private pProxyUsername As String = String.Empty
+        <XmlIgnore()> _
         Public Property ProxyUserName() As String
             Get
-                If DontSave Then Return String.Empty
                 Return pProxyUsername
             End Get
             Set(ByVal value As String)
@@ -233,12 +234,22 @@ Namespace Valrador.Fs
                 pProxyUsername = value
             End Set
         End Property
+        <XmlElement("ProxyUserName")> _
+        <System.ComponentModel.Browsable(False)> _
+        Public Property ProxyUserName_ForSerialization() As String
+            Get
+                If DontSave Then Return String.Empty
+                Return pProxyUsername
+            End Get
+            Set(ByVal value As String)
+                ProxyUserName = value
+            End Set
+        End Property
 
         Private pProxyPassword As String = String.Empty
         <XmlIgnore()> _
         Public Property ProxyPassword() As String
             Get
-                If DontSave Then Return String.Empty
                 Return pProxyPassword
             End Get
             Set(ByVal value As String)

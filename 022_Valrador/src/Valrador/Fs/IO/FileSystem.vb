@@ -104,11 +104,11 @@ Public Module FileSystem
         ' Extended-length paths do not accept forward slashes, so they are converted first.
         p = p.Replace("/", "\")
         If p.StartsWith("\\") Then
-            path = "\\?\UNC\" & p.Substring(1)
+            path = "\\?\UNC\" & p.Substring(2)
         ElseIf path.Length > 3 AndAlso path.Chars(1) = ":"c AndAlso path.Chars(2) = "\"c Then
             path = "\\?\" & p.Replace("/", "\")
         ElseIf path.Chars(0) = "\"c Then
-            path = "\\?\" & p.Replace("/", "\")
+            path = "\\?\" & Global.System.IO.Path.GetPathRoot(Environment.CurrentDirectory).TrimEnd("\"c) & p.Replace("/", "\")
         End If
 
         ' Relative paths come back without a prefix.
@@ -385,7 +385,7 @@ Public Module FileSystem
             ElseIf access = FileAccess.Write Then
                 a = Win32Native.GENERIC_WRITE
             ElseIf access = FileAccess.ReadWrite Then
-                a = Win32Native.GENERIC_ALL
+                a = Win32Native.GENERIC_READ Or Win32Native.GENERIC_WRITE
             End If
             h = Win32Native.CreateFile(NormalizePath(path), a, CUInt(share), IntPtr.Zero, CUInt(mode), dwFlagsAndAttributes, IntPtr.Zero)
         End If
@@ -700,7 +700,10 @@ Public Module FileSystem
 
                 If item(2) = "d" Then
                     If Not Win32Native.CreateDirectory(item(1), IntPtr.Zero) Then
-                        RaiseError(item(1))
+                        Dim code As Integer = Marshal.GetLastWin32Error()
+                        If Not (overwrite AndAlso code = Win32Native.ERROR_ALREADY_EXISTS) Then
+                            RaiseError(item(1), code)
+                        End If
                     End If
                 Else
                     If Not Win32Native.CopyFile(item(0), item(1), Not overwrite) Then

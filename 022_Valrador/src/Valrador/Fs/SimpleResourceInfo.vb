@@ -11,7 +11,7 @@ Public Class SimpleResourceInfo
         Me.IsCollection = iscollection
     End Sub
     Sub New(ByVal ri As ResourceInfo)
-        Name = ri.Id.ToString
+        Name = If(ri.Id Is Nothing, Nothing, ri.Id.ToString)
         Size = ri.Size
         LastModifiedTime = ri.LastModifiedTime
         IsCollection = ri.IsCollection

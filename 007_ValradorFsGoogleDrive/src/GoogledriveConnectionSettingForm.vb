@@ -199,12 +199,6 @@ Public Class GoogledriveConnectionSettingForm
         End If
         'auto split
         If Integer.TryParse(Me.SplitSizeComboBox.Text, dummy) = False Then
-            MessageBox.Show("Enter valid number.")
-            Me.SplitSizeComboBox.Focus()
-            Return Nothing
-        End If
-
-        If Integer.TryParse(Me.SplitSizeComboBox.Text, dummy) = False Then
             If Me.AutoSplitCheckBox.Checked Then
                 MessageBox.Show("Enter valid number.")
                 Me.SplitSizeComboBox.Focus()

@@ -200,12 +200,12 @@ Public Class FtpConnectionSettingForm
         End If
 
         Dim tmpInt As Integer
-        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, tmpInt) Then
+        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, tmpInt) OrElse tmpInt < 0 OrElse tmpInt > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(StreamTimeoutComboBox.Text, tmpInt) Then
+        If Not Integer.TryParse(StreamTimeoutComboBox.Text, tmpInt) OrElse tmpInt < 0 OrElse tmpInt > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -150,12 +150,12 @@ Public Class iCloudConnectionSettingForm
 
         ' The parsed value in i is discarded. These checks only reject non-integer text before the
         ' Integer.Parse calls below.
-        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, i) Then
+        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, i) OrElse i < 0 OrElse i > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(StreamTimeoutComboBox.Text, i) Then
+        If Not Integer.TryParse(StreamTimeoutComboBox.Text, i) OrElse i < 0 OrElse i > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -185,14 +185,14 @@ Public Class GoogledriveConnectionSettingForm
         Dim dummy As Integer
         ' The timeout and split boxes are editable combos, so any text can arrive here.
         ' Integer.Parse later depends on these checks.
-        If Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, dummy) = False Then
+        If Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, dummy) = False OrElse dummy < 0 OrElse dummy > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
 
         'Stream Timeout
-        If Integer.TryParse(Me.StreamTimeoutComboBox.Text, dummy) = False Then
+        If Integer.TryParse(Me.StreamTimeoutComboBox.Text, dummy) = False OrElse dummy < 0 OrElse dummy > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -149,12 +149,12 @@ Public Class ImapConnectionSettingForm
 
         ' numeric check
         Dim i As Integer
-        If Integer.TryParse(ConnectionTimeoutComboBox.Text, i) = False Then
+        If Integer.TryParse(ConnectionTimeoutComboBox.Text, i) = False OrElse i < 0 OrElse i > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Integer.TryParse(StreamTimeoutComboBox.Text, i) = False Then
+        If Integer.TryParse(StreamTimeoutComboBox.Text, i) = False OrElse i < 0 OrElse i > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

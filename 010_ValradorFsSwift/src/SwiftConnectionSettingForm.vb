@@ -230,13 +230,13 @@ Public Class SwiftConnectionSettingForm
         #Region "時間設定"
         ' l is only a scratch value here. Both timeouts are parsed again when the setting is
         ' filled.
-        If Integer.TryParse(ConnectionTimeoutComboBox.Text, l) = False Then
+        If Integer.TryParse(ConnectionTimeoutComboBox.Text, l) = False OrElse l < 0 OrElse l > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
 
-        If Integer.TryParse(StreamTimeoutComboBox.Text, l) = False Then
+        If Integer.TryParse(StreamTimeoutComboBox.Text, l) = False OrElse l < 0 OrElse l > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -173,12 +173,12 @@ Public Class SugarSyncConnectionSettingForm
         End If
 
         '(dam value)
-        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, tot) Then
+        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, tot) OrElse tot < 0 OrElse tot > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(StreamTimeoutComboBox.Text, tot) Then
+        If Not Integer.TryParse(StreamTimeoutComboBox.Text, tot) OrElse tot < 0 OrElse tot > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -109,12 +109,12 @@ Public Class CopyConnectionSettingForm
             Return Nothing
         End If
         Dim ctimeout, stimeout, splitsize As Integer
-        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, ctimeout) OrElse ctimeout <= 0 Then
+        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, ctimeout) OrElse ctimeout <= 0 OrElse ctimeout > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(StreamTimeoutComboBox.Text, stimeout) OrElse stimeout <= 0 Then
+        If Not Integer.TryParse(StreamTimeoutComboBox.Text, stimeout) OrElse stimeout <= 0 OrElse stimeout > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -97,12 +97,12 @@ Public Class HubicConnectionSettingForm
             ComboBoxSegmentSize.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, ctimeout) Then
+        If Not Integer.TryParse(ConnectionTimeoutComboBox.Text, ctimeout) OrElse ctimeout < 0 OrElse ctimeout > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(StreamTimeoutComboBox.Text, rwtimeout) Then
+        If Not Integer.TryParse(StreamTimeoutComboBox.Text, rwtimeout) OrElse rwtimeout < 0 OrElse rwtimeout > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

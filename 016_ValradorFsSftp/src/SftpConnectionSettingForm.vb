@@ -229,12 +229,12 @@ Public Class SftpConnectionSettingForm
         End If
 
         Dim num As Integer
-        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, num) Then
+        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, num) OrElse num < 0 OrElse num > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, num) Then
+        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, num) OrElse num < 0 OrElse num > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.StreamTimeoutComboBox.Focus()
             Return Nothing

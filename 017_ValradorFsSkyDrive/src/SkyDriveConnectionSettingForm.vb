@@ -176,13 +176,13 @@ Public Class SkyDriveConnectionSettingForm
         ' The parsed value is discarded. The text is parsed again further down with Integer.Parse,
         ' which cannot fail because the text is unchanged in between.
         Dim value As Integer
-        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, value) Then
+        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, value) OrElse value < 0 OrElse value > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
 
-        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, value) Then
+        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, value) OrElse value < 0 OrElse value > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.StreamTimeoutComboBox.Focus()
             Return Nothing

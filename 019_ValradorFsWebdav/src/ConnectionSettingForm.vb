@@ -251,12 +251,12 @@ Public Class ConnectionSettingForm
             End If
         End If
         Dim a As Integer
-        If Integer.TryParse(ConnectionTimeoutComboBox.Text, a) = False Then
+        If Integer.TryParse(ConnectionTimeoutComboBox.Text, a) = False OrElse a < 0 OrElse a > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
-        If Integer.TryParse(StreamTimeoutComboBox.Text, a) = False Then
+        If Integer.TryParse(StreamTimeoutComboBox.Text, a) = False OrElse a < 0 OrElse a > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             StreamTimeoutComboBox.Focus()
             Return Nothing

@@ -140,12 +140,12 @@ Public Class BoxConnectionSettingForm
 		' These checks only validate; the values are parsed again further down, and that
 		' Integer.Parse cannot throw as long as these checks stay in step with it.
 		Dim value As Integer
-		If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, value) Then
+		If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, value) OrElse value < 0 OrElse value > Integer.MaxValue \ 1000 Then
 			MessageBox.Show(("Enter valid number."))
 			Me.ConnectionTimeoutComboBox.Focus()
 			Return Nothing
 		End If
-		If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, value) Then
+		If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, value) OrElse value < 0 OrElse value > Integer.MaxValue \ 1000 Then
 			MessageBox.Show(("Enter valid number."))
 			Me.StreamTimeoutComboBox.Focus()
 			Return Nothing

@@ -110,13 +110,13 @@ Public Class GoogleDocsConnectionSettingForm
 
         ' tmp is used only to validate the text. The value itself is parsed again when the
         ' timeouts are stored.
-        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, tmp) Then
+        If Not Integer.TryParse(Me.ConnectionTimeoutComboBox.Text, tmp) OrElse tmp < 0 OrElse tmp > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.ConnectionTimeoutComboBox.Focus()
             Return Nothing
         End If
 
-        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, tmp) Then
+        If Not Integer.TryParse(Me.StreamTimeoutComboBox.Text, tmp) OrElse tmp < 0 OrElse tmp > Integer.MaxValue \ 1000 Then
             MessageBox.Show("Enter valid number.")
             Me.StreamTimeoutComboBox.Focus()
             Return Nothing

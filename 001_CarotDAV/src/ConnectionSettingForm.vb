@@ -268,7 +268,7 @@ Public Class ConnectionSettingForm
                     proxy.Credentials = proxyCert
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    Me.ProxyBypassListTextBox.Focus()
+                    Me.ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

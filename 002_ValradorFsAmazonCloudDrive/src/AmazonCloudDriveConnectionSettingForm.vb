@@ -294,7 +294,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
                     proxy.Credentials = credential
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    Me.ProxyBypassListTextBox.Focus()
+                    Me.ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

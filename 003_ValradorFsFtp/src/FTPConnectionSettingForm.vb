@@ -356,7 +356,7 @@ Public Class FtpConnectionSettingForm
                     proxy.Credentials = nc
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

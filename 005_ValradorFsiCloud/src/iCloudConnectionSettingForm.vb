@@ -256,7 +256,7 @@ Public Class iCloudConnectionSettingForm
                     proxy_.Credentials = proxycred
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    Me.ProxyBypassListTextBox.Focus()
+                    Me.ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

@@ -258,7 +258,7 @@ Public Class DropBoxConnectionSettingForm
                     Cred.Credentials = NetCred
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
 

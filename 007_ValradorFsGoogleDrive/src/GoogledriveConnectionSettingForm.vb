@@ -290,7 +290,7 @@ Public Class GoogledriveConnectionSettingForm
                         proxy.Credentials = nc
                     Catch ex As Exception
                         MessageBox.Show("Enter valid Proxy username and password.")
-                        Me.ProxyBypassListTextBox.Focus()
+                        Me.ProxyUsernameTextBox.Focus()
                         Return Nothing
                     End Try
                 End If

@@ -360,7 +360,7 @@ Public Class SwiftConnectionSettingForm
                     proxy.Credentials = cred
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

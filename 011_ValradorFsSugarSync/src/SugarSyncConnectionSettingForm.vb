@@ -285,7 +285,7 @@ Public Class SugarSyncConnectionSettingForm
                 Catch ex As Exception
                     ep = ex
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    ProxyBypassListTextBox.Focus()
+                    ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

@@ -222,7 +222,7 @@ Public Class BoxConnectionSettingForm
 					End If
 				Catch ex As Exception
 					MessageBox.Show(("Enter valid Proxy username and password."))
-					Me.ProxyBypassListTextBox.Focus()
+					Me.ProxyUsernameTextBox.Focus()
 					Return Nothing
 				End Try
 			End If

@@ -208,7 +208,7 @@ Public Class GoogleDocsConnectionSettingForm
                     proxy.Credentials = cred
                 Catch ex As Exception
                     MessageBox.Show("Enter valid Proxy username and password.")
-                    Me.ProxyBypassListTextBox.Focus()
+                    Me.ProxyUsernameTextBox.Focus()
                     Return Nothing
                 End Try
             End If

@@ -251,7 +251,7 @@ Public Class ConnectionSettingForm
                 Return Nothing
             End Try
 
-            If Me.ProxyUseDefaultCredential.Checked = True Then
+            If Me.ProxyUseDefaultCredential.Checked = False Then
                 Dim proxyCert As NetworkCredential
                 Try
                     Dim divPos As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")

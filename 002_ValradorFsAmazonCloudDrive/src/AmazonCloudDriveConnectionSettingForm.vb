@@ -279,7 +279,7 @@ Public Class AmazonCloudDriveConnectionSettingForm
                 Me.ProxyBypassListTextBox.Focus()
                 Return Nothing
             End Try
-            If (Me.ProxyUseDefaultCredential.Checked) Then
+            If (Not Me.ProxyUseDefaultCredential.Checked) Then
                 Try
                     Dim i1 As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim credential As System.Net.NetworkCredential

@@ -343,7 +343,7 @@ Public Class FtpConnectionSettingForm
                 Return Nothing
             End Try
 
-            If ProxyUseDefaultCredential.Checked Then
+            If Not ProxyUseDefaultCredential.Checked Then
                 Try
                     tmpInt = ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim nc As NetworkCredential

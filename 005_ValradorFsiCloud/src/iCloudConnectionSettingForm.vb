@@ -239,7 +239,7 @@ Public Class iCloudConnectionSettingForm
                 Return Nothing
             End Try
 
-            If Me.ProxyUseDefaultCredential.Checked Then
+            If Not Me.ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim p = Me.ProxyUsernameTextBox.Text.IndexOf("\"c)
                     Dim proxycred As System.Net.NetworkCredential

@@ -245,7 +245,7 @@ Public Class DropBoxConnectionSettingForm
                 ProxyBypassListTextBox.Focus()
                 Return Nothing
             End Try
-            If ProxyUseDefaultCredential.Checked = True Then
+            If ProxyUseDefaultCredential.Checked = False Then
                 Try
                     Dim Index As Integer = ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim NetCred As System.Net.NetworkCredential

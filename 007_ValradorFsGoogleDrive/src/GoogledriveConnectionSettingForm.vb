@@ -278,7 +278,7 @@ Public Class GoogledriveConnectionSettingForm
                     Me.ProxyBypassListTextBox.Focus()
                     Return Nothing
                 End Try
-                If Me.ProxyUseDefaultCredential.Checked = True Then
+                If Me.ProxyUseDefaultCredential.Checked = False Then
                     Try
                         Dim pos As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")
                         Dim nc As NetworkCredential

@@ -343,7 +343,7 @@ Public Class SwiftConnectionSettingForm
                 Return Nothing
             End Try
 
-            If ProxyUseDefaultCredential.Checked Then
+            If Not ProxyUseDefaultCredential.Checked Then
                 Try
                     l = ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim cred As System.Net.NetworkCredential

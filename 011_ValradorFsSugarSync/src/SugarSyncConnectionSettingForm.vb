@@ -268,7 +268,7 @@ Public Class SugarSyncConnectionSettingForm
                 Return Nothing
             End Try
 
-            If ProxyUseDefaultCredential.Checked Then
+            If Not ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim nc As NetworkCredential
 

@@ -354,7 +354,7 @@ Public Class SftpConnectionSettingForm
                 Return Nothing
             End Try
 
-            If Me.ProxyUseDefaultCredential.Checked Then
+            If Not Me.ProxyUseDefaultCredential.Checked Then
                 Dim Credential As System.Net.NetworkCredential
                 Try
                     num = Me.ProxyUsernameTextBox.Text.IndexOf("\")

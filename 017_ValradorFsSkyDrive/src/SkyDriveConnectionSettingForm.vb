@@ -277,7 +277,7 @@ Public Class SkyDriveConnectionSettingForm
                 Return Nothing
             End Try
 
-            If Me.ProxyUseDefaultCredential.Checked Then
+            If Not Me.ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim index = Me.ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim cred As System.Net.NetworkCredential

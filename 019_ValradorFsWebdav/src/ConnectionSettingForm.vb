@@ -430,7 +430,7 @@ Public Class ConnectionSettingForm
                 ProxyBypassListTextBox.Focus()
                 Return Nothing
             End Try
-            If ProxyUseDefaultCredential.Checked Then
+            If Not ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim s As Integer = ProxyUsernameTextBox.Text.IndexOf("\")
                     Dim cred As NetworkCredential

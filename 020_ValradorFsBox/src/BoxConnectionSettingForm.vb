@@ -212,7 +212,7 @@ Public Class BoxConnectionSettingForm
 				Me.ProxyBypassListTextBox.Focus()
 				Return Nothing
 			End Try
-			If Me.ProxyUseDefaultCredential.Checked Then
+			If Not Me.ProxyUseDefaultCredential.Checked Then
 				Try
 					Dim backslash As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")
 					If backslash >= 0 Then

@@ -195,7 +195,7 @@ Public Class GoogleDocsConnectionSettingForm
                 Return Nothing
             End Try
 
-            If Me.ProxyUseDefaultCredential.Checked Then
+            If Not Me.ProxyUseDefaultCredential.Checked Then
                 Try
                     Dim cred As System.Net.NetworkCredential
                     Dim domainNameLen As Integer = Me.ProxyUsernameTextBox.Text.IndexOf("\")

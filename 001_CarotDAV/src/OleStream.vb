@@ -19,7 +19,7 @@ Public Class OleStream
 	' this values are from "winerror.h" from Win32 SDK.
 
 	' The function is not implemented.
-	Const E_NOTIMPL As Integer = &H80000001
+	Const E_NOTIMPL As Integer = &H80004001
 
 	' return value for asynchronous method
 	Const E_PENDING As Integer = &H8000000A

@@ -124,14 +124,15 @@ Public Class ConnectionSettingForm
             Exit Sub
         End If
 
-        Dim form As New ConnectionTestForm
-        ' Credentials come from the text boxes rather than testSetting, because testSetting holds
-        ' empty ones when DontSave is checked.
-        form.TargetUri = Me.URITextBox.Text
-        form.Username = Me.UserNameTextBox.Text
-        form.Password = Me.PasswordTextBox.Text
-        form.Setting = testSetting
-        form.ShowDialog()
+        Using form As New ConnectionTestForm
+            ' Credentials come from the text boxes rather than testSetting, because testSetting holds
+            ' empty ones when DontSave is checked.
+            form.TargetUri = Me.URITextBox.Text
+            form.Username = Me.UserNameTextBox.Text
+            form.Password = Me.PasswordTextBox.Text
+            form.Setting = testSetting
+            form.ShowDialog()
+        End Using
     End Sub
 
 

@@ -110,9 +110,10 @@ Public Class AmazonCloudDriveConnectionSettingForm
         If (setting Is Nothing) Then
             Return
         End If
-        Dim f As New AmazonCloudDriveConnectionTestForm
-        f.Setting = setting
-        f.ShowDialog()
+        Using f As New AmazonCloudDriveConnectionTestForm
+            f.Setting = setting
+            f.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click

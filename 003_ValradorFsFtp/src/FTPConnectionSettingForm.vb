@@ -147,15 +147,16 @@ Public Class FtpConnectionSettingForm
             Return
         End If
 
-        Dim formx As New FtpConnectionTestForm()
+        Using formx As New FtpConnectionTestForm()
 
-        formx.TargetUri = URITextBox.Text
-        formx.Username = UserNameTextBox.Text
-        formx.Password = PasswordTextBox.Text
+            formx.TargetUri = URITextBox.Text
+            formx.Username = UserNameTextBox.Text
+            formx.Password = PasswordTextBox.Text
 
-        formx.Setting = setting
+            formx.Setting = setting
 
-        formx.ShowDialog()
+            formx.ShowDialog()
+        End Using
     End Sub
 
     ''' <summary>

@@ -109,10 +109,11 @@ Public Class DropBoxConnectionSettingForm
             Return
         End If
 
-        Dim frm As New DropBoxConnectionTestForm
-        frm.Setting = s
+        Using frm As New DropBoxConnectionTestForm
+            frm.Setting = s
 
-        frm.ShowDialog()
+            frm.ShowDialog()
+        End Using
     End Sub
 
 

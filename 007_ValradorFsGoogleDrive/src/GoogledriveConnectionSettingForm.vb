@@ -138,9 +138,10 @@ Public Class GoogledriveConnectionSettingForm
             Return
         End If
 
-        Dim tester As New GoogledriveConnectionTestForm
-        tester.Setting = conSet
-        tester.ShowDialog()
+        Using tester As New GoogledriveConnectionTestForm
+            tester.Setting = conSet
+            tester.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click

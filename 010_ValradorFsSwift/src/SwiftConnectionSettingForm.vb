@@ -139,9 +139,10 @@ Public Class SwiftConnectionSettingForm
             Exit Sub
         End If
 
-        Dim testForm As New SwiftTestForm()
-        testForm.Setting = connectionSetting
-        testForm.ShowDialog()
+        Using testForm As New SwiftTestForm()
+            testForm.Setting = connectionSetting
+            testForm.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _

@@ -125,9 +125,10 @@ Public Class SugarSyncConnectionSettingForm
 
         ' The test dialog gets the unsaved setting, so a connection can be tried before pressing
         ' OK.
-        Dim cptf As New SugarSyncConnectionTestForm
-        cptf.Setting = ac
-        cptf.ShowDialog()
+        Using cptf As New SugarSyncConnectionTestForm
+            cptf.Setting = ac
+            cptf.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As EventArgs) Handles OKButton.Click

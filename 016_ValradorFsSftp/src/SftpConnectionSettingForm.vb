@@ -177,14 +177,15 @@ Public Class SftpConnectionSettingForm
         If cn Is Nothing Then
             Return
         End If
-        Dim frm As New SftpConnectionTestForm
-        frm.TargetUri = Me.URITextBox.Text
-        ' The test connection takes credentials straight from the text fields, not from cn, so
-        ' they are used even when DontSave is set.
-        frm.Username = Me.UserNameTextBox.Text
-        frm.Password = Me.PasswordTextBox.Text
-        frm.Setting = cn
-        frm.ShowDialog()
+        Using frm As New SftpConnectionTestForm
+            frm.TargetUri = Me.URITextBox.Text
+            ' The test connection takes credentials straight from the text fields, not from cn, so
+            ' they are used even when DontSave is set.
+            frm.Username = Me.UserNameTextBox.Text
+            frm.Password = Me.PasswordTextBox.Text
+            frm.Setting = cn
+            frm.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click

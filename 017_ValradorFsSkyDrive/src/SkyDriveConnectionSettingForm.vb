@@ -127,9 +127,10 @@ Public Class SkyDriveConnectionSettingForm
             Exit Sub
         End If
 
-        Dim testform As New SkyDriveConnectionTestForm
-        testform.Setting = newSetting
-        testform.ShowDialog()
+        Using testform As New SkyDriveConnectionTestForm
+            testform.Setting = newSetting
+            testform.ShowDialog()
+        End Using
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OKButton.Click

@@ -104,9 +104,10 @@ Public Class BoxConnectionSettingForm
 		Dim setting = MakeSetting()
 		If setting Is Nothing Then Exit Sub
 
-		Dim form As New BoxConnectionTestForm
-		form.Setting = setting
-		form.ShowDialog()
+		Using form As New BoxConnectionTestForm
+			form.Setting = setting
+			form.ShowDialog()
+		End Using
 	End Sub
 
 	Private Sub OKButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OKButton.Click

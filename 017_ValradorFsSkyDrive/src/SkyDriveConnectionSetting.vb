@@ -111,6 +111,7 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                     client.GroupName = "Auth"
                     result = client.GetAccessToken(dialog.Code)
                 Catch ex As Exception
+                    MessageBox.Show(mainform, ex.Message)
                     Continue While
                 End Try
                 Me.SetUserPass(result(0), result(1))

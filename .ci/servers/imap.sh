@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# IMAP test server: Debian's dovecot-imapd on 127.0.0.1, own config, passwd-file user, seeded Maildir; "/" as the hierarchy separator, as ImapFs maps paths.
+# IMAP test server: Debian's dovecot-imapd on 127.0.0.1, own config, passwd-file user, seeded Maildir (a mailbox name with quotes among them); "/" as the hierarchy separator, as ImapFs maps paths.
 # usage (root): imap.sh start|stop
 set -euo pipefail
 DIR=${IMAP_DIR:-/srv/imap-test}
@@ -31,13 +31,14 @@ start() {
   mkdir -p "$DIR/run" "$home"
   md=$home/Maildir
   mkdir -p "$md"/{cur,new,tmp} "$md/.Entw&APw-rfe &- Co"/{cur,new,tmp}
-  mkdir -p "$md/.Archiv"/{cur,new,tmp} "$md/.Archiv.2023"/{cur,new,tmp}
-  touch "$md/.Entw&APw-rfe &- Co/maildirfolder" "$md/.Archiv/maildirfolder" "$md/.Archiv.2023/maildirfolder"
+  mkdir -p "$md/.Archiv"/{cur,new,tmp} "$md/.Archiv.2023"/{cur,new,tmp} "$md/.Say \"Hi\""/{cur,new,tmp}
+  touch "$md/.Entw&APw-rfe &- Co/maildirfolder" "$md/.Archiv/maildirfolder" "$md/.Archiv.2023/maildirfolder" "$md/.Say \"Hi\"/maildirfolder"
   msg "$md/cur/1700000001.M1P1.localhost:2," "Tue, 14 Nov 2023 10:15:00 +0000" "Hello" "First message."
   msg "$md/cur/1700000002.M2P1.localhost:2," "Wed, 15 Nov 2023 08:00:00 +0000" "Second" "Second message, a little longer than the first."
   msg "$md/.Entw&APw-rfe &- Co/cur/1700000003.M3P1.localhost:2," "Thu, 16 Nov 2023 12:30:00 +0000" "Entwurf" "Draft."
   msg "$md/.Archiv/cur/1700000004.M4P1.localhost:2," "Fri, 17 Nov 2023 09:00:00 +0000" "Archived" "Kept."
   msg "$md/.Archiv.2023/cur/1700000005.M5P1.localhost:2," "Sat, 18 Nov 2023 09:00:00 +0000" "Nested" "Kept a level deeper."
+  msg "$md/.Say \"Hi\"/cur/1700000006.M6P1.localhost:2," "Sun, 19 Nov 2023 09:00:00 +0000" "Quoted" "Kept in a mailbox whose name has quotes."
   chown -R "$uid:$gid" "$DIR/home"
   printf '%s:{PLAIN}%s:%s:%s::%s::\n' "$USER_" "$PASS" "$uid" "$gid" "$home" > "$DIR/users"
   chmod 640 "$DIR/users"; chgrp dovecot "$DIR/users"

@@ -301,7 +301,7 @@ Public Class ImapFs
                     While (folderpath.EndsWith("/"))
                         folderpath = folderpath.Substring(0, folderpath.Length - 1)
                     End While
-                    response = ic.DoCommand(ImapClientCommand.Select, New String() {"""" & System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)) & """"})
+                    response = ic.DoCommand(ImapClientCommand.Select, New String() {ImapConnection.QuoteString(System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)))})
                     response = ic.DoCommand(ImapClientCommand.Uid, New String() {ImapClientCommand.Fetch, uidnum, "(UID RFC822.SIZE ENVELOPE)"})
                     If (response.Length < 2) Then
                         Throw New RemoteResourceNotFoundException(targeturi)
@@ -321,7 +321,7 @@ Public Class ImapFs
             While (folderpath.EndsWith("/"))
                 folderpath = folderpath.Substring(0, folderpath.Length - 1)
             End While
-            Dim fullpath As String = """" & System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)) & """"
+            Dim fullpath As String = ImapConnection.QuoteString(System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)))
             Using tcp As TcpClient = Me.Connect(targeturi)
                 Using ic As New ImapConnection(GetStream(tcp, targeturi), False)
                     AddHandler ic.LogMessage, AddressOf ImapConnection_Handler
@@ -366,7 +366,7 @@ Public Class ImapFs
                 While (folderpath.EndsWith("/"))
                     folderpath = folderpath.Substring(0, folderpath.Length - 1)
                 End While
-                Dim fullpath As String = """" & System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)) & """"
+                Dim fullpath As String = ImapConnection.QuoteString(System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)))
                 ic.ConfirmLogin(Me.UserName, Me.Password)
                 Dim response() As ImapCommand
                 If (ic.Capabilities Is Nothing) Then
@@ -465,7 +465,7 @@ CONTINUE_DIRS:
         While (folderpath.EndsWith("/"))
             folderpath = folderpath.Substring(0, folderpath.Length - 1)
         End While
-        Dim fullpath As String = """" & System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)) & """"
+        Dim fullpath As String = ImapConnection.QuoteString(System.Text.Encoding.ASCII.GetString(imapEncoding.GetBytes(folderpath)))
         Dim res As ImapCommand
 
         Using tcp As TcpClient = Me.Connect(id.Uri)
@@ -656,7 +656,7 @@ Public Class ImapConnection
         End If
     End Sub
 
-    Private Shared Function QuoteString(ByVal value As String) As String
+    Friend Shared Function QuoteString(ByVal value As String) As String
         If (value Is Nothing) Then
             value = ""
         End If

@@ -71,6 +71,13 @@ Public Class ImapFsTests
         End Using
     End Sub
 
+    <Fact> Public Sub ListsMailboxWithQuotesInItsName()
+        Dim fs As FsBase = Client()
+        Dim folder As Uri = UriUtil.AddLastSlash(UriUtil.CombineName(Root(), "Say ""Hi"""))
+        Dim e As ResourceInfo = Assert.Single(fs.GetEntries(New ResourceId(folder, fs)))
+        Assert.Equal("Quoted", e.Properties("Subject").Value)
+    End Sub
+
     <Fact> Public Sub WrongPasswordIsRefused()
         Assert.Throws(Of UnauthorizedException)(Function() Client("wrong").GetInfoAndEntries(Root()))
     End Sub

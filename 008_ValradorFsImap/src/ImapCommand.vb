@@ -5,10 +5,10 @@ Public Class ImapCommand
     Friend Shared ReadOnly _NIL As String = "NIL"
     Friend Shared ReadOnly _SP As String = " "
     Friend Shared ReadOnly _DIGIT As String = "0123456789"
-    Friend Shared ReadOnly _atom_specials As String = ("(){" + _SP + _CTL + _list_wildcards + _quoted_specials + _resp_specials)
     Friend Shared ReadOnly _quoted_specials As String = """\"
     Friend Shared ReadOnly _resp_specials As String = "]"
     Friend Shared ReadOnly _list_wildcards As String = "%*"
+    Friend Shared ReadOnly _atom_specials As String = ("(){" + _SP + _CTL + _list_wildcards + _quoted_specials + _resp_specials)
 
     Public Line As String
     Public Tag As String

@@ -156,9 +156,12 @@ Public Class FTPConnectionSetting
       ' A cancelled dialog returns False and leaves the stored credentials unchanged.
       If ad.ShowDialog(mainform) = System.Windows.Forms.DialogResult.OK Then
         Me.SetUserPass(ad.UserName, ad.Password)
-        ' Unchecking Remember does not reset PersistState; it keeps its earlier value.
+        ' An unchecked Remember marks the credentials as not to be saved, also after an earlier
+        ' dialog asked for them to be saved.
         If ad.Remember Then
           Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.NeedPersist
+        Else
+          Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.Temporary
         End If
         Return True
       End If

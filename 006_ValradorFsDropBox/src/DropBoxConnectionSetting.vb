@@ -117,6 +117,8 @@ retryDialog:
 
                 If f.Remember Then
                     PersistState = PersistStateType.NeedPersist
+                Else
+                    PersistState = PersistStateType.Temporary
                 End If
                 ' True only when the user left the checkbox unticked; Reset clears it.
                 IsTemporary = Not f.Remember

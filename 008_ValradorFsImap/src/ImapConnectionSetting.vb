@@ -71,9 +71,11 @@ Public Class ImapConnectionSetting
             ' Any result other than OK returns False and leaves the stored credentials untouched.
             If a.ShowDialog(mainform) = Windows.Forms.DialogResult.OK Then
                 Me.SetUserPass(a.UserName, a.Password)
-                ' An unticked box leaves PersistState as it was.
+                ' An unticked box marks the credentials as not to be saved.
                 If a.Remember Then
                     Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.NeedPersist
+                Else
+                    Me.PersistState = Valrador.Fs.ConnectionSettingBase.PersistStateType.Temporary
                 End If
                 Return True
             End If

@@ -108,6 +108,8 @@ Public Class SwiftConnectionSetting
                 SetUserPass(F.UserName, F.Password)
                 If F.Remember Then
                     PersistState = PersistStateType.NeedPersist
+                Else
+                    PersistState = PersistStateType.Temporary
                 End If
                 Dim client As SwiftFs = InnerGetClient()
                 client.GroupName = "Auth"

@@ -88,8 +88,8 @@ Public Class CopyConnectionSetting
                 ' exchanged for the values stored as user name and password.
                 s = c.GetTokenSecret(s(0), s(1), h.Code)
                 Me.SetUserPass(s(0), s(1))
-                ' Or keeps an earlier persist request; the dialog can add one but never clear it.
-                Me.PersistState = If(Me.IsNeedPersist Or h.Remember, PersistStateType.NeedPersist, PersistStateType.Temporary)
+                ' The box decides, also over an earlier persist request.
+                Me.PersistState = If(h.Remember, PersistStateType.NeedPersist, PersistStateType.Temporary)
                 Me.IsTemporary = Not h.Remember
                 Return True
             Else

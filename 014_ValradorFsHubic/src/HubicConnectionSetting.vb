@@ -87,6 +87,8 @@ Imports Valrador.Fs
                 SetUserPass(res(0), res(1))
                 If dlg.Remember Then
                     PersistState = PersistStateType.NeedPersist
+                Else
+                    PersistState = PersistStateType.Temporary
                 End If
                 ' Later token refreshes persist state only when this is False.
                 IsTemporary = Not dlg.Remember

@@ -112,6 +112,8 @@ Public Class SftpConnectionSetting
                 Me.SetUserPass(c.UserName, c.Password)
                 If c.Remember Then
                     Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
+                Else
+                    Me.PersistState = ConnectionSettingBase.PersistStateType.Temporary
                 End If
                 Return True
             End If

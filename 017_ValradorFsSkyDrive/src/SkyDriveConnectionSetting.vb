@@ -117,6 +117,8 @@ Public Class SkyDriveConnectionSetting : Inherits ConnectionSettingBase
                 Me.SetUserPass(result(0), result(1))
                 If dialog.Remember Then
                     Me.PersistState = ConnectionSettingBase.PersistStateType.NeedPersist
+                Else
+                    Me.PersistState = ConnectionSettingBase.PersistStateType.Temporary
                 End If
                 ' Read by RefreshAccessToken to decide whether refreshed tokens get persisted.
                 IsTemporary = Not dialog.Remember

@@ -158,7 +158,7 @@ Public Class ConnectionSetting
             ad.Remember = ad.ShowRememberCheckBox
             If ad.ShowDialog(parentform) <> System.Windows.Forms.DialogResult.OK Then Return False
             Me.SetUserPass(ad.UserName, ad.Password)
-            If ad.Remember Then Me.PersistState = PersistStateType.NeedPersist
+            If ad.Remember Then Me.PersistState = PersistStateType.NeedPersist Else Me.PersistState = PersistStateType.Temporary
             Return True
         End Using
     End Function

@@ -102,6 +102,25 @@ Public Class FtpFsTests
         Assert.True(ex.CanRetry)
     End Sub
 
+    <Fact> Public Sub UncheckedRememberIsNotSaved()
+        ' As the main window asks again after a refused login: first with Remember ticked, then unticked.
+        Dim s As FTPConnectionSetting = NewSetting()
+        For Each remember As Boolean In {True, False}
+            Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   Dim d As AuthDialog = System.Windows.Forms.Application.OpenForms.OfType(Of AuthDialog).FirstOrDefault
+                                   If d Is Nothing Then Return
+                                   t.Stop()
+                                   d.Remember = remember
+                                   d.DialogResult = System.Windows.Forms.DialogResult.OK
+                               End Sub
+            t.Start()
+            Assert.True(s.DoAuthorization(Nothing, s.TargetUri, True))
+            t.Dispose()
+        Next
+        Assert.False(s.IsNeedPersist)
+    End Sub
+
     <Fact> Public Sub ExplicitFtpsRefusesSelfSignedCertUntilIgnored()
         Dim setting As FTPConnectionSetting = NewSetting("ftps")
         Dim fs As FsBase = setting.GetClient()

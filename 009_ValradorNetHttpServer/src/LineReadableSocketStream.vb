@@ -22,6 +22,8 @@ Public Class LineReadableSocketStream
     Private _shutdownsend As Boolean = False
     Private _receive_bufcount As Integer
     Private _receive_buf As Byte()
+    ''' <summary>A line may grow the buffer up to this size; a longer one fails the read.</summary>
+    Private Const MaxLineLength As Integer = 1048576
 
 
     Private Class StreamReadWriteParameter
@@ -189,6 +191,7 @@ Public Class LineReadableSocketStream
         Next
 
         If _receive_buf.Length - _receive_bufcount < 1024 Then
+            If _receive_buf.Length >= MaxLineLength Then Throw New IO.IOException("Line too long")
             ReDim Preserve _receive_buf(_receive_buf.Length * 2 - 1)
         End If
         _soc.BeginReceive(_receive_buf, _receive_bufcount, _receive_buf.Length - _receive_bufcount, SocketFlags.None, AddressOf OnReceiveToBuffer, ar)
@@ -238,6 +241,10 @@ Public Class LineReadableSocketStream
         Next
 
         If _receive_buf.Length - _receive_bufcount < 1024 Then
+            If _receive_buf.Length >= MaxLineLength Then
+                ar.Complete(New IO.IOException("Line too long"))
+                Exit Sub
+            End If
             ReDim Preserve _receive_buf(_receive_buf.Length * 2 - 1)
         End If
         _soc.BeginReceive(_receive_buf, _receive_bufcount, _receive_buf.Length - _receive_bufcount, SocketFlags.None, AddressOf OnReceiveToBuffer, ar)

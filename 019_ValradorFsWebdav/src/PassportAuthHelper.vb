@@ -113,8 +113,11 @@ Public Class PassportAuthHelper
             Throw New UnauthorizedException("Passport login failure", Nothing, True)
         Catch webex As WebException
             Using errorResponse As WebResponse = webex.Response
-                Using st As New StreamReader(errorResponse.GetResponseStream)
-                End Using
+                ' A timeout or a failed name lookup brings no response.
+                If errorResponse IsNot Nothing Then
+                    Using st As New StreamReader(errorResponse.GetResponseStream)
+                    End Using
+                End If
             End Using
 
             Throw New UnauthorizedException("Passport login failure", webex, True)

@@ -114,7 +114,7 @@ Public NotInheritable Class FileSystem
         If (n.Length >= 248) Then
             n = n.Replace("/", "\")
             If (n.StartsWith("\\")) Then
-                path = "\\?\UNC\" & n.Substring(1)
+                path = "\\?\UNC\" & n.Substring(2)
             ElseIf (path(1) = ":" AndAlso path(2) = "\") Then
                 path = "\\?\" & n.Replace("/", "\")
             ElseIf (path(0) = "\") Then
@@ -324,7 +324,7 @@ Public NotInheritable Class FileSystem
             ElseIf access = System.IO.FileAccess.Write Then
                 acc = GenericPermissions.GENERIC_WRITE
             ElseIf access = System.IO.FileAccess.ReadWrite Then
-                acc = GenericPermissions.GENERIC_ALL
+                acc = GenericPermissions.GENERIC_READ Or GenericPermissions.GENERIC_WRITE
             End If
             handle = Win32Native.CreateFile(NormalizePath(path), acc, CUInt(share), IntPtr.Zero, CUInt(mode), dwFlagsAndAttributes, IntPtr.Zero)
         End If
@@ -434,8 +434,14 @@ Public NotInheritable Class FileSystem
                         lst.RemoveAt(lst.Count - 1)
                     Else
                         For i As Integer = 0 To files.Length - 1
-                            If files(i).IsDirectory Then
+                            If files(i).IsDirectory AndAlso (files(i).FileAttributes And System.IO.FileAttributes.ReparsePoint) = 0 Then
                                 lst.Add(NormalizePath(CombinePath(path, files(i).FileName)))
+                            ElseIf files(i).IsDirectory Then
+                                ' A junction or a link to a directory is removed itself; what it
+                                ' points to is left alone.
+                                If Not Win32Native.RemoveDirectory(NormalizePath(CombinePath(path, files(i).FileName))) Then
+                                    RaiseError(path)
+                                End If
                             Else
                                 If Not Win32Native.DeleteFile(NormalizePath(CombinePath(path, files(i).FileName))) Then
                                     RaiseError(path)

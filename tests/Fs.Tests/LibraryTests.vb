@@ -15,6 +15,7 @@ Public Class JsonTests
         ' A bare literal ends the text (a JSON answer of just null).
         Assert.True(JsonObject.ReadJson("null").IsNothing)
         Assert.False(JsonObject.ReadJson("false").Boolean)
+        Assert.Equal(42L, JsonObject.ReadJson("42").Integer)
     End Sub
 
     <Fact> Public Sub MalformedInputIsRefused()

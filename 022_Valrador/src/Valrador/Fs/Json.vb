@@ -157,11 +157,11 @@ Namespace Valrador.Fs
                     Dim startindex As Integer = index
                     ' Sign and digits are scanned first. A following e, E or "." switches to
                     ' Double parsing.
-                    While "+-0123456789".Contains(str(index))
+                    While index < str.Length AndAlso "+-0123456789".Contains(str(index))
                         index += 1
                     End While
-                    If str(index) = "e"c OrElse str(index) = "E"c OrElse str(index) = "."c Then
-                        While "+-0123456789.eE".Contains(str(index))
+                    If index < str.Length AndAlso (str(index) = "e"c OrElse str(index) = "E"c OrElse str(index) = "."c) Then
+                        While index < str.Length AndAlso "+-0123456789.eE".Contains(str(index))
                             index += 1
                         End While
                         Dim num As Double
